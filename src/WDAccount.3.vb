@@ -16,7 +16,7 @@ Partial Public Class WDAccount
         DocObj = SAFServFunctions.ParamsValue(pParams, "DocObj")
         On Error GoTo 0
         If DocObj Is Nothing Then
-            SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(Me.SAFType, , "ID=" & SAFServFunctions.ParamsValue(pParams, "ID"))
+            SAFServFunctions.ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(ISAFObject_SAFType, , "ID=" & SAFServFunctions.ParamsValue(pParams, "ID"))
         End If
         ' The reloaded record stays in pParams, and the document handler replaces it in DocObj.
         DocObj = mSAFConnect.Parent.NewObject("GDocument")

@@ -151,7 +151,7 @@ Partial Public Class WDHoldback : Implements Mellaria.SAF.SAFTypeLibNET.ISAFObje
         Dim DocObj As ISAFObject = ParamsValue(pParams, "DocObj")
         On Error GoTo 0
         If DocObj Is Nothing Then
-            ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(SAFType, "", "ID=" & CLng(ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.slSingleRec)
+            ParamsValue(pParams, "DocObj") = mSAFConnect.Parent.InitObject(ISAFObject_SAFType, "", "ID=" & CLng(ParamsValue(pParams, "ID", "1")), "", SAFRecordSetType.slSingleRec)
         End If
 		' Amounts are converted only for a newly created document that is not in
 		' CreateBrutoAmounts mode.

@@ -252,6 +252,10 @@ Public Class WPTaxRetINF11
         End Get
     End Property
 
+    Private Sub let_Field(ByVal pIndex As String, ByVal pValue As Object) Implements ISAFObject.let_Field
+        Field(pIndex) = pValue
+    End Sub
+
     Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Field = mData.Field(pIndex)
@@ -331,6 +335,10 @@ Public Class WPTaxRetINF11
     ''' clustered and primary. The detail link is described by a row array. Deletable and
     ''' Updatable always read False, whatever mData holds.
     ''' </summary>
+    Private Sub let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
+        Attributes(pIndex) = pValue
+    End Sub
+
     Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim params As ISAFParams

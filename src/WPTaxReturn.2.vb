@@ -4,7 +4,7 @@ Partial Public Class WPTaxReturn
 	Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject
 
 #Region "Main Functions"
-	Public Function MakeReport(ByRef pParams As Mellaria.SAF.SAFParamsTypeLib.ISAFParams) As Object Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.MakeReport
+	Public Function MakeReport(ByRef pParams As Mellaria.SAF.SAFParamsTypeLib.ISAFParams) As Object
 		Dim ok As Boolean, allowNoCat As Boolean, callBack As Mellaria.SAF.SAFTypeLibNET.ISAFCallback
 		Dim objTaxReturn As Mellaria.SAF.SAFTypeLibNET.ISAFObject, objTaxFree As Mellaria.SAF.SAFTypeLibNET.ISAFObject
 		Dim tblData As String = "", condition As String = "", sqlSendedTest As String

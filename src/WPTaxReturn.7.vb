@@ -9,7 +9,7 @@ Partial Public Class WPTaxReturn
     ''' <summary>
     ''' The body is empty, so callers always receive Nothing and pParams stays unchanged.
     ''' </summary>
-    Public Function SwitchBaseRefFields(ByRef pParams As ISAFParams) As Object Implements SAFTypeLibNET.ISAFObject.SwitchBaseRefFields
+    Public Function SwitchBaseRefFields(ByRef pParams As ISAFParams) As Object
 
     End Function
 

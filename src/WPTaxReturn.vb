@@ -55,7 +55,7 @@ Partial Public Class WPTaxReturn
     ''' <summary>
     ''' Does nothing and always returns Nothing.
     ''' </summary>
-    Public Function AfterUpdate(ByRef pParams As SAFParamsTypeLib.ISAFParams) As Object Implements SAFTypeLibNET.ISAFObject.AfterUpdate
+    Public Function AfterUpdate(ByRef pParams As SAFParamsTypeLib.ISAFParams) As Object
         Return Nothing
     End Function
 #End Region

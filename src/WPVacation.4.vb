@@ -46,7 +46,7 @@ Partial Public Class WPVacation
             Case "UpdateTableStruc"
                 Return UpdateTableStruc(params)
             Case "MakeReport"
-                Return MakeReport(params)
+                Return CalculateDisabilityReport(params)
             Case Else
                 ' pID is not forwarded here. The data layer sees it only if it was copied into
                 ' params above.
@@ -635,6 +635,6 @@ Partial Public Class WPVacation
     End Property
     Private Sub ISAFObject_let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
         ' Goes through the Attributes property so both entry points share one path.
-        ISAFObject_Attributes(pIndex) = pValue
+        Attributes(pIndex) = pValue
     End Sub
 End Class

@@ -27,7 +27,7 @@ Public Class WQStatmCondition
                 And CStr(.Field("Condition")) <> "+-" _
                 And CStr(.Field("Condition")) <> "(" _
                 And CStr(.Field("Condition")) <> ")" _
-                And InStr(.Field("Condition"), "exists", 1) = 0) Then
+                And InStr(CStr(.Field("Condition")), "exists", CompareMethod.Text) = 0) Then
                     mErrorDescription = mSAFConnect.Parent.Translate("Err_FieldAndArgumentNeeded", SAFLanguageEnum.SAFCurrentLanguage, SAFLanguageEnum.SAFEnglish)
                     Return False
                 End If

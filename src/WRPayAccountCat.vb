@@ -57,7 +57,7 @@ Public Class WRPayAccountCat
         If params Is Nothing Then
             params = mSAFConnect.Parent.newISAFParams
             If pID <> 0 Then
-                SAFServFunctions.set_ParamsValue(params, New String() {"ID", "1"}, pID)
+                SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
             End If
         End If
         Select Case name
@@ -385,12 +385,12 @@ Public Class WRPayAccountCat
                 ' U_WRPayAccountCat_<field>.
                 Case ISAFObjectAttributeEnum.SAF_OA_CREATEINDEXIES
                     lParams = mSAFConnect.Parent.newISAFParams
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"Clustered"}, "ID")
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"Primary"}, "ID")
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"U_WRPayAccountCat_CODE", "Unique"}, True)
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"U_WRPayAccountCat_CODE", "Field_1"}, "CODE")
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"U_WRPayAccountCat_DXCODE", "Unique"}, True)
-                    SAFServFunctions.set_ParamsValue(lParams, New String() {"U_WRPayAccountCat_DXCODE", "Field_1"}, "DXCODE")
+                    SAFServFunctions.ParamsValue(lParams, New String() {"Clustered"}) = "ID"
+                    SAFServFunctions.ParamsValue(lParams, New String() {"Primary"}) = "ID"
+                    SAFServFunctions.ParamsValue(lParams, New String() {"U_WRPayAccountCat_CODE", "Unique"}) = True
+                    SAFServFunctions.ParamsValue(lParams, New String() {"U_WRPayAccountCat_CODE", "Field_1"}) = "CODE"
+                    SAFServFunctions.ParamsValue(lParams, New String() {"U_WRPayAccountCat_DXCODE", "Unique"}) = True
+                    SAFServFunctions.ParamsValue(lParams, New String() {"U_WRPayAccountCat_DXCODE", "Field_1"}) = "DXCODE"
                     ISAFObject_Attributes = lParams
                 Case ISAFObjectAttributeEnum.SAF_OA_SUBCLASSES
                     ' Each row names a type and the column in it that can hold this record's ID.

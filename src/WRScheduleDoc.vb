@@ -1194,7 +1194,7 @@ On Error Resume Next
         Me.Item(pIndex) = pValue
     End Sub
 
-    Private Property Item(ByVal pIndex As String) As Object Implements ISAFObject.Item
+    Private Property Item(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Item = mData.Field(pIndex)
         End Get

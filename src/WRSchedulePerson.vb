@@ -28,7 +28,7 @@ Public Class WRSchedulePerson
         If params Is Nothing Then
             params = mSAFConnect.Parent.newISAFParams()
             If pID <> 0 Then
-                SAFServFunctions.set_ParamsValue(params, New String() {"ID", "1"}, pID)
+                SAFServFunctions.ParamsValue(params, New String() {"ID", "1"}) = pID
             End If
         End If
         Select Case name
@@ -348,11 +348,11 @@ Public Class WRSchedulePerson
                 Case ISAFObjectAttributeEnum.SAFCreateParams
                     Dim prms As ISAFParams
                     prms = mSAFConnect.Parent.newISAFParams()
-                    SAFServFunctions.set_ParamsValue(prms, New String() {"Clustered"}, "ID")
-                    SAFServFunctions.set_ParamsValue(prms, New String() {"Primary"}, "ID")
-                    SAFServFunctions.set_ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRSCHEDULEDOC", "Field_1"}, "IDWRSCHEDULEDOC")
-                    SAFServFunctions.set_ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRSCHEDULE", "Field_1"}, "IDWRSCHEDULE")
-                    SAFServFunctions.set_ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRPERSON", "Field_1"}, "IDWRPERSON")
+                    SAFServFunctions.ParamsValue(prms, New String() {"Clustered"}) = "ID"
+                    SAFServFunctions.ParamsValue(prms, New String() {"Primary"}) = "ID"
+                    SAFServFunctions.ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRSCHEDULEDOC", "Field_1"}) = "IDWRSCHEDULEDOC"
+                    SAFServFunctions.ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRSCHEDULE", "Field_1"}) = "IDWRSCHEDULE"
+                    SAFServFunctions.ParamsValue(prms, New String() {"I_WRSchedulePerson_IDWRPERSON", "Field_1"}) = "IDWRPERSON"
                     Return prms
                 Case ISAFObjectAttributeEnum.SAFChildActions
                     ' Bounds are inclusive, so this is one row of three cells: child type, its

@@ -50,7 +50,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "ID"
             .FType = SAFInteger
             ' ID is the only primary key, and the where clause in Attributes relies on it.
-            .Attributes(SAFPrimaryKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SAFPrimaryKey) = True
             .Attributes(SafColExp) = True
             .IndexType = SAFPrimaryIndex
         End With
@@ -155,7 +155,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "IDWRTSD_15"
             .FType = SAFInteger
             .Attributes(SafColExp) = True
-            .Attributes(SafForeignKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SafForeignKey) = True
         End With
         fields.Add(f)
 
@@ -164,7 +164,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
             .Name = "IDGRCOMPANY"
             .FType = SAFInteger
             .Attributes(SafColExp) = True
-            .Attributes(SafForeignKey) = True
+            .Attributes(ISAFFieldAttributeEnum.SafForeignKey) = True
         End With
         fields.Add(f)
 

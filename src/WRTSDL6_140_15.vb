@@ -54,7 +54,7 @@ Imports Mellaria.SAF.ServFunctions
             .FType = SAFInteger
             .Attributes(SAFFieldIsKey) = True
             .Attributes(SAFFieldAutoValue) = True
-            .IndexType = SAFPrimaryKey
+            .IndexType = IndexTypeEnum.SAFPrimaryKey
         End With
         fieldList.Add(newField)
 
@@ -98,7 +98,7 @@ Imports Mellaria.SAF.ServFunctions
             .FType = SAFInteger
             .Attributes(SAFFieldAutoValue) = True ' Foreign key
             .Attributes(SAFFieldIsForeignKey) = True
-            .IndexType = SAFForeignKey
+            .IndexType = IndexTypeEnum.SAFForeignKey
         End With
         fieldList.Add(newField)
 

@@ -170,7 +170,7 @@ Public Class WRTSDL7_200_15 : Implements ISAFObject
                 .Name = "IDWRTSD_15"
                 .FType = SAFDataType.cntIDRef
                 .Attributes(ISAFFieldAttributeEnum.IsObligate) = True
-                .Attributes(ISAFFieldAttributeEnum.IsReference) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFIsForeignKey) = True
                 .IndexType = IndexTypeEnum.cntBtree
             End With
             .Add(Field)
@@ -180,7 +180,7 @@ Public Class WRTSDL7_200_15 : Implements ISAFObject
                 .Name = "IDWROECD"
                 .FType = SAFDataType.cntIDRef
                 .Attributes(ISAFFieldAttributeEnum.IsObligate) = True
-                .Attributes(ISAFFieldAttributeEnum.IsReference) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFIsForeignKey) = True
             End With
             .Add(Field)
 
@@ -189,7 +189,7 @@ Public Class WRTSDL7_200_15 : Implements ISAFObject
                 .Name = "IDGRCOMPANY"
                 .FType = SAFDataType.cntIDRef
                 .Attributes(ISAFFieldAttributeEnum.IsObligate) = True
-                .Attributes(ISAFFieldAttributeEnum.IsReference) = True
+                .Attributes(ISAFFieldAttributeEnum.SAFIsForeignKey) = True
             End With
             .Add(Field)
 
@@ -429,7 +429,7 @@ Public Class WRTSDL7_200_15 : Implements ISAFObject
     ''' <summary>
     ''' Default property: indexing the object directly reads or writes these attributes.
     ''' </summary>
-    Private Default Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Default Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             ' This index description has to agree with InitFields: ID is the clustered primary
             ' key and IDWRTSD_15 has the B-tree index. A new parameter set is built on every

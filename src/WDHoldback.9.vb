@@ -1,0 +1,80 @@
+Option Compare Text
+Option Strict Off
+Option Explicit On
+
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.ServFunctions
+
+Partial Public Class WDHoldback
+    Implements ISAFObject
+
+    ''' <summary>
+    ''' Fills the rows of document DocID for the period and returns an error text, or "".
+    ''' A payout takes the rows of the period's holdback documents that pass HoldbackFilter.
+    ''' A holdback document takes the rows of the period's account documents, then one row per
+    ''' person and deduction type: the person's fixed amount, else TaxPercent of the counted
+    ''' amounts (pay accounts that WRPayAccountRel does not exclude, less the tax-free amount
+    ''' when asked and less the deductions that WRPayHoldbackRel names), rounded to MinValue.
+    ''' Deduction types are taken in SortPayHoldback's order, so a deduction that others count
+    ''' is there before them.
+    ''' </summary>
+    Private Function CreateHoldbackRows(ByVal DocID As Integer, ByVal CallBack As ISAFCallback, ByVal BeginDate As Date, ByVal EndDate As Date, ByVal PayoutDate As Date,
+                                        ByVal DocName As String, ByVal HoldbackFilter As String, ByVal PersonFilter As String, ByVal FixedAmount As Decimal,
+                                        ByVal FixedQuantity As Decimal, ByVal IsTaxFreeIncome As Boolean, ByVal FromSourceDoc As Boolean) As String
+        Const RowColumns As String = "DayCount, HourCount, Description, SortNo, Amount, AmountBase, AmountRef, AccountAmount, AccountAmountBase, AccountAmountRef" &
+            ", TaxFreeAmount, TaxFreeAmountBase, TaxFreeAmountRef, Quantity, BeginDate, EndDate, IDWRPerson, IDWRPayAccount, IDWRPayHoldback, IDWorker" &
+            ", IDGRDepartment, IDGRProject, IDGRArticle, IDGRCompany, IDDRStore, IDBRAccount, IDInterimAccount, IDExpenseAccount, IDWRIncome, IDWROECD"
+        Dim SourceDoc As String = If(DocName = "WDPayout", "WDHoldback", "WDAccount")
+        Dim Period() As Object = {DocID, BeginDate, EndDate, PayoutDate, FixedAmount, FixedQuantity}
+        Dim HoldbackList As String = "tmpPayHoldbackList_" & mSAFConnect.UserID
+        Dim Rows As ISAFObject
+        On Error GoTo Err_Handler
+
+        mSAFConnect.ExecuteSQL("INSERT INTO WDocumentRow (IDWDocument, " & RowColumns & ")" & vbCrLf &
+            "SELECT @p0, R." & Replace(RowColumns, ", ", ", R.") & vbCrLf &
+            "FROM " & SourceDoc & " D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument INNER JOIN WRPerson P ON P.ID=R.IDWRPerson" & vbCrLf &
+            "WHERE D.DocDate BETWEEN @p1 AND @p2" & If(DocName = "WDPayout", " " & HoldbackFilter, " AND R.IDWRPayAccount IS NOT NULL") & PersonFilter, , Period)
+        If DocName = "WDPayout" Then Return ""
+
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & HoldbackList & "', N'U') IS NOT NULL DROP TABLE " & HoldbackList)
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & HoldbackList & " (HoldbackID int, SortNo int, HoldbackLevel smallint, [Type] nvarchar(10), TaxPercent money)")
+        SortPayHoldback(False, HoldbackList)
+        If Not CallBack Is Nothing Then CallBack.Notify(1001, enuSAFNotifies.saftProgress)
+
+        Rows = mSAFConnect.Parent.InitObject("SELECT P.ID AS IDWRPerson, H.ID AS IDWRPayHoldback, H.TaxPercent, H.MinValue, PH.Amount AS PHAmount, T.SortNo" & vbCrLf &
+            "FROM WRPerson P INNER JOIN WRPersonHoldback PH ON PH.IDWRPerson=P.ID INNER JOIN WRPayHoldback H ON H.ID=PH.IDWRPayHoldback" & vbCrLf &
+            "   INNER JOIN " & HoldbackList & " T ON T.HoldbackID=H.ID" & vbCrLf &
+            "WHERE EXISTS (SELECT * FROM WDocumentRow R WHERE R.IDWDocument=@p0 AND R.IDWRPerson=P.ID" & PersonFilter & ")" & vbCrLf &
+            "   AND (PH.BeginDate IS NULL OR PH.BeginDate<=@p3) AND (PH.EndDate IS NULL OR PH.EndDate=cast('1899-12-30T00:00:00' as datetime) OR PH.EndDate>=@p3)" & HoldbackFilter & vbCrLf &
+            "ORDER BY T.SortNo, P.ID", "", "", "", SAFRecordSetType.slForwardOnly, Period)
+        Do While Not Rows.EOF
+            Dim Amount As Decimal
+            If FixedAmount <> 0 Then
+                Amount = FixedAmount
+            ElseIf CDec(Rows.Field("PHAmount")) <> 0 Then
+                Amount = CDec(Rows.Field("PHAmount"))
+            Else
+                Dim Counted As ISAFObject = mSAFConnect.Parent.InitObject("SELECT SUM(CASE WHEN R.IDWRPayAccount IS NULL THEN -R.Amount ELSE R.Amount" & If(IsTaxFreeIncome, " - R.TaxFreeAmount", "") & " END) AS Base" & vbCrLf &
+                    "FROM WDocumentRow R WHERE R.IDWDocument=@p0 AND R.IDWRPerson=@p1" & vbCrLf &
+                    "   AND ((R.IDWRPayAccount IS NOT NULL AND NOT EXISTS (SELECT * FROM WRPayAccountRel REL WHERE REL.IDWRPayHoldback=@p2 AND REL.IDNotCountWRPayAccount=R.IDWRPayAccount))" & vbCrLf &
+                    "       OR EXISTS (SELECT * FROM WRPayHoldbackRel REL WHERE REL.IDWRPayHoldback=@p2 AND REL.IDNotCountHoldback=R.IDWRPayHoldback))", "", "", "", SAFRecordSetType.slForwardOnly,
+                    New Object() {DocID, Rows.Field("IDWRPerson"), Rows.Field("IDWRPayHoldback")})
+                Amount = ApproxAmount(Math.Max(CDec(Counted.Field("Base")), 0D) * CDec(Rows.Field("TaxPercent")) / 100, CDec(Rows.Field("MinValue")))
+            End If
+            If Amount <> 0 Then
+                mSAFConnect.ExecuteSQL("INSERT INTO WDocumentRow (IDWDocument, IDWRPerson, IDWRPayHoldback, Amount, AmountBase, Quantity, BeginDate, EndDate, SortNo)" & vbCrLf &
+                    "VALUES (@p0, @p6, @p7, @p8, @p8, @p5, @p1, @p2, (SELECT COUNT(*) + 1 FROM WDocumentRow WHERE IDWDocument=@p0))", ,
+                    New Object() {DocID, BeginDate, EndDate, PayoutDate, FixedAmount, FixedQuantity, Rows.Field("IDWRPerson"), Rows.Field("IDWRPayHoldback"), Amount})
+            End If
+            Rows.NextRec()
+        Loop
+        mSAFConnect.ExecuteSQL("DROP TABLE " & HoldbackList)
+        Return CalculateK3Rows(DocID, PayoutDate, "", DocName)
+
+Err_Handler:
+        CreateHoldbackRows = Err.Description
+        On Error Resume Next
+        mSAFConnect.ExecuteSQL("DROP TABLE " & HoldbackList)
+    End Function
+
+End Class
