@@ -1,0 +1,67 @@
+' Part of the SAF server stand-in: the GDocument document service of another module, with the
+' members the wages module calls. Every document is registered in GDocument, whose ID it takes.
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFParamsTypeLib
+
+Namespace Mellaria.SAF.Server
+
+    Public Class GDocumentService
+        Inherits SAFData
+
+        Public Sub New(ByVal pConnect As SAFConnect)
+            MyBase.New(pConnect, "GDocument")
+            Query = "SELECT * FROM GDocument"
+        End Sub
+
+        ' The GDocument columns a document's values fill.
+        Private Shared Function Columns(ByVal pConnect As SAFConnect, ByVal pValues As Func(Of String, Object), ByRef pNames As List(Of String), ByRef pArgs As List(Of Object)) As Boolean
+            pNames = New List(Of String) : pArgs = New List(Of Object)
+            Dim lRS As ISAFObject = pConnect.Parent.InitObject("SELECT name FROM pragma_table_info('GDocument') WHERE name<>'ID'")
+            Do While Not lRS.EOF
+                Dim lValue As Object = pValues(CStr(lRS.Field("name")))
+                If lValue IsNot Nothing Then pNames.Add(CStr(lRS.Field("name"))) : pArgs.Add(lValue)
+                lRS.NextRec()
+            Loop
+            Return pNames.Count > 0
+        End Function
+
+        ''' <summary>Registers a new document of kind pDocName and gives its ID.</summary>
+        Friend Shared Function Register(ByVal pConnect As SAFConnect, ByVal pDocName As String, ByVal pRecord As IDictionary(Of String, Object)) As Integer
+            Dim lNames As List(Of String) = Nothing, lArgs As List(Of Object) = Nothing
+            Columns(pConnect, Function(n) If(n.Equals("DocName", StringComparison.OrdinalIgnoreCase), pDocName, If(pRecord.ContainsKey(n), pRecord(n), Nothing)), lNames, lArgs)
+            pConnect.ExecuteSQL("INSERT INTO GDocument ([" & String.Join("], [", lNames) & "]) VALUES (" & String.Join(", ", lNames.Select(Function(n, i) "@p" & i)) & ")", , lArgs.ToArray())
+            Return CInt(pConnect.Parent.InitObject("SELECT last_insert_rowid() AS ID").Field("ID"))
+        End Function
+
+        ''' <summary>
+        ''' DocUpdate registers the document in params DocObj (a new one gets its ID) or brings its
+        ''' GDocument row up to date; AfterUpdate does the same for the saved document ID.
+        ''' </summary>
+        Public Overrides Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object
+            Dim lConnect As SAFConnect = CType(SAFConnect, SAFConnect)
+            Select Case name
+                Case "DocUpdate", "AfterUpdate"
+                    Dim lDoc As ISAFObject = ServFunctions.ParamsValue(params, "DocObj")
+                    If lDoc Is Nothing OrElse lDoc.EOF Then Return name = "AfterUpdate"
+                    Dim lDocName As String = CStr(lDoc.Field("DocName"))
+                    If lDocName = "" Then lDocName = lDoc.SAFType
+                    If name = "DocUpdate" AndAlso CBool(lDoc.Attributes(CType(AttrIsNew, ISAFObjectAttributeEnum))) AndAlso CLng(lDoc.Field("ID")) = 0 Then
+                        Dim lRecord As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                        For i As Integer = 0 To lDoc.Fields.Count - 1
+                            If lDoc.Fields(i).LinkObject = "" Then lRecord(lDoc.Fields(i).Name) = ToDb(lDoc.Field(lDoc.Fields(i).Name))
+                        Next
+                        lDoc.Field("ID") = Register(lConnect, lDocName, lRecord)
+                    Else
+                        Dim lNames As List(Of String) = Nothing, lArgs As List(Of Object) = Nothing
+                        If Columns(lConnect, Function(n) If(lDoc.Fields.Exists(n), ToDb(lDoc.Field(n)), Nothing), lNames, lArgs) Then
+                            lArgs.Add(lDoc.Field("ID"))
+                            lConnect.ExecuteSQL("UPDATE GDocument SET " & String.Join(", ", lNames.Select(Function(n, i) "[" & n & "]=@p" & i)) & " WHERE ID=@p" & lNames.Count, , lArgs.ToArray())
+                        End If
+                    End If
+                    Return True
+            End Select
+            Return MyBase.Execute(name, params, pID)
+        End Function
+    End Class
+
+End Namespace
