@@ -1,0 +1,45 @@
+Imports Mellaria.SAF.Server
+Imports Mellaria.SAF.Host
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions
+
+''' <summary>The server stand-in on a new temporary database that the setup has built, as the host joins it.</summary>
+Public Class TestServer
+    Public ReadOnly Server As SAFServer
+    Public ReadOnly Host As New HostCallback
+
+    Public Sub New()
+        Server = New SAFServer(IO.Path.Combine(IO.Path.GetTempPath(), "wages-" & Guid.NewGuid().ToString("N") & ".db"))
+        Server.Setup(GetType(Mellaria.SAF.SAFWages.WDAccount).Assembly)
+        Server.SAFConnect.Attributes(ISAFConnectAttributeEnum.CBObject) = Host
+    End Sub
+
+    ''' <summary>Adds a record through the kind's object and returns its ID.</summary>
+    Public Function Add(ByVal pKind As String, ByVal ParamArray pValues() As Object) As Integer
+        Dim lObject As ISAFObject = Server.InitObject(pKind, "", "0=1")
+        lObject.AddNew()
+        For i As Integer = 0 To pValues.Length - 1 Step 2
+            lObject.Field(CStr(pValues(i))) = pValues(i + 1)
+        Next
+        Assert.True(lObject.Update(), CStr(lObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum))))
+        Return CInt(lObject.Field("ID"))
+    End Function
+
+    ''' <summary>Runs a kind's command as the host does, with an ID and parameters; the params come back.</summary>
+    Public Function Run(ByVal pKind As String, ByVal pCommand As String, ByVal pID As Integer, ByVal ParamArray pValues() As Object) As ISAFParams
+        Dim lParams As ISAFParams = Server.newISAFParams()
+        ParamsValue(lParams, "ID", "1") = pID
+        ParamsValue(lParams, "CallBack") = Host
+        For i As Integer = 0 To pValues.Length - 1 Step 2
+            ParamsValue(lParams, CStr(pValues(i))) = pValues(i + 1)
+        Next
+        Server.InitObject(pKind, "", "ID=" & pID).Execute(pCommand, lParams)
+        Return lParams
+    End Function
+
+    Public Function Scalar(ByVal pSQL As String) As Object
+        Dim lRS As ISAFObject = Server.InitObject(pSQL)
+        Return If(lRS.EOF, Nothing, lRS.Field(lRS.Fields(0).Name))
+    End Function
+End Class
