@@ -47,6 +47,12 @@ Public Class WRPayAccountCat
 
     Public Function AggregateRecords(ByRef pParams As ISAFParams)
         AggregateRecords = Nothing
+        ' Each listed ID is merged into TargetID; an ID of 0 is skipped.
+        For Each lIDParams As ISAFParams In SAFServFunctions.ParamsObject(pParams, "ID")
+            If CInt(SAFServFunctions.ParamsValue(lIDParams, "")) <> 0 Then
+                If SAFServFunctions.AggrRec(mData, CInt(SAFServFunctions.ParamsValue(lIDParams, "")), pParams) Then AggregateRecords = True
+            End If
+        Next
     End Function
 
     Private Function ISAFObject_Execute( _

@@ -107,9 +107,13 @@ Namespace Mellaria.SAF.Server
             End Select
         End Function
 
-        ' What an empty field reads as: 0, "", False or the empty date 1899-12-30; link IDs stay empty.
+        ' A link ID (IDxxx): it stays Null in the table until it is set.
+        Private Shared Function IsLinkID(ByVal pField As SAFField) As Boolean
+            Return pField.Name.Length > 2 AndAlso pField.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        ' What an empty field reads as: 0, "", False or the empty date 1899-12-30 (a link ID, 0).
         Private Shared Function EmptyValue(ByVal pField As SAFField) As Object
-            If pField.Name.Length > 2 AndAlso pField.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase) Then Return DBNull.Value
             Select Case Category(pField)
                 Case TypeLong : Return 0
                 Case TypeMoney, TypeDouble : Return 0D
@@ -119,17 +123,31 @@ Namespace Mellaria.SAF.Server
             End Select
         End Function
 
-        ' A value set on a field, converted to the field's type.
+        ' A value set on a field, converted to the field's type; a text that does not convert is
+        ' kept as it is, as the database keeps it.
         Private Shared Function Typed(ByVal pField As SAFField, ByVal pValue As Object) As Object
             If pValue Is Nothing OrElse IsDBNull(pValue) Then Return DBNull.Value
             If pField Is Nothing Then Return pValue
+            Dim lText As String = If(TypeOf pValue Is String, CStr(pValue), Nothing)
             Select Case Category(pField)
                 Case TypeDate
-                    If TypeOf pValue Is String AndAlso CStr(pValue) = "" Then Return Date.FromOADate(0)
-                    Return If(TypeOf pValue Is Date, pValue, ToDate(pValue))
-                Case TypeBoolean : Return CBool(pValue)
-                Case TypeMoney, TypeDouble : Return If(TypeOf pValue Is String AndAlso CStr(pValue) = "", 0D, CDec(pValue))
-                Case TypeLong : Return If(TypeOf pValue Is String AndAlso CStr(pValue) = "", CObj(DBNull.Value), CObj(CLng(pValue)))
+                    If lText = "" AndAlso lText IsNot Nothing Then Return Date.FromOADate(0)
+                    If TypeOf pValue Is Date Then Return pValue
+                    Dim lDate As Date
+                    If lText IsNot Nothing AndAlso Not Date.TryParse(lText, CultureInfo.InvariantCulture, DateTimeStyles.None, lDate) Then Return pValue
+                    Return ToDate(pValue)
+                Case TypeBoolean
+                    If lText IsNot Nothing AndAlso Not IsNumeric(lText) AndAlso Not Boolean.TryParse(lText, Nothing) Then Return pValue
+                    Return CBool(pValue)
+                Case TypeMoney, TypeDouble, TypeLong
+                    If lText = "" AndAlso lText IsNot Nothing Then Return If(Category(pField) = TypeLong, CObj(DBNull.Value), CObj(0D))
+                    Dim lNumber As Decimal
+                    If lText IsNot Nothing Then
+                        If Not Decimal.TryParse(lText, NumberStyles.Float, CultureInfo.InvariantCulture, lNumber) Then Return pValue
+                    Else
+                        lNumber = CDec(pValue)
+                    End If
+                    Return If(Category(pField) = TypeLong AndAlso lNumber = Math.Truncate(lNumber), CObj(CLng(lNumber)), CObj(lNumber))
                 Case Else : Return CStr(pValue)
             End Select
         End Function
@@ -249,6 +267,7 @@ Namespace Mellaria.SAF.Server
             Try
                 Return pCommand.ExecuteReader()
             Catch ex As SqliteException
+                If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & ex.Message)
                 Throw New InvalidOperationException(ex.Message & " in: " & pCommand.CommandText, ex)
             End Try
         End Function
@@ -273,7 +292,7 @@ Namespace Mellaria.SAF.Server
             If lDot > 0 AndAlso mFields.Find(pName) Is Nothing Then
                 Return CType(GetValue(pName.Substring(0, lDot)), ISAFObject).Field(pName.Substring(lDot + 1))
             End If
-            Dim lField As SAFField = mFields.Find(pName)
+            Dim lField As SAFField = If(mReadOnly, Nothing, mFields.Find(pName))
             If lField IsNot Nothing AndAlso lField.IsLink Then Return Linked(lField)
             Dim lRow As Dictionary(Of String, Object) = CurrentRow()
             If lRow Is Nothing Then
@@ -282,6 +301,7 @@ Namespace Mellaria.SAF.Server
             End If
             Dim lValue As Object = Nothing
             If Not lRow.TryGetValue(pName, lValue) Then
+                If lField Is Nothing AndAlso mColumns.Exists(Function(c) c.Equals(pName, StringComparison.OrdinalIgnoreCase)) Then Return Nothing
                 If lField Is Nothing Then Err.Raise(-2147220891, "SAFServer", "Field " & pName & " not found")
                 Return EmptyValue(lField)
             End If
@@ -320,10 +340,7 @@ Namespace Mellaria.SAF.Server
             mBuffer = NewRow()
             For Each lField As SAFField In mFields.List
                 If lField.IsLink Then Continue For
-                mBuffer(lField.Name) = If(lField.DefaultValue Is Nothing, EmptyValue(lField), Typed(lField, lField.DefaultValue))
-            Next
-            For Each lColumn As String In mColumns
-                If Not mBuffer.ContainsKey(lColumn) Then mBuffer(lColumn) = DBNull.Value
+                mBuffer(lField.Name) = If(lField.DefaultValue IsNot Nothing, Typed(lField, lField.DefaultValue), If(IsLinkID(lField), DBNull.Value, EmptyValue(lField)))
             Next
             mBuffer("ID") = DBNull.Value
             mIsNew = True

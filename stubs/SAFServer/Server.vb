@@ -155,6 +155,7 @@ Namespace Mellaria.SAF.Server
         Friend Function Command(ByVal pSQL As String, ByVal pValues As Object()) As SqliteCommand
             Dim lCommand As SqliteCommand = Connection.CreateCommand()
             lCommand.CommandText = Translate(pSQL)
+            If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("SQL: " & lCommand.CommandText)
             If pValues IsNot Nothing Then
                 For i As Integer = 0 To pValues.Length - 1
                     lCommand.Parameters.AddWithValue("@p" & i, SAFData.ToDb(pValues(i)))
@@ -168,6 +169,7 @@ Namespace Mellaria.SAF.Server
                 Try
                     Return lCommand.ExecuteNonQuery()
                 Catch ex As SqliteException
+                    If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & ex.Message)
                     Throw New InvalidOperationException(ex.Message & " in: " & lCommand.CommandText, ex)
                 End Try
             End Using

@@ -17,9 +17,59 @@ Namespace Mellaria.SAF.Server
             s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opt)
             s = Regex.Replace(s, "IF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'\w+'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+\w+", "DROP TABLE IF EXISTS $1", Opt)
             s = Regex.Replace(s, "cast\s*\(\s*'(\d{4}-\d\d-\d\d)T(\d\d:\d\d:\d\d)'\s+as\s+datetime\s*\)", "'$1 $2'", Opt)
+            s = Regex.Replace(s, "'(\d{4}-\d\d-\d\d)'", "'$1 00:00:00'")
             s = Regex.Replace(s, "\b(DATEADD|DATEDIFF)\s*\(\s*(\w+)\s*,", "$1('$2',", Opt)
+            s = Regex.Replace(s, "('(?:[^']|'')*')\s*\+(?!\s*\d)", "$1 ||")
+            s = Regex.Replace(s, "(?<![\d\s])\s*\+\s*('(?:[^']|'')*')", " || $1")
             s = MoveTop(s)
+            s = UpdateFrom(s)
+            s = DeleteFrom(s)
             Return s
+        End Function
+
+        ' Where a keyword stands outside brackets and quotes, from pStart on; -1 if nowhere.
+        Private Function TopLevel(ByVal s As String, ByVal pKeyword As String, ByVal pStart As Integer) As Integer
+            Dim lDepth As Integer = 0, lQuote As Boolean = False
+            For i As Integer = pStart To s.Length - pKeyword.Length
+                Dim c As Char = s(i)
+                If c = "'"c Then lQuote = Not lQuote
+                If lQuote Then Continue For
+                If c = "("c Then lDepth += 1
+                If c = ")"c Then lDepth -= 1
+                If lDepth = 0 AndAlso String.Compare(s, i, pKeyword, 0, pKeyword.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
+                   (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + pKeyword.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + pKeyword.Length))) Then Return i
+            Next
+            Return -1
+        End Function
+
+        ' The table an alias stands for in a FROM clause.
+        Private Function TableOf(ByVal pFrom As String, ByVal pAlias As String) As String
+            For Each m As Match In Regex.Matches(" " & pFrom, "[\s,](\w+)\s+(?:AS\s+)?" & pAlias & "\b", Opt)
+                If Not Regex.IsMatch(m.Groups(1).Value, "^(JOIN|FROM|ON|AND|OR|WHERE|SELECT)$", Opt) Then Return m.Groups(1).Value
+            Next
+            Return pAlias
+        End Function
+
+        ' UPDATE a SET ... FROM t a JOIN ... WHERE w: the FROM keeps its tables as they are, and
+        ' the row updated is the one the FROM's a stands on.
+        Private Function UpdateFrom(ByVal s As String) As String
+            Dim m As Match = Regex.Match(s, "^\s*UPDATE\s+(\w+)\s+SET\s", Opt)
+            If Not m.Success Then Return s
+            Dim lFromAt As Integer = TopLevel(s, "FROM", m.Index + m.Length)
+            If lFromAt < 0 Then Return s
+            Dim lAlias As String = m.Groups(1).Value
+            Dim lSet As String = Regex.Replace(s.Substring(m.Index + m.Length, lFromAt - m.Index - m.Length), "(^|,)(\s*)" & lAlias & "\.", "$1$2", Opt)
+            Dim lFrom As String = s.Substring(lFromAt + 4), lWhere As String = ""
+            Dim lWhereAt As Integer = TopLevel(lFrom, "WHERE", 0)
+            If lWhereAt >= 0 Then lWhere = " AND (" & lFrom.Substring(lWhereAt + 5) & ")" : lFrom = lFrom.Substring(0, lWhereAt)
+            Return "UPDATE " & TableOf(lFrom, lAlias) & " AS upd_ SET " & lSet & " FROM " & lFrom & " WHERE upd_.rowid=" & lAlias & ".rowid" & lWhere
+        End Function
+
+        ' DELETE a FROM t a JOIN ... WHERE w: the rows of t that the FROM's a stands on.
+        Private Function DeleteFrom(ByVal s As String) As String
+            Dim m As Match = Regex.Match(s, "^\s*DELETE\s+(?!FROM\b)(\w+)\s+FROM\s+(.*)$", Opt Or RegexOptions.Singleline)
+            If Not m.Success Then Return s
+            Return "DELETE FROM " & TableOf(m.Groups(2).Value, m.Groups(1).Value) & " WHERE rowid IN (SELECT " & m.Groups(1).Value & ".rowid FROM " & m.Groups(2).Value & ")"
         End Function
 
         ' SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, the LIMIT closing the
@@ -52,6 +102,12 @@ Namespace Mellaria.SAF.Server
             Return CDate(pValue)
         End Function
 
+        ' A date in SQL, where a number counts days from 1900-01-01 as T-SQL's datetime does.
+        Private Function SqlDate(ByVal pValue As Object) As Date
+            If TypeOf pValue Is Double OrElse TypeOf pValue Is Long Then Return New Date(1900, 1, 1).AddDays(CDbl(pValue))
+            Return ToDate(pValue)
+        End Function
+
         Friend Function DateText(ByVal pDate As Date) As String
             Return pDate.ToString("yyyy-MM-dd HH:mm:ss", Inv)
         End Function
@@ -62,13 +118,16 @@ Namespace Mellaria.SAF.Server
             pConnection.CreateFunction("YEAR", Function(d As Object) If(IsDBNull(d) OrElse d Is Nothing, CObj(DBNull.Value), ToDate(d).Year))
             pConnection.CreateFunction("MONTH", Function(d As Object) If(IsDBNull(d) OrElse d Is Nothing, CObj(DBNull.Value), ToDate(d).Month))
             pConnection.CreateFunction("DAY", Function(d As Object) If(IsDBNull(d) OrElse d Is Nothing, CObj(DBNull.Value), ToDate(d).Day))
-            pConnection.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) DateText(DateAdd(Part(part), n, ToDate(d))))
-            pConnection.CreateFunction("DATEDIFF", Function(part As String, a As Object, b As Object) CLng(DateDiff(Part(part), ToDate(a), ToDate(b))))
+            pConnection.CreateFunction("DATEADD", Function(part As String, n As Double, d As Object) DateText(DateAdd(IntervalOf(part), n, SqlDate(d))))
+            pConnection.CreateFunction("DATEDIFF", Function(part As String, a As Object, b As Object) CLng(DateDiff(IntervalOf(part), ToDate(a), ToDate(b))))
             pConnection.CreateFunction("LEN", Function(t As String) If(t, "").TrimEnd().Length)
+            pConnection.CreateFunction("LEFT", Function(t As String, n As Integer) If(t Is Nothing, Nothing, Strings.Left(t, Math.Max(n, 0))))
+            pConnection.CreateFunction("RIGHT", Function(t As String, n As Integer) If(t Is Nothing, Nothing, Strings.Right(t, Math.Max(n, 0))))
+            pConnection.CreateFunction("ISNUMERIC", Function(v As Object) If(v IsNot Nothing AndAlso Not IsDBNull(v) AndAlso IsNumeric(v), 1, 0))
             pConnection.CreateFunction("maxoftwo", Function(a As Double, b As Double) Math.Max(a, b))
         End Sub
 
-        Private Function Part(ByVal pPart As String) As DateInterval
+        Private Function IntervalOf(ByVal pPart As String) As DateInterval
             Select Case pPart.ToLowerInvariant()
                 Case "year", "yy", "yyyy" : Return DateInterval.Year
                 Case "month", "mm", "m" : Return DateInterval.Month

@@ -1013,7 +1013,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ftLargeInteger = 4
         ftLink = 1000
         ftLongInteger = 4
-        ftMoney = 5
+        ftMoney = 10
         ftNumeric = 4
         Int32 = 4
         [Integer] = 4
