@@ -22,7 +22,7 @@ Public Class TestServer
         For i As Integer = 0 To pValues.Length - 1 Step 2
             lObject.Field(CStr(pValues(i))) = pValues(i + 1)
         Next
-        Assert.True(lObject.Update(), CStr(lObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum))))
+        Assert.True(lObject.Update(), Program.Refusal(lObject))
         Return CInt(lObject.Field("ID"))
     End Function
 
@@ -37,6 +37,10 @@ Public Class TestServer
         Server.InitObject(pKind, "", "ID=" & pID).Execute(pCommand, lParams)
         Return lParams
     End Function
+
+    Public Sub SetOption(ByVal pSection As String, ByVal pName As String, ByVal pValue As Object)
+        Server.SAFConnect.SetUserOption(0, pSection, pName, pValue)
+    End Sub
 
     Public Function Scalar(ByVal pSQL As String) As Object
         Dim lRS As ISAFObject = Server.InitObject(pSQL)

@@ -51,7 +51,7 @@ Public Class WDAccountTests
         Dim lDoc As ISAFObject = lServer.Server.InitObject("WDAccount", "", "ID=" & lID)
         lDoc.Field("Description") = "changed"
         Assert.False(lDoc.Update())
-        Assert.Equal("Err_ChangeCertifiedDoc", CStr(lDoc.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum))))
+        Assert.Equal("Err_ChangeCertifiedDoc", Mellaria.SAF.Host.Program.Refusal(lDoc))
         lDoc.CancelUpdate()
         Dim lError As Exception = Assert.ThrowsAny(Of Exception)(Sub() lDoc.Delete())
         Assert.Contains("Err_DeleteCertifiedDoc", lError.Message)

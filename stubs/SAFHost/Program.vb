@@ -99,10 +99,16 @@ Namespace Mellaria.SAF.Host
             Console.WriteLine(String.Join(" ", lParts))
         End Sub
 
+        ''' <summary>The message of a refused save: the object's error text, which its IsValid fills.</summary>
+        Public Function Refusal(ByVal pObject As ISAFObject) As String
+            Dim lValid As Boolean = pObject.IsValid
+            Return CStr(pObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum)))
+        End Function
+
         ' Saves the record as the host does: its Update, which checks IsValid before writing.
         Private Function Save(ByVal pObject As ISAFObject) As Integer
             If Not pObject.Update() Then
-                Console.WriteLine("Refused: " & CStr(pObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum))))
+                Console.WriteLine("Refused: " & Refusal(pObject))
                 pObject.CancelUpdate()
                 Return 1
             End If

@@ -1,0 +1,110 @@
+Imports Mellaria.SAF.Server
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions
+
+Public Class RegisterTests
+    <Fact>
+    Public Sub RegisterRecordsKeepTheirOwnRules()
+        Dim lServer As New TestServer
+        Dim lAccount As Integer = lServer.Add("WRPayAccount", "Code", "A1", "Name", "Salary")
+        Dim lShift As ISAFObject = lServer.Server.InitObject("WRShift", "", "0=1")
+        lShift.AddNew()
+        lShift.Field("Name") = "Day" : lShift.Field("IDWRPayAccount") = lAccount
+        Assert.False(lShift.Update())
+        Assert.Equal("CodeErr_MustHaveAValue", Mellaria.SAF.Host.Program.Refusal(lShift))
+        lShift.CancelUpdate()
+        Dim lID As Integer = lServer.Add("WRShift", "Code", "S1", "Name", "Day", "IDWRPayAccount", lAccount)
+        Assert.Equal("S1", CStr(lServer.Scalar("SELECT DXCode FROM WRShift WHERE ID=" & lID)))
+        Dim lDuplicate As ISAFObject = lServer.Server.InitObject("WRShift", "", "0=1")
+        lDuplicate.AddNew()
+        lDuplicate.Field("Code") = "S1" : lDuplicate.Field("IDWRPayAccount") = lAccount
+        Assert.False(lDuplicate.Update())
+        Assert.Contains("Err_NotUnique", Mellaria.SAF.Host.Program.Refusal(lDuplicate))
+    End Sub
+
+    <Fact>
+    Public Sub CreateNewYearMovesEasterAndPentecost()
+        Dim lServer As New TestServer
+        Dim lFirst As Integer = lServer.Add("WRHoliday", "Code", "2024NY", "Name", "New Year", "BeginDate", #1/1/2024#)
+        lServer.Add("WRHoliday", "Code", "2024GF", "Name", "Good Friday", "BeginDate", #3/29/2024#)
+        lServer.Add("WRHoliday", "Code", "2024ES", "Name", "Easter", "BeginDate", #3/31/2024#)
+        lServer.Add("WRHoliday", "Code", "2024PE", "Name", "Pentecost", "BeginDate", #5/19/2024#)
+        lServer.Run("WRHoliday", "CreateNewYear", lFirst)
+        Assert.Equal(#4/18/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025GF'")))
+        Assert.Equal(#4/20/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025ES'")))
+        Assert.Equal(#6/8/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025PE'")))
+        Assert.Equal(#1/1/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025NY'")))
+    End Sub
+
+    <Fact>
+    Public Sub WorkdayCountFollowsThePersonsWorkingTime()
+        Dim lServer As New TestServer
+        lServer.Add("WRHoliday", "Code", "H1", "Name", "Spring", "BeginDate", #5/1/2024#)
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna", "WorkDays", "1234", "WorkBeginDate", #5/10/2024#)
+        Dim lResult As ISAFParams = lServer.Run("WRHoliday", "WorkdayCount", 0, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson, "CountPersonWorkTime", True)
+        Assert.Equal(12, CInt(ParamsValue(lResult, "WorkDays")))
+        Assert.Equal(10, CInt(ParamsValue(lResult, "FreeDays")))
+    End Sub
+
+    <Fact>
+    Public Sub TimeSheetCountSumsDaysAndHoursOfASymbol()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna")
+        lServer.Add("WRPersonTimeSheet", "IDWRPerson", lPerson, "YearNum", 2024, "MonthNum", 5, "D2", "8", "D3", "7.5", "D6", "8A4B", "D7", "6A", "AdditionalHours", "2")
+        Dim lAll As ISAFParams = lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson)
+        Assert.Equal(2, CInt(ParamsValue(lAll, "Days")))
+        Assert.Equal(17.5D, CDec(ParamsValue(lAll, "Hours")))
+        Dim lMarked As ISAFParams = lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #5/7/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson, "Symbol", "A")
+        Assert.Equal(1, CInt(ParamsValue(lMarked, "Days")))
+        Assert.Equal(6D, CDec(ParamsValue(lMarked, "Hours")))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleDocumentBuildsTheWageAccount()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna")
+        Dim lAccount As Integer = lServer.Add("WRPayAccount", "Code", "A1", "Name", "Salary", "ScheduleRatio", 1)
+        Dim lShift As Integer = lServer.Add("WRShift", "Code", "S1", "Name", "Day", "IDWRPayAccount", lAccount)
+        Dim lDoc As Integer = lServer.Add("WRScheduleDoc", "SourceDocNo", "S1", "DocDate", #5/1/2024#)
+        Dim lSP As Integer = lServer.Add("WRSchedulePerson", "IDWRScheduleDoc", lDoc, "IDWRPerson", lPerson)
+        lServer.Add("Q_WRSchedulePerson", "ID", lSP, "IDWRScheduleDoc", lDoc, "IDWRPerson", lPerson, "SR_WorkHours", 0, "SR_RestHours", 0, "SR_UnusedRestHours", 0, "SR_PlannedShiftDiff", 0)
+        lServer.Add("Q_PersonWorkdays_YM", "IDWRPerson", lPerson, "YearNum", 2024, "MonthNum", 5, "WorkHours", 8, "WorkDays", 21, "RestHours", 0)
+        lServer.Add("WRPersonAccount", "IDWRPerson", lPerson, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "EndDate", #12/30/1899#, "Amount", 2100, "TariffType", "K")
+        For lDay As Integer = 2 To 3
+            lServer.Add("Q_WRScheduleRec", "IDWRPerson", lPerson, "IDWRSchedulePerson", lSP, "IDWRShift", lShift, "BeginDate", New Date(2024, 5, lDay), "CountAsHoliday", 0,
+                        "ActualTime", 480, "ActualTimeE", 0, "ActualTimeN", 0, "HolidayTime", 0, "LunchBreakTime", 0, "WorkHours", 8, "CalendarWorkHours", 8, "UnusedRestHours", 0, "PlannedShiftDiff", 0, "RestHours", 0)
+        Next
+        lServer.SetOption("Wages", "SchedulePayAccount", lAccount)
+        lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT R.HourCount, R.DayCount, R.Amount FROM WDocumentRow R INNER JOIN WRSchedulePerson SP ON SP.IDWDocument=R.IDWDocument WHERE SP.ID=" & lSP)
+        Assert.Equal(16D, CDec(lRow.Field("HourCount")))
+        Assert.Equal(2D, CDec(lRow.Field("DayCount")))
+        Assert.Equal(200D, CDec(lRow.Field("Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub AggregateRecordsMergesIntoTheTarget()
+        Dim lServer As New TestServer
+        For Each lKind As String In New String() {"WRIncome", "WRPayAccountCat"}
+            Dim lTarget As Integer = lServer.Add(lKind, "Code", "K1", "Name", "Kept")
+            Dim lMerged As Integer = lServer.Add(lKind, "Code", "K2", "Name", "Merged")
+            Dim lRow As Integer = lServer.Add("WRPayHoldback", "Code", lKind, "Name", "H", "ID" & lKind, lMerged)
+            lServer.Run(lKind, "AggregateRecords", lMerged, "TargetID", lTarget)
+            Assert.Equal(0, CInt(lServer.Scalar("SELECT COUNT(*) FROM " & lKind & " WHERE ID=" & lMerged)))
+        Next
+        Assert.Equal(1, CInt(lServer.Scalar("SELECT COUNT(*) FROM WRPayHoldback WHERE IDWRIncome=1")))
+    End Sub
+
+    <Fact>
+    Public Sub PayAccountRelationsOfAnOldDatabaseAreCarriedOver()
+        Dim lServer As New TestServer
+        lServer.Server.SAFConnect.ExecuteSQL("ALTER TABLE WRPayAccountRel ADD COLUMN IDWRPayAccount INTEGER")
+        lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO WRPayAccountRel (ID, IDWRPayAccount, IDWRPayHoldback) VALUES (1, 7, 3), (2, NULL, 3)")
+        lServer.SetOption("Database", "LastStrucChange", 38000)
+        lServer.Run("WRPayAccountRel", "UpdateTableStruc", 0, "Action", "Update_Table")
+        lServer.Run("WRPayAccountRel", "UpdateTableStruc", 0, "Action", "Update_View")
+        Assert.Equal(7, CInt(lServer.Scalar("SELECT IDNotCountWRPayAccount FROM WRPayAccountRel WHERE ID=1")))
+        Assert.Equal(1, CInt(lServer.Scalar("SELECT COUNT(*) FROM WRPayAccountRel")))
+    End Sub
+End Class
