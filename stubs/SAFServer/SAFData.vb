@@ -232,13 +232,6 @@ Namespace Mellaria.SAF.Server
         Friend Sub Open(ByVal pSQL As String, Optional ByVal pValues As Object() = Nothing)
             mReadOnly = True
             Load(pSQL, pValues)
-            If mFields.Count = 0 Then
-                For Each lColumn As String In mColumns
-                    Dim lField As New SAFField
-                    lField.Name = lColumn
-                    mFields.Add(lField)
-                Next
-            End If
         End Sub
 
         Private Sub Load(ByVal pSQL As String, ByVal pValues As Object())
@@ -258,6 +251,14 @@ Namespace Mellaria.SAF.Server
                     Loop
                 End Using
             End Using
+            ' A recordset, or a kind with no class, knows its fields by the columns: untyped ones.
+            If mFields.Count = 0 Then
+                For Each lColumn As String In mColumns
+                    Dim lField As New SAFField
+                    lField.Name = lColumn
+                    mFields.Add(lField)
+                Next
+            End If
             mPos = 0
             mBuffer = Nothing
             mIsNew = False
@@ -292,8 +293,9 @@ Namespace Mellaria.SAF.Server
             If lDot > 0 AndAlso mFields.Find(pName) Is Nothing Then
                 Return CType(GetValue(pName.Substring(0, lDot)), ISAFObject).Field(pName.Substring(lDot + 1))
             End If
-            Dim lField As SAFField = If(mReadOnly, Nothing, mFields.Find(pName))
+            Dim lField As SAFField = mFields.Find(pName)
             If lField IsNot Nothing AndAlso lField.IsLink Then Return Linked(lField)
+            If lField IsNot Nothing AndAlso CInt(lField.FType) = 0 Then lField = Nothing
             Dim lRow As Dictionary(Of String, Object) = CurrentRow()
             If lRow Is Nothing Then
                 If lField IsNot Nothing OrElse mColumns.Exists(Function(c) c.Equals(pName, StringComparison.OrdinalIgnoreCase)) Then Return If(lField Is Nothing, Nothing, EmptyValue(lField))
@@ -332,14 +334,15 @@ Namespace Mellaria.SAF.Server
                 If mPos < 0 OrElse mPos >= mRows.Count Then Err.Raise(-2147220889, "SAFServer", "No current record")
                 mBuffer = New Dictionary(Of String, Object)(mRows(mPos), StringComparer.OrdinalIgnoreCase)
             End If
-            mBuffer(pIndex) = Typed(mFields.Find(pIndex), pValue)
+            Dim lField As SAFField = mFields.Find(pIndex)
+            mBuffer(pIndex) = Typed(If(lField IsNot Nothing AndAlso CInt(lField.FType) = 0, Nothing, lField), pValue)
             mValid = True
         End Sub
 
         Public Function AddNew() As Boolean Implements ISAFObject.AddNew
             mBuffer = NewRow()
             For Each lField As SAFField In mFields.List
-                If lField.IsLink Then Continue For
+                If lField.IsLink OrElse CInt(lField.FType) = 0 Then Continue For
                 mBuffer(lField.Name) = If(lField.DefaultValue IsNot Nothing, Typed(lField, lField.DefaultValue), If(IsLinkID(lField), DBNull.Value, EmptyValue(lField)))
             Next
             mBuffer("ID") = DBNull.Value
