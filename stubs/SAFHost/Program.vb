@@ -39,7 +39,13 @@ Namespace Mellaria.SAF.Host
         Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = CType(1, SAFMsgBoxStyle), Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
             Print("InputBox: " & Title)
             For Each lName As String In Params.Names
-                If DialogValues.ContainsKey(lName) Then Params.Item(lName).Value = DialogValues(lName)
+                Dim lItem As ISAFParams = Params.Item(lName)
+                If DialogValues.ContainsKey(lName) Then
+                    lItem.Value = DialogValues(lName)
+                ElseIf TypeOf lItem.Value Is Object() Then
+                    ' A choice list: the dialog answers with its default, else its first choice.
+                    lItem.Value = If(lItem.Exists("DefaultValue"), lItem.Item("DefaultValue").Value, CType(lItem.Value, Object())(0))
+                End If
                 Print("  " & lName & " = " & Show(Params.Item(lName).Value))
             Next
             Return Not Cancel
@@ -171,7 +177,12 @@ Namespace Mellaria.SAF.Host
                             ElseIf lArg.StartsWith("dialog:", StringComparison.OrdinalIgnoreCase) Then
                                 lHost.DialogValues(lArg.Substring(7, i - 7)) = Parse(lArg.Substring(i + 1), True)
                             ElseIf lArg.StartsWith("OB=", StringComparison.OrdinalIgnoreCase) Then
-                                ServFunctions.ParamsValue(lParams, "OB") = lObject
+                                ' The row among its siblings: the records of its cluster, in SortNo order.
+                                Dim lCluster As Object = lObject.Attributes(CType(55, ISAFObjectAttributeEnum))
+                                Dim lColumn As String = If(TypeOf lCluster Is ISAFParams, CStr(ServFunctions.ParamsValue(CType(lCluster, ISAFParams), "Clustered")), "")
+                                Dim lRows As ISAFObject = lServer.InitObject(args(2), "SortNo", If(lColumn = "" OrElse lColumn = "ID", "", lColumn & "=" & CLng(lObject.Field(lColumn))))
+                                lRows.Find("ID=" & CLng(args(4)))
+                                ServFunctions.ParamsValue(lParams, "OB") = lRows
                                 ServFunctions.ParamsValue(lParams, "Direction") = lArg.Substring(3)
                             Else
                                 ServFunctions.ParamsValue(lParams, lArg.Substring(0, i)) = Parse(lArg.Substring(i + 1), True)

@@ -35,6 +35,7 @@ Namespace Mellaria.SAF.Server
         Private mPos As Integer
         Private mBuffer As Dictionary(Of String, Object)
         Private mIsNew As Boolean
+        Private ReadOnly mChanged As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Private mValid As Boolean = True
         Private mErrorDescription As String = ""
         Private mParent As ISAFObject
@@ -80,7 +81,7 @@ Namespace Mellaria.SAF.Server
                 Return lLong
             End If
             If TypeOf pValue Is Double Then
-                If lType.Contains("FLOAT") OrElse lType.Contains("REAL") OrElse lType.Contains("DOUB") Then Return pValue
+                If Not lType.Contains("MONEY") AndAlso (lType.Contains("FLOAT") OrElse lType.Contains("REAL") OrElse lType.Contains("DOUB")) Then Return pValue
                 Return CDec(pValue)
             End If
             If lType = "" AndAlso TypeOf pValue Is String AndAlso Regex.IsMatch(CStr(pValue), "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d$") Then Return Date.Parse(CStr(pValue), CultureInfo.InvariantCulture)
@@ -98,7 +99,7 @@ Namespace Mellaria.SAF.Server
         Private Shared Function ColumnType(ByVal pField As SAFField) As String
             Select Case Category(pField)
                 Case TypeLong : Return "INTEGER"
-                Case TypeMoney : Return "MONEY"
+                Case TypeMoney : Return "MONEY REAL"
                 Case TypeDouble : Return "FLOAT"
                 Case TypeDate : Return "DATETIME"
                 Case TypeBoolean : Return "BIT"
@@ -333,9 +334,11 @@ Namespace Mellaria.SAF.Server
             If mBuffer Is Nothing Then
                 If mPos < 0 OrElse mPos >= mRows.Count Then Err.Raise(-2147220889, "SAFServer", "No current record")
                 mBuffer = New Dictionary(Of String, Object)(mRows(mPos), StringComparer.OrdinalIgnoreCase)
+                mChanged.Clear()
             End If
             Dim lField As SAFField = mFields.Find(pIndex)
             mBuffer(pIndex) = Typed(If(lField IsNot Nothing AndAlso CInt(lField.FType) = 0, Nothing, lField), pValue)
+            mChanged.Add(pIndex)
             mValid = True
         End Sub
 
@@ -347,6 +350,7 @@ Namespace Mellaria.SAF.Server
             Next
             mBuffer("ID") = DBNull.Value
             mIsNew = True
+            mChanged.Clear()
             mValid = True
             mPos = mRows.Count
             Return True
@@ -355,6 +359,7 @@ Namespace Mellaria.SAF.Server
         Public Function CancelUpdate() As Boolean Implements ISAFObject.CancelUpdate
             If mBuffer Is Nothing Then Return False
             mBuffer = Nothing
+            mChanged.Clear()
             If mIsNew Then mPos = Math.Max(mRows.Count - 1, 0)
             mIsNew = False
             Return True
@@ -382,6 +387,7 @@ Namespace Mellaria.SAF.Server
         Public Function Update() As Boolean Implements ISAFObject.Update
             If mReadOnly Then Err.Raise(-2147220890, "SAFServer", "The recordset is read-only")
             If mBuffer Is Nothing Then Return True
+            FillCurrencyTwins()
             If Not If(mParent, Me).IsValid Then Return False
             Dim lDocName As String = ""
             Dim lTable As String = SaveTable(lDocName)
@@ -421,6 +427,24 @@ Namespace Mellaria.SAF.Server
             mIsNew = False
             Return True
         End Function
+
+        ' An amount X with XBASE and XREF twins: a changed X gives the base amount (the document's
+        ' currency is the base one) and the base amount gives the reference one, at the rate of
+        ' the reference currency (GRCurrency/RefCurrency), unless the caller set them itself.
+        Private Sub FillCurrencyTwins()
+            Dim lRate As Decimal = -1
+            For Each lField As SAFField In mFields.List.ToArray()
+                Dim lName As String = lField.Name
+                If mFields.Find(lName & "BASE") Is Nothing OrElse mFields.Find(lName & "REF") Is Nothing Then Continue For
+                If mChanged.Contains(lName) AndAlso Not mChanged.Contains(lName & "BASE") Then mBuffer(lName & "BASE") = mBuffer(lName)
+                If (mChanged.Contains(lName) OrElse mChanged.Contains(lName & "BASE")) AndAlso Not mChanged.Contains(lName & "REF") Then
+                    If lRate < 0 Then lRate = ServFunctions.CurRate(mConnect, CInt(mConnect.GetOption(0, "GRCurrency", "RefCurrency", 0)), Now)
+                    Dim lBase As Object = mBuffer(lName & "BASE")
+                    mBuffer(lName & "REF") = If(IsDBNull(lBase) OrElse lBase Is Nothing, lBase, If(lRate = 0, CDec(lBase), Math.Round(CDec(lBase) / lRate, 2)))
+                End If
+            Next
+            mChanged.Clear()
+        End Sub
 
         Public Function Delete() As Boolean Implements ISAFObject.Delete
             If mReadOnly Then Err.Raise(-2147220890, "SAFServer", "The recordset is read-only")

@@ -237,29 +237,33 @@ Namespace Mellaria.SAF.ServFunctions
             If lObject Is Nothing OrElse lObject.EOF Then Return False
             Dim lDirection As Object = ParamsValue(pParams, "Direction")
             Dim lUp As Boolean = CStr(lDirection).StartsWith("U", StringComparison.OrdinalIgnoreCase) OrElse
-                (IsNumeric(lDirection) AndAlso (CInt(lDirection) = ISAFObjectAttributeEnum.SAFObjectMoveLeft OrElse CInt(lDirection) = ISAFObjectAttributeEnum.SAFOBJECT_FIRST OrElse CInt(lDirection) = ISAFObjectAttributeEnum.objaMoveToPrev))
-            Dim lID As Object = lObject.Field("ID")
-            Dim lSortNo As Integer = CInt(lObject.Field("SortNo"))
-            Dim lOther As Object = Nothing, lOtherSortNo As Integer
+                (IsNumeric(lDirection) AndAlso CInt(lDirection) = ISAFObjectAttributeEnum.SAFObjectMoveLeft)
+            ' The rows in (SortNo, ID) order; the row changes places with its neighbour, and all are
+            ' numbered 1, 2, ... in their new order.
+            Dim lID As Long = CLng(lObject.Field("ID"))
+            Dim lRows As New List(Of Tuple(Of Integer, Long))
             lObject.FirstRec()
             Do While Not lObject.EOF
-                Dim lNo As Integer = CInt(lObject.Field("SortNo"))
-                If (lUp AndAlso lNo < lSortNo AndAlso (lOther Is Nothing OrElse lNo > lOtherSortNo)) OrElse
-                   (Not lUp AndAlso lNo > lSortNo AndAlso (lOther Is Nothing OrElse lNo < lOtherSortNo)) Then
-                    lOther = lObject.Field("ID") : lOtherSortNo = lNo
-                End If
+                lRows.Add(Tuple.Create(CInt(lObject.Field("SortNo")), CLng(lObject.Field("ID"))))
                 lObject.NextRec()
             Loop
-            If lOther Is Nothing Then
-                lObject.Find("ID=" & CLng(lID))
+            lRows.Sort()
+            Dim i As Integer = lRows.FindIndex(Function(r) r.Item2 = lID)
+            Dim j As Integer = If(lUp, i - 1, i + 1)
+            If j < 0 OrElse j >= lRows.Count Then
+                lObject.Find("ID=" & lID)
                 Return False
             End If
-            lObject.Find("ID=" & CLng(lOther))
-            lObject.Field("SortNo") = lSortNo
-            lObject.Update()
-            lObject.Find("ID=" & CLng(lID))
-            lObject.Field("SortNo") = lOtherSortNo
-            Return lObject.Update()
+            Dim lRow As Tuple(Of Integer, Long) = lRows(i)
+            lRows(i) = lRows(j) : lRows(j) = lRow
+            For k As Integer = 0 To lRows.Count - 1
+                If lRows(k).Item1 = k + 1 Then Continue For
+                lObject.Find("ID=" & lRows(k).Item2)
+                lObject.Field("SortNo") = k + 1
+                If Not lObject.Update() Then Return False
+            Next
+            lObject.Find("ID=" & lID)
+            Return True
         End Function
 
         ''' <summary>Merges record pFromID into params TargetID: every ID(type) column pointing at it is repointed, then it is deleted.</summary>
