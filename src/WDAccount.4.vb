@@ -407,7 +407,7 @@ Partial Public Class WDAccount
 				For i = 0 To UBound(dcolDates)
 					dtmBegin = dcolDates(i)
 					dtmPayoutDate = dcolEndDates(i)
-					dtmCurDate = DateSerial(Year(dtmBegin), Month(dtmBeginDate), 1)
+					dtmCurDate = DateSerial(Year(dtmBegin), Month(dtmBegin), 1)
 					dtmCurEndDate = DateSerial(Year(dtmPayoutDate), Month(dtmPayoutDate), 1).AddMonths(1).AddDays(-1)
 					
 					' Months counted inclusively from dtmCurDate to dtmCurEndDate; from the first

@@ -195,7 +195,7 @@ Partial Public Class WDHoldback
         On Error Resume Next
         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & sList1 & "', N'U') IS NOT NULL DROP TABLE " & sList1, SQLExecuteEnum.sqlAdministrate)
         On Error GoTo Err_
-        mSAFConnect.ExecuteSQL("CREATE TABLE " & sList1 & " (HoldbackID int, SortNo int, HoldbackLevel smallint)", SQLExecuteEnum.sqlAdministrate)
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & sList1 & " (HoldbackID int, SortNo int, HoldbackLevel smallint, [Type] nvarchar(10), TaxPercent money)", SQLExecuteEnum.sqlAdministrate)
 
         ' The lists are filled by SortPayHoldback, and the queries below order holdbacks by
         ' T.SortNo from them.
@@ -263,7 +263,7 @@ Partial Public Class WDHoldback
         On Error Resume Next
         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & sList2 & "', N'U') IS NOT NULL DROP TABLE " & sList2, SQLExecuteEnum.sqlAdministrate)
         On Error GoTo Err_
-        mSAFConnect.ExecuteSQL("CREATE TABLE " & sList2 & " (HoldbackID int, SortNo int)", SQLExecuteEnum.sqlAdministrate)
+        mSAFConnect.ExecuteSQL("CREATE TABLE " & sList2 & " (HoldbackID int, SortNo int, HoldbackLevel smallint, [Type] nvarchar(10), TaxPercent money)", SQLExecuteEnum.sqlAdministrate)
 
         SortPayHoldback(False, sList2)
         If Not ISAFCallback Is Nothing Then

@@ -9,8 +9,9 @@ Partial Public Class WDHoldback
     Implements ISAFObject
 
     ''' <summary>
-    ''' Fills the rows of document DocID for the period and returns an error text, or "".
-    ''' A payout takes the rows of the period's holdback documents that pass HoldbackFilter.
+    ''' Fills the rows of document DocID and returns an error text, or "". HoldbackFilter
+    ''' narrows the source documents (alias D) or the deduction types (alias H).
+    ''' A payout takes the rows of the holdback documents that GDocRel links to it.
     ''' A holdback document takes the rows of the period's account documents, then one row per
     ''' person and deduction type: the person's fixed amount, else TaxPercent of the counted
     ''' amounts (pay accounts that WRPayAccountRel does not exclude, less the tax-free amount
@@ -27,13 +28,17 @@ Partial Public Class WDHoldback
         Dim SourceDoc As String = If(DocName = "WDPayout", "WDHoldback", "WDAccount")
         Dim Period() As Object = {DocID, BeginDate, EndDate, PayoutDate, FixedAmount, FixedQuantity}
         Dim HoldbackList As String = "tmpPayHoldbackList_" & mSAFConnect.UserID
+        Dim DocFilter As String = If(InStr(HoldbackFilter, "D.") > 0, HoldbackFilter, "")
+        Dim TypeFilter As String = If(DocFilter = "", HoldbackFilter, "")
         Dim Rows As ISAFObject
         On Error GoTo Err_Handler
 
         mSAFConnect.ExecuteSQL("INSERT INTO WDocumentRow (IDWDocument, " & RowColumns & ")" & vbCrLf &
             "SELECT @p0, R." & Replace(RowColumns, ", ", ", R.") & vbCrLf &
             "FROM " & SourceDoc & " D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument INNER JOIN WRPerson P ON P.ID=R.IDWRPerson" & vbCrLf &
-            "WHERE D.DocDate BETWEEN @p1 AND @p2" & If(DocName = "WDPayout", " " & HoldbackFilter, " AND R.IDWRPayAccount IS NOT NULL") & PersonFilter, , Period)
+            "   LEFT JOIN WRPayHoldback H ON H.ID=R.IDWRPayHoldback" & vbCrLf &
+            If(DocName = "WDPayout", "WHERE D.ID IN (SELECT IDPrevDoc FROM GDocRel WHERE IDNextDoc=@p0)" & TypeFilter,
+               "WHERE D.DocDate BETWEEN @p1 AND @p2 AND R.IDWRPayAccount IS NOT NULL" & DocFilter) & PersonFilter, , Period)
         If DocName = "WDPayout" Then Return ""
 
         mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & HoldbackList & "', N'U') IS NOT NULL DROP TABLE " & HoldbackList)
@@ -45,7 +50,7 @@ Partial Public Class WDHoldback
             "FROM WRPerson P INNER JOIN WRPersonHoldback PH ON PH.IDWRPerson=P.ID INNER JOIN WRPayHoldback H ON H.ID=PH.IDWRPayHoldback" & vbCrLf &
             "   INNER JOIN " & HoldbackList & " T ON T.HoldbackID=H.ID" & vbCrLf &
             "WHERE EXISTS (SELECT * FROM WDocumentRow R WHERE R.IDWDocument=@p0 AND R.IDWRPerson=P.ID" & PersonFilter & ")" & vbCrLf &
-            "   AND (PH.BeginDate IS NULL OR PH.BeginDate<=@p3) AND (PH.EndDate IS NULL OR PH.EndDate=cast('1899-12-30T00:00:00' as datetime) OR PH.EndDate>=@p3)" & HoldbackFilter & vbCrLf &
+            "   AND (PH.BeginDate IS NULL OR PH.BeginDate<=@p3) AND (PH.EndDate IS NULL OR PH.EndDate=cast('1899-12-30T00:00:00' as datetime) OR PH.EndDate>=@p3)" & TypeFilter & vbCrLf &
             "ORDER BY T.SortNo, P.ID", "", "", "", SAFRecordSetType.slForwardOnly, Period)
         Do While Not Rows.EOF
             Dim Amount As Decimal
@@ -74,7 +79,7 @@ Partial Public Class WDHoldback
 Err_Handler:
         CreateHoldbackRows = Err.Description
         On Error Resume Next
-        mSAFConnect.ExecuteSQL("DROP TABLE " & HoldbackList)
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'" & HoldbackList & "', N'U') IS NOT NULL DROP TABLE " & HoldbackList)
     End Function
 
 End Class

@@ -42,6 +42,18 @@ Public Class TestServer
         Server.SAFConnect.SetUserOption(0, pSection, pName, pValue)
     End Sub
 
+    ''' <summary>A person with a monthly salary account from 2024, and the document options a wage run needs.</summary>
+    Public Function Employee(ByVal pCode As String, ByVal pSalary As Decimal) As Integer
+        Employee = Add("WRPerson", "Code", pCode, "Name", pCode, "WorkDays", "12345", "WorkBeginDate", #1/1/2020#)
+        Dim lAccount As Object = Scalar("SELECT ID FROM WRPayAccount WHERE Code='SALARY'")
+        If lAccount Is Nothing Then lAccount = Add("WRPayAccount", "Code", "SALARY", "Name", "Salary")
+        Add("WRPersonAccount", "IDWRPerson", Employee, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "Amount", pSalary)
+        For Each lKind As String In New String() {"WDHoldback", "WDPayout"}
+            SetOption(lKind, "GRDocType", 1)
+            SetOption(lKind, "GRDocSeries", 1)
+        Next
+    End Function
+
     Public Function Scalar(ByVal pSQL As String) As Object
         Dim lRS As ISAFObject = Server.InitObject(pSQL)
         Return If(lRS.EOF, Nothing, lRS.Field(lRS.Fields(0).Name))

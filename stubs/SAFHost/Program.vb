@@ -7,7 +7,7 @@
 '   SAFHost <db> edit <Kind> <ID> Field=Value ...
 '   SAFHost <db> delete <Kind> <ID>
 '   SAFHost <db> list <Kind> [filter]
-'   SAFHost <db> run <Kind> <Command> <ID> Key=Value ... [--answer=No] [--cancel] [dialog:Key=Value ...]
+'   SAFHost <db> run <Kind> <Command> <ID> Key=Value ... [--answer=No] [--cancel] [dialog:Key=Value ...] [OB=Up|Down[:ParentField]]
 '
 ' MsgBox answers Yes/OK unless --answer=No; InputBox prints its values, takes the dialog:
 ' overrides and answers OK unless --cancel; Notify prints the progress text.
@@ -177,13 +177,15 @@ Namespace Mellaria.SAF.Host
                             ElseIf lArg.StartsWith("dialog:", StringComparison.OrdinalIgnoreCase) Then
                                 lHost.DialogValues(lArg.Substring(7, i - 7)) = Parse(lArg.Substring(i + 1), True)
                             ElseIf lArg.StartsWith("OB=", StringComparison.OrdinalIgnoreCase) Then
-                                ' The row among its siblings: the records of its cluster, in SortNo order.
+                                ' OB=Up|Down[:ParentField]: the row among the records shown with it (those of
+                                ' its parent, else of its cluster), in SortNo order.
+                                Dim lMove() As String = lArg.Substring(3).Split(":"c)
                                 Dim lCluster As Object = lObject.Attributes(CType(55, ISAFObjectAttributeEnum))
-                                Dim lColumn As String = If(TypeOf lCluster Is ISAFParams, CStr(ServFunctions.ParamsValue(CType(lCluster, ISAFParams), "Clustered")), "")
+                                Dim lColumn As String = If(lMove.Length > 1, lMove(1), If(TypeOf lCluster Is ISAFParams, CStr(ServFunctions.ParamsValue(CType(lCluster, ISAFParams), "Clustered")), ""))
                                 Dim lRows As ISAFObject = lServer.InitObject(args(2), "SortNo", If(lColumn = "" OrElse lColumn = "ID", "", lColumn & "=" & CLng(lObject.Field(lColumn))))
                                 lRows.Find("ID=" & CLng(args(4)))
                                 ServFunctions.ParamsValue(lParams, "OB") = lRows
-                                ServFunctions.ParamsValue(lParams, "Direction") = lArg.Substring(3)
+                                ServFunctions.ParamsValue(lParams, "Direction") = lMove(0)
                             Else
                                 ServFunctions.ParamsValue(lParams, lArg.Substring(0, i)) = Parse(lArg.Substring(i + 1), True)
                             End If

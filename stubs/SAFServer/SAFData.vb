@@ -108,6 +108,16 @@ Namespace Mellaria.SAF.Server
             End Select
         End Function
 
+        ' A column as the table declares it: its type, and the empty value as its default (a link
+        ' ID and a currency twin XBASE / XREF, which takes X's value, have none).
+        Private Function ColumnDefinition(ByVal pField As SAFField) As String
+            Dim lName As String = pField.Name.ToUpperInvariant()
+            Dim lTwin As Boolean = (lName.EndsWith("BASE") AndAlso mFields.Exists(lName.Substring(0, lName.Length - 4))) OrElse (lName.EndsWith("REF") AndAlso mFields.Exists(lName.Substring(0, lName.Length - 3)))
+            If IsLinkID(pField) OrElse lTwin Then Return ColumnType(pField)
+            Dim lEmpty As Object = EmptyValue(pField)
+            Return ColumnType(pField) & " DEFAULT " & If(TypeOf lEmpty Is String, "''", If(TypeOf lEmpty Is Date, "'" & DateText(CDate(lEmpty)) & "'", CStr(ToDb(lEmpty))))
+        End Function
+
         ' A link ID (IDxxx): it stays Null in the table until it is set.
         Private Shared Function IsLinkID(ByVal pField As SAFField) As Boolean
             Return pField.Name.Length > 2 AndAlso pField.Name.StartsWith("ID", StringComparison.OrdinalIgnoreCase)
@@ -209,17 +219,27 @@ Namespace Mellaria.SAF.Server
                 Dim lKey As SAFField = If(lFields.Find(Function(f) f.Has(MarkKey)), lFields.Find(Function(f) f.Name.Equals("ID", StringComparison.OrdinalIgnoreCase)))
                 Dim lColumns As New List(Of String)
                 For Each lField As SAFField In lFields
-                    lColumns.Add("[" & lField.Name & "] " & If(lField Is lKey, "INTEGER PRIMARY KEY", ColumnType(lField)))
+                    lColumns.Add("[" & lField.Name & "] " & If(lField Is lKey, "INTEGER PRIMARY KEY", ColumnDefinition(lField)))
                 Next
                 If lDocName <> "" AndAlso Not lFields.Exists(Function(f) f.Name.Equals("DocName", StringComparison.OrdinalIgnoreCase)) Then lColumns.Add("DocName NVARCHAR(20) COLLATE NOCASE")
                 mConnect.ExecuteSQL("CREATE TABLE " & lTable & " (" & String.Join(", ", lColumns) & ")")
             Else
                 For Each lField As SAFField In lFields
                     If Not lExisting.Exists(Function(c) c.Equals(lField.Name, StringComparison.OrdinalIgnoreCase)) Then
-                        mConnect.ExecuteSQL("ALTER TABLE " & lTable & " ADD COLUMN [" & lField.Name & "] " & ColumnType(lField))
+                        mConnect.ExecuteSQL("ALTER TABLE " & lTable & " ADD COLUMN [" & lField.Name & "] " & ColumnDefinition(lField))
                     End If
                 Next
             End If
+            ' A row written with an amount X but no XBASE / XREF takes X for them, as a record saved
+            ' through the object does.
+            For Each lField As SAFField In lFields
+                Dim lName As String = lField.Name
+                If lFields.Exists(Function(f) f.Name.Equals(lName & "BASE", StringComparison.OrdinalIgnoreCase)) AndAlso lFields.Exists(Function(f) f.Name.Equals(lName & "REF", StringComparison.OrdinalIgnoreCase)) Then
+                    mConnect.ExecuteSQL("CREATE TRIGGER IF NOT EXISTS " & lTable & "_" & lName & "_twins AFTER INSERT ON " & lTable &
+                        " WHEN NEW." & lName & "BASE IS NULL OR NEW." & lName & "REF IS NULL BEGIN UPDATE " & lTable & " SET " & lName & "BASE=IFNULL(NEW." & lName & "BASE, NEW." & lName & "), " &
+                        lName & "REF=IFNULL(NEW." & lName & "REF, IFNULL(NEW." & lName & "BASE, NEW." & lName & ")) WHERE rowid=NEW.rowid; END")
+                End If
+            Next
             If lDocName <> "" Then
                 mConnect.ExecuteSQL("DROP VIEW IF EXISTS " & QueryTable())
                 mConnect.ExecuteSQL("CREATE VIEW " & QueryTable() & " AS SELECT * FROM " & lTable & " WHERE DocName='" & lDocName & "'")

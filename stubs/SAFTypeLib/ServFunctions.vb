@@ -119,18 +119,10 @@ Namespace Mellaria.SAF.ServFunctions
             Return If(lMatch.Success, lMatch.Groups(1).Value, pObject.SAFType)
         End Function
 
-        Private Function ScalarOf(ByVal pConnect As ISAFConnect, ByVal pSQL As String) As Object
-            Dim lRS As ISAFObject = pConnect.Parent.InitObject(pSQL)
+        Private Function ScalarOf(ByVal pConnect As ISAFConnect, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
+            Dim lRS As ISAFObject = pConnect.Parent.InitObject(pSQL, "", "", "", 0, pValues)
             If lRS.EOF Then Return Nothing
             Return lRS.Field(lRS.Fields(0).Name)
-        End Function
-
-        Private Function Literal(ByVal pValue As Object) As String
-            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return "NULL"
-            If TypeOf pValue Is Date Then Return SQLDate(pValue, True)
-            If TypeOf pValue Is String Then Return "N'" & Replace(CStr(pValue), "'", "''") & "'"
-            If TypeOf pValue Is Boolean Then Return If(CBool(pValue), "1", "0")
-            Return SQLDouble(pValue)
         End Function
 
         ''' <summary>A new register code: the record's Code when it is free, else the next free number.</summary>
@@ -140,7 +132,7 @@ Namespace Mellaria.SAF.ServFunctions
             Dim lCode As String = pPrefix & CStr(If(IsDBNull(pObject.Field("Code")), "", pObject.Field("Code")))
             Dim lNo As Integer = 0
             Do
-                If lCode <> "" AndAlso CInt(ScalarOf(pObject.SAFConnect, "SELECT COUNT(*) FROM " & lTable & " WHERE DXCode=" & Literal(lCode) & If(IsDBNull(lID) OrElse lID Is Nothing, "", " AND ID<>" & CLng(lID)))) = 0 Then Return lCode
+                If lCode <> "" AndAlso CInt(ScalarOf(pObject.SAFConnect, "SELECT COUNT(*) FROM " & lTable & " WHERE DXCode=@p0 AND ID IS NOT @p1", lCode, lID)) = 0 Then Return lCode
                 lNo += 1
                 lCode = pPrefix & lTable & lNo
             Loop
@@ -154,7 +146,7 @@ Namespace Mellaria.SAF.ServFunctions
                 If Not pObject.Fields.Exists(lName) Then Continue For
                 Dim lValue As Object = pObject.Field(lName)
                 If lValue Is Nothing OrElse IsDBNull(lValue) OrElse CStr(lValue) = "" Then Continue For
-                If CInt(ScalarOf(pObject.SAFConnect, "SELECT COUNT(*) FROM " & lTable & " WHERE " & lName & "=" & Literal(lValue) & If(IsDBNull(lID) OrElse lID Is Nothing, "", " AND ID<>" & CLng(lID)))) > 0 Then
+                If CInt(ScalarOf(pObject.SAFConnect, "SELECT COUNT(*) FROM " & lTable & " WHERE " & lName & "=@p0 AND ID IS NOT @p1", lValue, lID)) > 0 Then
                     Return pObject.SAFConnect.Parent.Translate(lName) & " " & pObject.SAFConnect.Parent.Translate("Err_NotUnique")
                 End If
             Next
@@ -174,7 +166,7 @@ Namespace Mellaria.SAF.ServFunctions
         End Sub
 
         Public Function ExistsTable(ByVal pConnect As ISAFConnect, ByVal pTable As String) As Boolean
-            Return CInt(ScalarOf(pConnect, "SELECT COUNT(*) FROM sqlite_master WHERE type IN ('table','view') AND name=" & Literal(pTable) & " COLLATE NOCASE")) > 0
+            Return CInt(ScalarOf(pConnect, "SELECT COUNT(*) FROM sqlite_master WHERE type IN ('table','view') AND name=@p0 COLLATE NOCASE", pTable)) > 0
         End Function
 
         ''' <summary>The IDs of a table that the current user may see, as a list for IN (...); "" when unrestricted.</summary>
@@ -185,48 +177,53 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>The employee of the current user.</summary>
         Public Function GetEmployeeID(ByVal pConnect As ISAFConnect) As Object
-            Dim lID As Object = ScalarOf(pConnect, "SELECT IDEREmployee FROM SAFUser WHERE ID=" & pConnect.UserID)
+            Dim lID As Object = ScalarOf(pConnect, "SELECT IDEREmployee FROM SAFUser WHERE ID=@p0", pConnect.UserID)
             Return If(lID Is Nothing, DBNull.Value, lID)
         End Function
 
         ''' <summary>A record may hold one category of each category group: False when it holds another of the same group.</summary>
         Public Function CheckCategory(ByVal pConnect As ISAFConnect, ByVal pType As String, ByVal pID As Integer, ByVal pCatID As Integer) As Boolean
             Return CInt(ScalarOf(pConnect, "SELECT COUNT(*) FROM " & pType & "CatRel R INNER JOIN " & pType & "Cat C ON C.ID=R.ID" & pType & "Cat" &
-                " WHERE R.ID" & pType & "=" & pID & " AND R.ID" & pType & "Cat<>" & pCatID &
-                " AND C.Category=(SELECT Category FROM " & pType & "Cat WHERE ID=" & pCatID & ") AND C.Category<>''")) = 0
+                " WHERE R.ID" & pType & "=@p0 AND R.ID" & pType & "Cat<>@p1 AND C.Category=(SELECT Category FROM " & pType & "Cat WHERE ID=@p1) AND C.Category<>''", pID, pCatID)) = 0
         End Function
 
         ''' <summary>The rate of a currency on a date (the latest before it), 0 when none is known.</summary>
         Public Function CurRate(ByVal pConnect As ISAFConnect, ByVal pCurrencyID As Integer, ByVal pDate As Object) As Decimal
-            Dim lRate As Object = ScalarOf(pConnect, "SELECT Rate FROM GRCurrencyRate WHERE IDGRCurrency=" & pCurrencyID & " AND RateDate<=" & SQLDate(pDate) & " ORDER BY RateDate DESC")
+            Dim lRate As Object = ScalarOf(pConnect, "SELECT Rate FROM GRCurrencyRate WHERE IDGRCurrency=@p0 AND RateDate<=@p1 ORDER BY RateDate DESC", pCurrencyID, CDate(If(pDate, Date.FromOADate(0))).Date)
             Return If(lRate Is Nothing OrElse IsDBNull(lRate), 0D, CDec(lRate))
         End Function
 
-        ' The amount columns X of a table that have XBASE and XREF twins.
+        ' The amount columns X of a table that have an XREF twin.
         Private Function AmountColumns(ByVal pConnect As ISAFConnect, ByVal pTable As String) As List(Of String)
             Dim lColumns As New List(Of String)
-            Dim lRS As ISAFObject = pConnect.Parent.InitObject("SELECT name FROM pragma_table_info(" & Literal(pTable) & ")")
+            Dim lRS As ISAFObject = pConnect.Parent.InitObject("SELECT name FROM pragma_table_info(@p0)", "", "", "", 0, New Object() {pTable})
             Do While Not lRS.EOF
                 lColumns.Add(CStr(lRS.Field("name")).ToUpperInvariant())
                 lRS.NextRec()
             Loop
-            Return lColumns.FindAll(Function(c) lColumns.Contains(c & "BASE") AndAlso lColumns.Contains(c & "REF"))
+            Return lColumns.FindAll(Function(c) lColumns.Contains(c & "REF"))
         End Function
 
-        ''' <summary>Fills the reference-currency columns XREF from the base columns XBASE at the reference currency's rate.</summary>
+        ''' <summary>Fills the reference-currency columns XREF from XBASE (or X where there is none) at the reference currency's rate.</summary>
         Public Function CalculateRefFields(ByVal pConnect As ISAFConnect, ByVal pType As String, ByVal pFilter As String) As Boolean
             Dim lColumns As List(Of String) = AmountColumns(pConnect, pType)
-            If lColumns.Count = 0 Then Return False
+            If lColumns.Count = 0 Then Return True
             Dim lRate As Decimal = CurRate(pConnect, CInt(pConnect.GetOption(0, "GRCurrency", "RefCurrency", 0)), Now)
             If lRate = 0 Then lRate = 1
-            pConnect.ExecuteSQL("UPDATE " & pType & " SET " & String.Join(", ", lColumns.ConvertAll(Function(c) c & "REF=round(" & c & "BASE/" & SQLDouble(lRate) & ",2)")) & If(pFilter = "", "", " WHERE " & pFilter))
+            Dim lSources As List(Of String) = lColumns.ConvertAll(Function(c) If(lColumns.Contains(c & "BASE") OrElse CInt(ScalarOf(pConnect, "SELECT COUNT(*) FROM pragma_table_info(@p0) WHERE name=@p1 COLLATE NOCASE", pType, c & "BASE")) > 0, c & "BASE", c))
+            pConnect.ExecuteSQL("UPDATE " & pType & " SET " & String.Join(", ", lColumns.Select(Function(c, i) c & "REF=round(IFNULL(" & lSources(i) & ",0)/@p0,2)")) & If(pFilter = "", "", " WHERE " & pFilter), , New Object() {lRate})
             Return True
         End Function
 
-        ''' <summary>Switches the shown amounts X between the base and the reference currency by swapping them with XREF.</summary>
+        ''' <summary>
+        ''' Shows the rows' amounts X in the reference currency when params RptCurMode (or
+        ''' CurrencyMode) starts with R, by swapping them with XREF; in the base currency nothing changes.
+        ''' </summary>
         Public Function SwitchCurFields(ByVal pConnect As ISAFConnect, ByVal pType As String, ByVal pParams As ISAFParams, ByVal pFilter As String) As Boolean
+            Dim lMode As String = CStr(If(ParamsValue(pParams, "RptCurMode"), ParamsValue(pParams, "CurrencyMode")) & "")
+            If Not lMode.StartsWith("R", StringComparison.OrdinalIgnoreCase) Then Return True
             Dim lColumns As List(Of String) = AmountColumns(pConnect, pType)
-            If lColumns.Count = 0 Then Return False
+            If lColumns.Count = 0 Then Return True
             pConnect.ExecuteSQL("UPDATE " & pType & " SET " & String.Join(", ", lColumns.ConvertAll(Function(c) c & "=" & c & "REF, " & c & "REF=" & c)) & If(pFilter = "", "", " WHERE " & pFilter))
             Return True
         End Function
@@ -272,12 +269,12 @@ Namespace Mellaria.SAF.ServFunctions
             If lTargetID = 0 OrElse lTargetID = pFromID Then Return False
             Dim lConnect As ISAFConnect = pObject.SAFConnect
             Dim lType As String = pObject.SAFType
-            Dim lTables As ISAFObject = lConnect.Parent.InitObject("SELECT m.name AS T FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type='table' AND c.name=" & Literal("ID" & lType) & " COLLATE NOCASE")
+            Dim lTables As ISAFObject = lConnect.Parent.InitObject("SELECT m.name AS T FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type='table' AND c.name=@p0 COLLATE NOCASE", "", "", "", 0, New Object() {"ID" & lType})
             Do While Not lTables.EOF
-                lConnect.ExecuteSQL("UPDATE " & CStr(lTables.Field("T")) & " SET ID" & lType & "=" & lTargetID & " WHERE ID" & lType & "=" & pFromID)
+                lConnect.ExecuteSQL("UPDATE " & CStr(lTables.Field("T")) & " SET ID" & lType & "=@p0 WHERE ID" & lType & "=@p1", , New Object() {lTargetID, pFromID})
                 lTables.NextRec()
             Loop
-            lConnect.ExecuteSQL("DELETE FROM " & TableOf(pObject) & " WHERE ID=" & pFromID)
+            lConnect.ExecuteSQL("DELETE FROM " & TableOf(pObject) & " WHERE ID=@p0", , New Object() {pFromID})
             Return True
         End Function
         ''' <summary>True when the SELECT runs, as a check that its table and columns exist.</summary>
