@@ -5,8 +5,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
 ''' <summary>
 ''' Evaluates a formula: numbers, quoted texts, + - * / ^, comparisons (giving 1 or 0) and
 ''' brackets. Every name and function call goes back to the parser callback's ComputeFunction,
-''' a bare name with no arguments. Arguments that are a bare name or a quoted text are handed on
-''' as their text (codes, field names); any other argument is handed on as its value.
+''' a bare name with no arguments. Arguments are handed on as their values' texts, so codes and
+''' field names are written as quoted texts.
 ''' </summary>
 Friend Class Expression
 
@@ -160,7 +160,6 @@ Friend Class Expression
             Dim lEnd As Integer = mText.IndexOf(lChar, mPos + 1)
             If lEnd < 0 Then Throw New FormulaException("Unclosed text")
             Primary = Operand(mText.Substring(mPos + 1, lEnd - mPos - 1))
-            Primary.Label = CStr(Primary.Value)
             mPos = lEnd + 1
         ElseIf Char.IsDigit(lChar) OrElse lChar = "."c Then
             Do While mPos < mText.Length AndAlso (Char.IsDigit(mText(mPos)) OrElse mText(mPos) = "."c)
@@ -181,7 +180,7 @@ Friend Class Expression
                 If TakeOperator(")") = "" Then
                     Do
                         Dim lArg As ParserOB = Comparison()
-                        lArgs.Add(If(lArg.Label <> "", lArg.Label, Convert.ToString(ValueOf(lArg), CultureInfo.InvariantCulture)))
+                        lArgs.Add(Convert.ToString(ValueOf(lArg), CultureInfo.InvariantCulture))
                         If TakeOperator(")") <> "" Then Exit Do
                         If TakeOperator(",", ";") = "" Then Throw New FormulaException("',' or ')' expected")
                     Loop

@@ -473,12 +473,12 @@ Partial Public Class WPVacation
         End With
         lData = Nothing
         lXMLData = Nothing
-        ' The left join to WPVacationAmount can repeat a month. Summing by row, person and month
+        ' The left join to WPVacationAmount can repeat a month. Grouping by row, person and month
         ' merges the repeats into one row owned by the current user.
         mSAFConnect.ExecuteSQL("INSERT INTO WPVacationMonth (IDWPVacation, IDWPVacationRow, IDSAFUser, IDWRPerson, BeginDate, EndDate, VacationDays" & vbCrLf & _
             vbTab & ", DayAmount, DayAmountBase, DayAmountRef, VacationAmount, VacationAmountBase, VacationAmountRef)" & vbCrLf & _
             "select " & lID & ", IDWPVacationRow, " & mSAFConnect.UserID & ", IDWRPerson, BeginDate, EndDate, VacationDays" & vbCrLf & _
-            vbTab & ", sum(DayAmount), sum(DayAmountBase), sum(DayAmountRef), sum(VacationAmount), sum(VacationAmountBase), sum(VacationAmountRef)" & vbCrLf & _
+            vbTab & ", max(DayAmount), max(DayAmountBase), max(DayAmountRef), max(VacationAmount), max(VacationAmountBase), max(VacationAmountRef)" & vbCrLf & _
             "from WPVacationMonth" & vbCrLf & _
             "WHERE idsafuser is null" & vbCrLf & _
             vbTab & "and exists(select * from WPVacationRow R where R.IDWPVacation=" & lID & " and R.ID=WPVacationMonth.IDWPVacationRow)" & vbCrLf & _

@@ -29,15 +29,15 @@ Partial Public Class WPVacation
         Get
             ' This runs before the EOF test, so an empty pay-account list with category 0 fails
             ' even without a current record. VB's And evaluates all three operands.
-            If IsDBNull(mData.Field("WRPayAccountIDs")) = False And mData.Field("WRPayAccountIDs").Value = "" And mData.Field("IDWRPayAccountCat").Value = 0 Then
+            If IsDBNull(mData.Field("WRPayAccountIDs")) = False And mData.Field("WRPayAccountIDs") = "" And mData.Field("IDWRPayAccountCat") = 0 Then
                 mErrorDescription = mSAFConnect.Parent.Translate("WRPayAccount", SAFLanguageEnum.SAFFirstLang) & "/" & mSAFConnect.Parent.Translate("WRPayAccountCat", SAFLanguageEnum.SAFFirstLang) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFFirstLang)
                 ISAFObjectIsValid = False
             ElseIf mData.EOF Then
                 ISAFObjectIsValid = True
-            ElseIf CDate(mData.Field("BeginDateFrom").Value) < #1/1/1900# Then
+            ElseIf CDate(mData.Field("BeginDateFrom")) < #1/1/1900# Then
                 mErrorDescription = mSAFConnect.Parent.Translate("BeginDateFrom", SAFLanguageEnum.SAFFirstLang) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFFirstLang)
                 ISAFObjectIsValid = False
-            ElseIf CDate(mData.Field("BeginDateTo").Value) < #1/1/1900# Then
+            ElseIf CDate(mData.Field("BeginDateTo")) < #1/1/1900# Then
                 mErrorDescription = mSAFConnect.Parent.Translate("BeginDateTo", SAFLanguageEnum.SAFFirstLang) & mSAFConnect.Parent.Translate("Err_MustHaveAValue", SAFLanguageEnum.SAFFirstLang)
                 ISAFObjectIsValid = False
             Else
