@@ -169,12 +169,12 @@ Partial Public Class WPTaxReturn
                 WhereKom = " AND R.IDWRPerson IN (" & ParseIdList(Trim(m1.Field("WRPERSONIDS"))) & ")"
             End If
             If Trim(m1.Field("EREmployeeCatIDs")) <> "" Then
-                WhereKom = WhereKom & " AND EXISTS (SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE P.ID=R.IDEREmployee AND Y.IDEREmployeeCat IN (" & ParseIdList(Trim(m1.Field("EREmployeeCatIDs"))) & "))"
+                WhereKom = WhereKom & " AND EXISTS (SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE X.ID=R.IDWRPerson AND Y.IDEREmployeeCat IN (" & ParseIdList(Trim(m1.Field("EREmployeeCatIDs"))) & "))"
             End If
             If Trim(m1.Field("EREmployeeCtgr")) <> "" Then
                 ' Single quotes in the category text are doubled before it is placed inside the
                 ' N'...' literal.
-                WhereKom = WhereKom & " AND EXISTS (SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE P.ID=R.IDEREmployee AND Z.Category=N'" & Replace(Trim(m1.Field("EREmployeeCtgr")), "'", "''") & "')"
+                WhereKom = WhereKom & " AND EXISTS (SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE X.ID=R.IDWRPerson AND Z.Category=N'" & Replace(Trim(m1.Field("EREmployeeCtgr")), "'", "''") & "')"
             End If
         End If
         m1 = Nothing
@@ -234,7 +234,7 @@ Partial Public Class WPTaxReturn
             ' Amounts are summed per person, rounded per person, and then totalled. Only holdbacks
             ' of type 'O' on payouts dated in the loop month count.
             m1 = mSAFConnect.Parent.InitObject("SELECT SUM(round(X.XVASMAKS," & IsDigits & ")) AS XVASMAKS" & vbCrLf & _
-                "FROM (SELECT R.IDWRPerson, SUM(R.AccountAmount" & RepCurMode & ") AS XVASMAKS" & vbCrLf & _
+                "FROM (SELECT R.IDWRPerson, SUM(R.AccountAmount" & If(RepCurMode = "", "Base", RepCurMode) & ") AS XVASMAKS" & vbCrLf & _
                 vbTab & vbTab & "FROM WDocumentRow R inner join WDPayout A on R.IDWDocument=A.ID" & vbCrLf & _
                 vbTab & vbTab & vbTab & "INNER JOIN WRPayHoldback PH ON R.IDWRPayHoldback=PH.ID" & vbCrLf & _
                 vbTab & vbTab & "WHERE PH.Type=N'O' AND Year(A.DocDate)=" & Year(XDateX) & " AND month(A.DocDate)=" & Month(XDateX) & WhereKom & vbCrLf & _

@@ -79,13 +79,13 @@ dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date,
 				' FilterPersons uses alias R, so it can only go into queries where WDocumentRow is
 				' aliased R.
 				FilterPersons = FilterPersons & " AND EXISTS " & _
-					"(SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE P.ID=R.IDEREmployee AND Y.IDEREmployeeCat IN (" & System.Text.RegularExpressions.Regex.Replace(Trim(WPTaxReturn("EREmployeeCatIDs")), "[^0-9,]", "") & "))"
+					"(SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE X.ID=R.IDWRPerson AND Y.IDEREmployeeCat IN (" & System.Text.RegularExpressions.Regex.Replace(Trim(WPTaxReturn("EREmployeeCatIDs")), "[^0-9,]", "") & "))"
 	    	    End If
 	    	    
 	    	    If Trim(WPTaxReturn("EREmployeeCtgr")) <> "" Then
 				' Single quotes are doubled so the category name stays inside the N'' literal.
 				FilterPersons = FilterPersons & " AND EXISTS " & _
-					"(SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE P.ID=R.IDEREmployee AND Z.Category=N'" & Replace(Trim(WPTaxReturn("EREmployeeCtgr")), "'", "''") & "')"
+					"(SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE X.ID=R.IDWRPerson AND Z.Category=N'" & Replace(Trim(WPTaxReturn("EREmployeeCtgr")), "'", "''") & "')"
 	    	    End If
 	    	End If
 	    	WPTaxReturn = Nothing	

@@ -142,8 +142,8 @@ Partial Public Class WPTaxReturn
         ' These filters restrict only the payout query in the month loop. The person ID list
         ' is inserted as it stands; only the category text has its quotes doubled.
         If Trim(rs("WRPERSONIDS")) <> "" Then iCommandS = " AND R.IDWRPerson IN (" & Trim(rs("WRPERSONIDS")) & ")"
-        If Trim(rs("EREmployeeCatIDs")) <> "" Then iCommandS = iCommandS & " AND EXISTS (SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE P.ID=R.IDEREmployee AND Y.IDEREmployeeCat IN (" & Trim(rs("EREmployeeCatIDs")) & "))"
-        If Trim(rs("EREmployeeCtgr")) <> "" Then iCommandS = iCommandS & " AND EXISTS (SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE P.ID=R.IDEREmployee AND Z.Category=N'" & Replace(Trim(rs("EREmployeeCtgr")), "'", "''") & "')"
+        If Trim(rs("EREmployeeCatIDs")) <> "" Then iCommandS = iCommandS & " AND EXISTS (SELECT * FROM WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee WHERE X.ID=R.IDWRPerson AND Y.IDEREmployeeCat IN (" & Trim(rs("EREmployeeCatIDs")) & "))"
+        If Trim(rs("EREmployeeCtgr")) <> "" Then iCommandS = iCommandS & " AND EXISTS (SELECT * FROM (WRPerson X INNER JOIN EREmployeeCatRel Y ON X.IDEREmployee=Y.IDEREmployee) INNER JOIN EREmployeeCat Z ON Z.ID=Y.IDEREmployeeCat WHERE X.ID=R.IDWRPerson AND Z.Category=N'" & Replace(Trim(rs("EREmployeeCtgr")), "'", "''") & "')"
 
         rs = Nothing
 
