@@ -163,8 +163,8 @@ Public Class WPTSM
                                  vbTab & ", BeginDate" & vbCrLf &
                                  vbTab & ", EndDate)" & vbCrLf &
                                  "SELECT P.ID, P.IsTaxFreeIncome, P.IsResident" & vbCrLf &
-                                 vbTab & ", coalesce(SELECT MAX(PW.BeginDate) FROM WRPersonWork PW WHERE P.ID=PW.IDWRPerson AND PW.BeginDate<=" & SQLDate(vRS.Field("BeginDate"), False, False) & " AND (PW.EndDate>=" & SQLDate(vRS.Field("BeginDate"), False, False) & " OR cast(PW.EndDate as int)<2)))," & vbCrLf &
-                                 vbTab & vbTab & vbTab & "(SELECT MIN(PW.BeginDate) FROM WRPersonWork PW WHERE P.ID=PW.IDWRPerson AND PW.BeginDate>" & SQLDate(vRS.Field("BeginDate"), False, False) & " AND PW.BeginDate<=" & SQLDate(vRS.Field("EndDate"), False, False) & "))," & vbCrLf &
+                                 vbTab & ", coalesce((SELECT MAX(PW.BeginDate) FROM WRPersonWork PW WHERE P.ID=PW.IDWRPerson AND PW.BeginDate<=" & SQLDate(vRS.Field("BeginDate"), False, False) & " AND (PW.EndDate>=" & SQLDate(vRS.Field("BeginDate"), False, False) & " OR cast(PW.EndDate as int)<2))," & vbCrLf &
+                                 vbTab & vbTab & vbTab & "(SELECT MIN(PW.BeginDate) FROM WRPersonWork PW WHERE P.ID=PW.IDWRPerson AND PW.BeginDate>" & SQLDate(vRS.Field("BeginDate"), False, False) & " AND PW.BeginDate<=" & SQLDate(vRS.Field("EndDate"), False, False) & ")," & vbCrLf &
                                  vbTab & vbTab & vbTab & SQLDate(vRS.Field("BeginDate"), False, False) & ")" & vbCrLf &
                                  vbTab & ", " & SQLDate(vRS.Field("EndDate"), False, False) & vbCrLf &
                                  "FROM WRPerson P" & vbCrLf &

@@ -45,7 +45,7 @@ Namespace Mellaria.SAF.Server
                 If c = "("c Then lDepth += 1
                 If c = ")"c Then lDepth -= 1
                 If lDepth = 0 AndAlso String.Compare(s, i, pKeyword, 0, pKeyword.Length, StringComparison.OrdinalIgnoreCase) = 0 AndAlso
-                   (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + pKeyword.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + pKeyword.Length))) Then Return i
+                   (Not Char.IsLetter(pKeyword(0)) OrElse ((i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso (i + pKeyword.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + pKeyword.Length))))) Then Return i
             Next
             Return -1
         End Function
@@ -70,7 +70,16 @@ Namespace Mellaria.SAF.Server
             Dim lFrom As String = s.Substring(lFromAt + 4), lWhere As String = ""
             Dim lWhereAt As Integer = TopLevel(lFrom, "WHERE", 0)
             If lWhereAt >= 0 Then lWhere = " AND (" & lFrom.Substring(lWhereAt + 5) & ")" : lFrom = lFrom.Substring(0, lWhereAt)
-            Return "UPDATE " & TableOf(lFrom, lAlias) & " AS upd_ SET " & lSet & " FROM " & lFrom & " WHERE upd_.rowid=" & lAlias & ".rowid" & lWhere
+            ' The values are read in a subquery, where bare names are the FROM's columns.
+            Dim lTargets As New List(Of String), lValues As New List(Of String), lStart As Integer = 0
+            Do
+                Dim lComma As Integer = TopLevel(lSet, ",", lStart), lPart As String = lSet.Substring(lStart, If(lComma < 0, lSet.Length, lComma) - lStart)
+                lTargets.Add(lPart.Substring(0, lPart.IndexOf("="c)).Trim()) : lValues.Add(lPart.Substring(lPart.IndexOf("="c) + 1))
+                If lComma < 0 Then Exit Do
+                lStart = lComma + 1
+            Loop
+            Return "UPDATE " & TableOf(lFrom, lAlias) & " AS upd_ SET (" & String.Join(", ", lTargets) & ") = (SELECT " & String.Join(", ", lValues) & " FROM " & lFrom & " WHERE upd_.rowid=" & lAlias & ".rowid" & lWhere & ")" &
+                " WHERE upd_.rowid IN (SELECT " & lAlias & ".rowid FROM " & lFrom & " WHERE 1=1" & lWhere & ")"
         End Function
 
         ' DELETE a FROM t a JOIN ... WHERE w: the rows of t that the FROM's a stands on.

@@ -1,0 +1,50 @@
+Imports Mellaria.SAF.SAFTypeLibNET
+
+Public Class WPTSDJobTests
+    ''' <summary>A resident paid 1000 in May 2024 with income tax 200, social tax 330 and unemployment insurance 16.</summary>
+    Private Sub Payout(ByVal pServer As TestServer)
+        Dim lEmployee As Integer = pServer.Add("EREmployee", "SurName", "Smith", "IdentityCode", "38001010000")
+        Dim lPerson As Integer = pServer.Add("WRPerson", "Code", "P1", "Name", "Smith", "IDEREmployee", lEmployee, "IsResident", True, "Workload", 1, "WorkBeginDate", #1/1/2020#)
+        pServer.Add("WRIncome", "Code", "10", "Name", "Wage")
+        Dim lPayout As Integer = pServer.Add("WDPayout", "DocDate", #5/15/2024#)
+        For Each lHoldback As Object() In New Object()() {New Object() {"T", 200}, New Object() {"O", 330}, New Object() {"I", 16}}
+            Dim lID As Integer = pServer.Add("WRPayHoldback", "Code", lHoldback(0), "Name", lHoldback(0), "Type", lHoldback(0))
+            pServer.Add("WDocumentRow", "IDWDocument", lPayout, "IDWRPerson", lPerson, "IDWRPayHoldback", lID, "Amount", lHoldback(1), "AccountAmount", 1000, "TSDReasoning", "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MakeReportFillsTheAnnexesFromPayoutsAndRegisters()
+        Dim lServer As New TestServer
+        Payout(lServer)
+        lServer.Add("WRTSD_15", "YearNum", 2024, "MonthNum", 5, "c3900_Kasum", 1000)
+        Dim lTSD As Integer = lServer.Add("WPTSD_15", "DocDate", #5/31/2024#)
+        lServer.Run("WPTSD_15", "MakeReport", lTSD)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT * FROM WPTSDL1_15 WHERE IDWPTSD_15=" & lTSD)
+        Assert.Equal(New Decimal() {1000, 330, 16, 200}, New Decimal() {CDec(lRow.Field("c1030_Summa")), CDec(lRow.Field("c1100_Sm")), CDec(lRow.Field("c1130_Tk")), CDec(lRow.Field("c1170_Tm"))})
+        Assert.Equal(140D, CDec(lServer.Scalar("SELECT c3350_Tm FROM WPTSDL3_15 WHERE IDWPTSD_15=" & lTSD)))
+        Assert.Equal(200D, CDec(lServer.Scalar("SELECT c110_Tm FROM WPTSD_15 WHERE ID=" & lTSD)))
+    End Sub
+
+    <Fact>
+    Public Sub WPTSMMakeReportSumsThePeriodsPayouts()
+        Dim lServer As New TestServer
+        Payout(lServer)
+        Dim lTSM As Integer = lServer.Add("WPTSM", "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "IDSAFUser", 1, "IDSAFShortCut", 1, "IDSAFForms", 1)
+        lServer.Run("WPTSM", "MakeReport", lTSM)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT SUM(L1V6) AS Tax, SUM(L1V7) AS Income FROM WPTaxReturnRow WHERE IDWPTSM=" & lTSM)
+        Assert.Equal(200D, CDec(lRow.Field("Tax")))
+        Assert.Equal(1000D, CDec(lRow.Field("Income")))
+    End Sub
+
+    <Fact>
+    Public Sub TSMSubTypeKeepsTheCategoryFilter()
+        Dim lServer As New TestServer
+        Payout(lServer)
+        Dim lCategory As Integer = lServer.Add("EREmployeeCat", "Category", "Staff")
+        lServer.Add("EREmployeeCatRel", "IDEREmployee", 1, "IDEREmployeeCat", lCategory)
+        Dim lTSD As Integer = lServer.Add("WPTSD_15", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EREmployeeCatIDs", CStr(lCategory))
+        lServer.Run("WPTSD_15", "MakeReport", lTSD, "ReportSubType", "TSM")
+        Assert.Equal(200D, CDec(lServer.Scalar("SELECT c1170_Tm FROM WPTSDL1_15 WHERE IDWPTSD_15=" & lTSD)))
+    End Sub
+End Class
