@@ -59,6 +59,20 @@ Namespace Mellaria.SAF.Server
                         End If
                     End If
                     Return True
+                Case "GetExplanation"
+                    ' The source documents of the rows in params DocObj, as "DocName DocNo" texts.
+                    Dim lRows As ISAFObject = ServFunctions.ParamsValue(params, "DocObj"), lIDs As New List(Of String)
+                    Do While Not lRows.EOF
+                        lIDs.Add(CLng(lRows.Field("ID")).ToString())
+                        lRows.NextRec()
+                    Loop
+                    Dim lDocs As ISAFObject = lConnect.Parent.InitObject("SELECT DISTINCT G.DocName || ' ' || IFNULL(NULLIF(G.DocNo, 0), G.ID) AS Doc FROM GDocument G INNER JOIN WDocumentRow R ON R.IDWDocument=G.ID WHERE R.ID IN (" & If(lIDs.Count = 0, "0", String.Join(",", lIDs)) & ") ORDER BY 1")
+                    Dim lTexts As New List(Of String)
+                    Do While Not lDocs.EOF
+                        lTexts.Add(CStr(lDocs.Field("Doc")))
+                        lDocs.NextRec()
+                    Loop
+                    Return String.Join(", ", lTexts)
             End Select
             Return MyBase.Execute(name, params, pID)
         End Function

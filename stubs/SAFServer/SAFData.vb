@@ -653,7 +653,15 @@ Namespace Mellaria.SAF.Server
                 Case "UpdateTableStruc"
                     If CStr(ServFunctions.ParamsValue(params, "Action") & "") = "Update_View" Then Return True
                     Return UpdateTableStruc()
-                Case "DisableLogging", "EnableLogging", "AfterUpdate"
+                Case "AfterUpdate"
+                    ' A document of another module hands its saved record on to the document service.
+                    Dim lDocName As String = ""
+                    SaveTable(lDocName)
+                    If lDocName = "" OrElse EOF Then Return True
+                    Dim lParams As ISAFParams = mConnect.Parent.newISAFParams()
+                    ServFunctions.ParamsValue(lParams, "DocObj") = If(mParent, Me)
+                    Return New GDocumentService(mConnect).Execute("AfterUpdate", lParams)
+                Case "DisableLogging", "EnableLogging"
                     Return True
                 Case Else
                     Err.Raise(-2147220888, "SAFServer", mKind & ": unknown command " & name)
