@@ -24,7 +24,47 @@ Public Class WPPersonRows : Implements ISAFObject
     '**Error description
     Private mErrorDescription As String = ""
 
+	''' <summary>
+	''' Applies the record to its persons (WRPERSONIDS and the category filters, all persons when
+	''' both are empty). ACTION A (or empty) adds a WRPersonAccount row for WRPAYACCOUNT and a
+	''' WRPersonHoldback row for WRPAYHOLDBACK to each person, from BEGINDATE to ENDDATE. C ends the
+	''' persons' rows of APAYACCOUNT and APAYHOLDBACK that are valid on DOCDATE the day before
+	''' BEGINDATE and then adds as A does. D deletes those rows. With PERSONTARIFF an added account
+	''' row takes the amount of the person's APAYACCOUNT row valid on DOCDATE; the cost accounts and
+	''' registers are written only with ADDREGISTERS.
+	''' </summary>
 	Public Function MakeReport(ByRef pParams As SAFParamsTypeLib.ISAFParams)
+        Dim lRec As ISAFObject = mSAFConnect.Parent.InitObject("WPPersonRows", "", "ID=" & CLng(ParamsValue(pParams, "ID", "1")))
+        If lRec.EOF Then Return False
+        Dim lPersons As String = " FROM WRPerson P WHERE 1=1"
+        If Trim(lRec.Field("WRPERSONIDS")) <> "" Then lPersons = lPersons & " AND P.ID IN (" & System.Text.RegularExpressions.Regex.Replace(lRec.Field("WRPERSONIDS"), "[^0-9,]", "") & ")"
+        If Trim(lRec.Field("EREMPLOYEECATIDS")) <> "" Then lPersons = lPersons & " AND EXISTS (SELECT * FROM EREmployeeCatRel X WHERE X.IDEREmployee=P.IDEREmployee AND X.IDEREmployeeCat IN (" & System.Text.RegularExpressions.Regex.Replace(lRec.Field("EREMPLOYEECATIDS"), "[^0-9,]", "") & "))"
+        If Trim(lRec.Field("EREMPLOYEECTGR")) <> "" Then lPersons = lPersons & " AND EXISTS (SELECT * FROM EREmployeeCatRel X INNER JOIN EREmployeeCat Y ON Y.ID=X.IDEREmployeeCat WHERE X.IDEREmployee=P.IDEREmployee AND Y.Category=@p3)"
+        ' @p0 DOCDATE, @p1 the day before BEGINDATE, @p2 the row named in APAYACCOUNT or APAYHOLDBACK, @p3 EREMPLOYEECTGR.
+        Dim lValid As String = " AND X.BeginDate<=@p0 AND (X.EndDate<=cast('1899-12-30T00:00:00' as datetime) OR X.EndDate>=@p0)"
+        Dim lAction As String = UCase(Trim(lRec.Field("ACTION")))
+        Dim lAmount As String = "@p4"
+        For Each lTable As String In New String() {"WRPersonAccount", "WRPersonHoldback"}
+            Dim lKind As String = If(lTable = "WRPersonAccount", "PAYACCOUNT", "PAYHOLDBACK")
+            Dim lOld As String = "FROM " & lTable & " X WHERE X.IDWR" & lKind & "=@p2 AND X.IDWRPerson IN (SELECT P.ID" & lPersons & ")" & lValid
+            Dim lArgs As Object() = {lRec.Field("DOCDATE"), DateAdd(DateInterval.Day, -1, CDate(lRec.Field("BEGINDATE"))), lRec.Field("IDA" & lKind), Trim(lRec.Field("EREMPLOYEECTGR")), lRec.Field("AMOUNT")}
+            If lKind = "PAYACCOUNT" And CBool(lRec.Field("PERSONTARIFF")) Then lAmount = "IFNULL((SELECT TOP 1 X.Amount " & lOld.Replace("IN (SELECT P.ID" & lPersons & ")", "=P.ID") & " ORDER BY X.BeginDate DESC),@p4)"
+            If lAction = "D" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("DELETE FROM " & lTable & " WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
+            If lAction = "C" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("UPDATE " & lTable & " SET EndDate=@p1 WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
+            If lAction <> "D" And CLng(lRec.Field("IDWR" & lKind)) <> 0 Then
+                Dim lColumns As New List(Of String)(New String() {"IDWR" & lKind, "BEGINDATE", "ENDDATE", "IDWRFORMULA"})
+                If lKind = "PAYACCOUNT" Then lColumns.AddRange(New String() {"QUANTITY", "TARIFFTYPE", "IDDAYFORMULA", "IDHOURFORMULA", "IDWROECD", "IDWRINCOME"})
+                If CBool(lRec.Field("ADDREGISTERS")) Then lColumns.AddRange(("IDEXPENSEACCOUNT IDGRCOMPANY IDGRARTICLE IDGRPROJECT IDGRDEPARTMENT IDDRSTORE IDWORKER IDGAREGISTER1 IDGAREGISTER2 IDGAREGISTER3 IDGAREGISTER4 IDGAREGISTER5 IDGBREGISTER1 IDGBREGISTER2 IDGBREGISTER3 IDGBREGISTER4 IDGBREGISTER5" & If(lKind = "PAYACCOUNT", " IDBRACCOUNT", "")).Split(" "c))
+                Dim lValues As New List(Of Object)(lArgs)
+                For Each lColumn As String In lColumns
+                    lValues.Add(If(lColumn.StartsWith("ID") AndAlso CLng(lRec.Field(lColumn)) = 0, DBNull.Value, lRec.Field(lColumn)))
+                Next
+                mSAFConnect.ExecuteSQL("INSERT INTO " & lTable & " (IDWRPerson, Amount, " & String.Join(", ", lColumns) & ")" & vbCrLf & _
+                    "SELECT P.ID, " & If(lKind = "PAYACCOUNT", lAmount, "@p4") & String.Concat(lColumns.Select(Function(c, i) ", @p" & (i + 5))) & lPersons, , lValues.ToArray())
+            End If
+        Next
+        ParamsValue(pParams, "ReturnID") = lRec.Field("ID")
+        Return True
 	End Function
 
 	'execute
