@@ -20,3 +20,85 @@ Public Class WPPersonRowsJobTests
         Assert.Equal(1L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WRPersonAccount")))
     End Sub
 End Class
+
+Public Class WPPersonalAccountJobTests
+    ''' <summary>A person paid 2100 for May 2024, with May's calendar: 1 May a holiday, weekdays 8 hours.</summary>
+    Private Function Account(ByVal pServer As TestServer) As Integer
+        Dim lPerson As Integer = pServer.Add("WRPerson", "Code", "P1", "Name", "P1")
+        Dim lSalary As Integer = pServer.Add("WRPayAccount", "Code", "SALARY", "Name", "Salary")
+        For lDay As Integer = 1 To 31
+            Dim lDate As New Date(2024, 5, lDay)
+            Dim lWork As Integer = If(lDay > 1 AndAlso lDate.DayOfWeek <> DayOfWeek.Saturday AndAlso lDate.DayOfWeek <> DayOfWeek.Sunday, 1, 0)
+            pServer.Server.SAFConnect.ExecuteSQL("INSERT INTO SAFDay (SAFDate) VALUES (@p0)", , New Object() {lDate})
+            pServer.Server.SAFConnect.ExecuteSQL("INSERT INTO Q_PersonCalendarDays (IDWRPerson, SAFDate, CalendarDay, Holiday) VALUES (@p0, @p1, @p2, @p3)", , New Object() {lPerson, lDate, If(lDay = 1, 0, 1), If(lDay = 1, 1, 0)})
+            pServer.Server.SAFConnect.ExecuteSQL("INSERT INTO Q_PersonWorkdays (IDWRPerson, SAFDate, Workdays, Holidays, RestHours) VALUES (@p0, @p1, @p2, 0, @p3)", , New Object() {lPerson, lDate, lWork, lWork * 8})
+        Next
+        Dim lDoc As Integer = pServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#)
+        pServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "IDWRPayAccount", lSalary, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "Amount", 2100)
+        Account = pServer.Add("WPPersonalAccount", "DocBegDate", #5/1/2024#, "DocEndDate", #5/31/2024#, "IDSAFUser", 1, "IDSAFShortCut", 1, "IDSAFForms", 1)
+        pServer.Run("WPPersonalAccount", "MakeReport", Account)
+    End Function
+
+    <Fact>
+    Public Sub MakeReportGivesThePersonsRowsWithTheirDays()
+        Dim lServer As New TestServer
+        Dim lAccount As Integer = Account(lServer)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT * FROM WPReportRow WHERE IDWPPersonalAccount=" & lAccount)
+        Assert.Equal(New Decimal() {2100, 22, 176, 31}, New Decimal() {CDec(lRow.Field("AAmount")), CDec(lRow.Field("TDays")), CDec(lRow.Field("THours")), CDec(lRow.Field("CDays"))})
+    End Sub
+
+    <Fact>
+    Public Sub SwitchBaseRefFieldsShowsTheReferenceAmounts()
+        Dim lServer As New TestServer
+        Dim lAccount As Integer = Account(lServer)
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WPReportRow SET AAmountRef=1050")
+        lServer.Run("WPPersonalAccount", "SwitchBaseRefFields", lAccount, "RptCurMode", "REF")
+        Assert.Equal(1050D, CDec(lServer.Scalar("SELECT AAmount FROM WPReportRow")))
+    End Sub
+End Class
+
+Public Class WPINF14JobTests
+    ''' <summary>A person with a car from 2024 paid 1200 on the car account in May, with a 300 course and a loan in June.</summary>
+    Private Function Report(ByVal pServer As TestServer, ByVal pBegin As Date, ByVal pEnd As Date) As Integer
+        Dim lPerson As Integer = pServer.Add("WRPerson", "Code", "P1", "Name", "P1")
+        Dim lCar As Integer = pServer.Add("WRPayAccount", "Code", "CAR", "Name", "Car")
+        pServer.Add("WRPersonAuto", "IDWRPerson", lPerson, "BeginDate", #1/1/2024#)
+        pServer.Add("WRPersonINFEducation", "IDWRPerson", lPerson, "Description", "Course", "Amount", 300, "PayoutDate", #6/10/2024#)
+        pServer.Add("WRINF14Loan", "c22300_laenu_saaja_regKood", "10000001", "c22330_laenu_summa", 5000, "PayoutDate", #6/10/2024#)
+        Dim lDay As Date = pBegin
+        Do While lDay <= pEnd
+            pServer.Server.SAFConnect.ExecuteSQL("INSERT INTO SAFDay (SAFDate) VALUES (@p0)", , New Object() {lDay})
+            lDay = lDay.AddDays(1)
+        Loop
+        Dim lDoc As Integer = pServer.Add("WDAccount", "DocDate", #5/31/2024#, "PayoutDate", #6/5/2024#)
+        pServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "IDWRPayAccount", lCar, "Amount", 1200)
+        Report = pServer.Add("WPINF14", "BeginDate", pBegin, "EndDate", pEnd, "WRPayAccountAIDs", CStr(lCar))
+        pServer.Run("WPINF14", "MakeReport", Report)
+    End Function
+
+    <Fact>
+    Public Sub YearsReportGivesTheCarRowsAndEducation()
+        Dim lServer As New TestServer
+        Dim lReport As Integer = Report(lServer, #1/1/2024#, #12/31/2024#)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT * FROM WPINF14Row WHERE IDWPINF14=" & lReport)
+        Assert.Equal(New Decimal() {1, 1200, 200}, New Decimal() {CDec(lRow.Field("MonthCountA")), CDec(lRow.Field("AmountA")), CDec(lRow.Field("ExceededAmountA"))})
+        Assert.Equal(300D, CDec(lServer.Scalar("SELECT Amount FROM WPINF14Education WHERE IDWPINF14=" & lReport)))
+    End Sub
+
+    <Fact>
+    Public Sub QuartersReportGivesTheLoans()
+        Dim lServer As New TestServer
+        Dim lReport As Integer = Report(lServer, #4/1/2024#, #6/30/2024#)
+        Assert.Equal(5000D, CDec(lServer.Scalar("SELECT c22330_laenu_summa FROM WPINF14Loan WHERE IDWPINF14=" & lReport)))
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WPINF14Row")))
+    End Sub
+
+    <Fact>
+    Public Sub SwitchBaseRefFieldsShowsTheReferenceAmounts()
+        Dim lServer As New TestServer
+        Dim lReport As Integer = Report(lServer, #1/1/2024#, #12/31/2024#)
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WPINF14Row SET AmountARef=75")
+        lServer.Run("WPINF14", "SwitchBaseRefFields", lReport, "RptCurMode", "REF")
+        Assert.Equal(75D, CDec(lServer.Scalar("SELECT AmountA FROM WPINF14Row")))
+    End Sub
+End Class
