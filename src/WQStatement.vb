@@ -538,8 +538,8 @@ Err_Handler:
 195:                            Else
 196:                                vSQL = "SELECT Count(DISTINCT " & Mid(vSQL, 12, 3) & ".IDWRPerson) AS PersonCnt " & Mid(vSQL, InStr(vSQL, "FROM ")) & _
                                         If(CInt(nWorkData.Field("ID")) <> 0, _
-                                            If(InStr(vSQL, "WHERE ") > 0, " AND ", " WHERE ") & Mid(vSQL, 12, 3) & ".ID = " & CStr(nWorkData.Field("ID")), _
-                                            If(vWPersonIDs <> "", If(InStr(vSQL, "WHERE ") > 0, " AND ", " WHERE ") & Mid(vSQL, 12, 3) & ".ID In (" & vWPersonIDs & ")", ""))
+                                            If(InStr(vSQL, "WHERE ") > 0, " AND ", " WHERE ") & Mid(vSQL, 12, 3) & ".IDWRPerson = " & CStr(nWorkData.Field("ID")), _
+                                            If(vWPersonIDs <> "", If(InStr(vSQL, "WHERE ") > 0, " AND ", " WHERE ") & Mid(vSQL, 12, 3) & ".IDWRPerson In (" & vWPersonIDs & ")", ""))
 197:                                nStatmAmounts = mSAFConnect.Parent.InitObject( _
                                         vSQL, , , , SAFRecordSetType.SAFNoSQLRowFilter)
 198:                                If Not nStatmAmounts Is Nothing Then

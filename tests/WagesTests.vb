@@ -28,7 +28,33 @@ Public Class FormulaParserTests
         Assert.Null(lParser.Evaluate("1/0"))
         Assert.Contains("Division by zero", CStr(ParamsValue(lParams, "Error")))
     End Sub
+
+    <Fact>
+    Public Sub FunctionsReadPersonsFormulasListsAndTheCalendar()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "P1", "WorkDays", "12345", "WorkDayHours", 7.5, "WorkBeginDate", #1/1/2020#)
+        Dim lDoc As Integer = lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#)
+        lServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "Amount", 1500)
+        lServer.Add("WQList", "Code", "L1", "Name", "Wages")
+        lServer.Add("WRFormula", "Code", "F1", "Name", "Double", "Formula", "S*2")
+        Dim lParams As ISAFParams = lServer.Server.newISAFParams()
+        ParamsValue(lParams, "SAFServer") = lServer.Server
+        ParamsValue(lParams, "QueryTable") = "WQList"
+        ParamsValue(lParams, "Amount") = 100D
+        ParamsValue(lParams, "AmountField") = "Amount"
+        ParamsValue(lParams, "WRPERSONIDS") = lPerson
+        ParamsValue(lParams, "BeginDate") = #5/1/2024#
+        ParamsValue(lParams, "EndDate") = #5/31/2024#
+        Dim lParser As ISAFParserCallback = New Mellaria.SAF.SAFWages.WQExprParser
+        lParser.Init(lParams)
+        Assert.Equal(15D, CDec(lParser.Evaluate("WorkDayHours * 2")))
+        Assert.Equal(200D, CDec(lParser.Evaluate("F('F1')")))
+        Assert.Equal(1500D, CDec(lParser.Evaluate("S('L1')")))
+        Assert.Equal(23D, CDec(lParser.Evaluate("TD()")))
+        Assert.Equal(31D, CDec(lParser.Evaluate("KD()")))
+    End Sub
 End Class
+
 
 Public Class WDAccountTests
     <Fact>

@@ -53,7 +53,7 @@ Namespace Mellaria.SAF.ServFunctions
                         lWhere &= If(lWhere = "" OrElse lWhere.EndsWith("("), "", If(lJoin = "", " AND ", lJoin)) & "(" : lJoin = ""
                     Case ")"
                         lWhere &= ")"
-                    Case "+-"
+                    Case "+-", "DB-CR", "HAVING"
                     Case Else
                         Dim lPart As String
                         If lCondition.ToUpperInvariant().Contains("EXISTS") Then
