@@ -125,4 +125,16 @@ Public Class WQJobTests
         Assert.Equal(0D, CDec(lServer.Scalar("SELECT Amount FROM WPStatmAmount WHERE IDWRPerson=" & lFirst)))
         Assert.Equal(1D, CDec(lServer.Scalar("SELECT Amount FROM WPStatmAmount WHERE IDWRPerson=" & lSecond)))
     End Sub
+
+    <Fact>
+    Public Sub ConditionWithoutFieldIsRefused()
+        Dim lServer As New TestServer
+        Dim lRow As ISAFObject = lServer.Server.InitObject("WQListRow", "", "0=1")
+        lRow.AddNew()
+        lRow.Field("IDWQList") = 1
+        lRow.Field("Condition") = "="
+        lRow.Field("Argument") = "1"
+        Assert.False(lRow.Update())
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WQListRow")))
+    End Sub
 End Class

@@ -37,6 +37,8 @@ Public Class FormulaParserTests
         lServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "Amount", 1500)
         lServer.Add("WQList", "Code", "L1", "Name", "Wages")
         lServer.Add("WRFormula", "Code", "F1", "Name", "Double", "Formula", "S*2")
+        lServer.Add("BRPeriod", "Code", "MONTH")
+        lServer.Add("BRPeriod", "Code", "JUNE", "BeginDate", #6/1/2024#, "EndDate", #6/30/2024#)
         Dim lParams As ISAFParams = lServer.Server.newISAFParams()
         ParamsValue(lParams, "SAFServer") = lServer.Server
         ParamsValue(lParams, "QueryTable") = "WQList"
@@ -45,11 +47,14 @@ Public Class FormulaParserTests
         ParamsValue(lParams, "WRPERSONIDS") = lPerson
         ParamsValue(lParams, "BeginDate") = #5/1/2024#
         ParamsValue(lParams, "EndDate") = #5/31/2024#
+        ParamsValue(lParams, "DocDate") = #5/15/2024#
         Dim lParser As ISAFParserCallback = New Mellaria.SAF.SAFWages.WQExprParser
         lParser.Init(lParams)
         Assert.Equal(15D, CDec(lParser.Evaluate("WorkDayHours * 2")))
         Assert.Equal(200D, CDec(lParser.Evaluate("F('F1')")))
         Assert.Equal(1500D, CDec(lParser.Evaluate("S('L1')")))
+        Assert.Equal(1500D, CDec(lParser.Evaluate("S('L1', 'MONTH')")))
+        Assert.Equal(0D, CDec(lParser.Evaluate("S('L1', 'JUNE')")))
         Assert.Equal(23D, CDec(lParser.Evaluate("TD()")))
         Assert.Equal(31D, CDec(lParser.Evaluate("KD()")))
     End Sub

@@ -83,6 +83,7 @@ Namespace Mellaria.SAF.Server
         ''' <summary>A new object of a kind: the module's class with its connection set, else a generic data object on the kind's table.</summary>
         Public Function NewObject(ByVal pName As String) As ISAFObject Implements ISAFServer.NewObject
             If String.Equals(pName, "GDocument", StringComparison.OrdinalIgnoreCase) Then Return New GDocumentService(mConnect)
+            If String.Equals(pName, "BRPeriod", StringComparison.OrdinalIgnoreCase) Then Return New BRPeriodService(mConnect)
             Dim lType As Type = FindClass(pName)
             Dim lObject As ISAFObject
             If lType Is Nothing Then
