@@ -19,7 +19,7 @@ Namespace Mellaria.SAF.Server
             s = Regex.Replace(s, "cast\s*\(\s*'(\d{4}-\d\d-\d\d)T(\d\d:\d\d:\d\d)'\s+as\s+datetime\s*\)", "'$1 $2'", Opt)
             s = Regex.Replace(s, "'(\d{4}-\d\d-\d\d)'", "'$1 00:00:00'")
             s = Regex.Replace(s, "'(\d{4}-\d\d-\d\d)T(\d\d:\d\d:\d\d)'", "'$1 $2'")
-            s = Regex.Replace(s, "\bmoney\b", "MONEY REAL", Opt)
+            s = Regex.Replace(s, "\bmoney\b(?!\s+REAL)", "MONEY REAL", Opt)
             s = Regex.Replace(s, "cast\s*\(\s*([\w.]*Date\w*)\s+as\s+(big)?int\s*\)", "CAST(julianday($1)-julianday('1900-01-01') AS INTEGER)", Opt)
             s = Regex.Replace(s, "\b(DATEADD|DATEDIFF|DATEPART)\s*\(\s*(\w+)\s*,", "$1('$2',", Opt)
             s = Regex.Replace(s, "(DATEADD(\((?>[^()]+|(?<o>\()|(?<-o>\)))*(?(o)(?!))\)))\s*([-+])\s*(\d+)(?![\d.])", "DATEADD('d',$3$4,$1)", Opt)
