@@ -43,12 +43,12 @@ Public Class WPPersonRows : Implements ISAFObject
         ' @p0 DOCDATE, @p1 the day before BEGINDATE, @p2 the row named in APAYACCOUNT or APAYHOLDBACK, @p3 EREMPLOYEECTGR.
         Dim lValid As String = " AND X.BeginDate<=@p0 AND (X.EndDate<=cast('1899-12-30T00:00:00' as datetime) OR X.EndDate>=@p0)"
         Dim lAction As String = UCase(Trim(lRec.Field("ACTION")))
-        Dim lAmount As String = "@p4"
         For Each lTable As String In New String() {"WRPersonAccount", "WRPersonHoldback"}
             Dim lKind As String = If(lTable = "WRPersonAccount", "PAYACCOUNT", "PAYHOLDBACK")
-            Dim lOld As String = "FROM " & lTable & " X WHERE X.IDWR" & lKind & "=@p2 AND X.IDWRPerson IN (SELECT P.ID" & lPersons & ")" & lValid
+            Dim lOwn As String = "FROM " & lTable & " X WHERE X.IDWR" & lKind & "=@p2" & lValid
+            Dim lOld As String = lOwn & " AND X.IDWRPerson IN (SELECT P.ID" & lPersons & ")"
             Dim lArgs As Object() = {lRec.Field("DOCDATE"), DateAdd(DateInterval.Day, -1, CDate(lRec.Field("BEGINDATE"))), lRec.Field("IDA" & lKind), Trim(lRec.Field("EREMPLOYEECTGR")), lRec.Field("AMOUNT")}
-            If lKind = "PAYACCOUNT" And CBool(lRec.Field("PERSONTARIFF")) Then lAmount = "IFNULL((SELECT TOP 1 X.Amount " & lOld.Replace("IN (SELECT P.ID" & lPersons & ")", "=P.ID") & " ORDER BY X.BeginDate DESC),@p4)"
+            Dim lAmount As String = If(lKind = "PAYACCOUNT" AndAlso CBool(lRec.Field("PERSONTARIFF")), "IFNULL((SELECT TOP 1 X.Amount " & lOwn & " AND X.IDWRPerson=P.ID ORDER BY X.BeginDate DESC),@p4)", "@p4")
             If lAction = "D" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("DELETE FROM " & lTable & " WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
             If lAction = "C" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("UPDATE " & lTable & " SET EndDate=@p1 WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
             If lAction <> "D" And CLng(lRec.Field("IDWR" & lKind)) <> 0 Then
@@ -60,7 +60,7 @@ Public Class WPPersonRows : Implements ISAFObject
                     lValues.Add(If(lColumn.StartsWith("ID") AndAlso CLng(lRec.Field(lColumn)) = 0, DBNull.Value, lRec.Field(lColumn)))
                 Next
                 mSAFConnect.ExecuteSQL("INSERT INTO " & lTable & " (IDWRPerson, Amount, " & String.Join(", ", lColumns) & ")" & vbCrLf & _
-                    "SELECT P.ID, " & If(lKind = "PAYACCOUNT", lAmount, "@p4") & String.Concat(lColumns.Select(Function(c, i) ", @p" & (i + 5))) & lPersons, , lValues.ToArray())
+                    "SELECT P.ID, " & lAmount & String.Concat(lColumns.Select(Function(c, i) ", @p" & (i + 5))) & lPersons, , lValues.ToArray())
             End If
         Next
         ParamsValue(pParams, "ReturnID") = lRec.Field("ID")

@@ -289,8 +289,7 @@ Namespace Mellaria.SAF.Server
             Try
                 Return pCommand.ExecuteReader()
             Catch ex As SqliteException
-                If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & ex.Message)
-                Throw New InvalidOperationException(ex.Message & " in: " & pCommand.CommandText, ex)
+                Throw Global.Mellaria.SAF.Server.SAFConnect.Failure(ex, pCommand)
             End Try
         End Function
 

@@ -170,10 +170,15 @@ Namespace Mellaria.SAF.Server
                 Try
                     Return lCommand.ExecuteNonQuery()
                 Catch ex As SqliteException
-                    If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & ex.Message)
-                    Throw New InvalidOperationException(ex.Message & " in: " & lCommand.CommandText, ex)
+                    Throw Failure(ex, lCommand)
                 End Try
             End Using
+        End Function
+
+        ' The error of a failed statement, with its SQL; SAF_TRACE prints it.
+        Friend Shared Function Failure(ByVal pError As SqliteException, ByVal pCommand As SqliteCommand) As Exception
+            If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & pError.Message)
+            Return New InvalidOperationException(pError.Message & " in: " & pCommand.CommandText, pError)
         End Function
 
         Public Function GetISAFObjectImpl() As ISAFObject Implements ISAFConnect.GetISAFObjectImpl
