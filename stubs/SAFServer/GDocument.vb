@@ -34,8 +34,8 @@ Namespace Mellaria.SAF.Server
         End Function
 
         ''' <summary>
-        ''' DocUpdate registers the document in params DocObj (a new one gets its ID) or brings its
-        ''' GDocument row up to date; AfterUpdate does the same for the saved document ID.
+        ''' DocUpdate brings the GDocument row of the document in params DocObj up to date (a new one
+        ''' is registered when its data object saves it); AfterUpdate does the same for the saved document.
         ''' </summary>
         Public Overrides Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object
             Dim lConnect As SAFConnect = CType(SAFConnect, SAFConnect)
@@ -45,18 +45,15 @@ Namespace Mellaria.SAF.Server
                     If lDoc Is Nothing OrElse lDoc.EOF Then Return name = "AfterUpdate"
                     Dim lDocName As String = CStr(lDoc.Field("DocName"))
                     If lDocName = "" Then lDocName = lDoc.SAFType
-                    If name = "DocUpdate" AndAlso CBool(lDoc.Attributes(CType(AttrIsNew, ISAFObjectAttributeEnum))) AndAlso CLng(lDoc.Field("ID")) = 0 Then
-                        Dim lRecord As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-                        For i As Integer = 0 To lDoc.Fields.Count - 1
-                            If lDoc.Fields(i).LinkObject = "" Then lRecord(lDoc.Fields(i).Name) = ToDb(lDoc.Field(lDoc.Fields(i).Name))
-                        Next
-                        lDoc.Field("ID") = Register(lConnect, lDocName, lRecord)
-                    Else
-                        Dim lNames As List(Of String) = Nothing, lArgs As List(Of Object) = Nothing
-                        If Columns(lConnect, Function(n) If(lDoc.Fields.Exists(n), ToDb(lDoc.Field(n)), Nothing), lNames, lArgs) Then
-                            lArgs.Add(lDoc.Field("ID"))
-                            lConnect.ExecuteSQL("UPDATE GDocument SET " & String.Join(", ", lNames.Select(Function(n, i) "[" & n & "]=@p" & i)) & " WHERE ID=@p" & lNames.Count, , lArgs.ToArray())
-                        End If
+                    ' A document without a currency takes the base currency.
+                    If name = "DocUpdate" AndAlso lDoc.Fields.Exists("IDGRCurrency") AndAlso CLng(If(lDoc.Field("IDGRCurrency"), 0)) = 0 Then lDoc.Field("IDGRCurrency") = lConnect.GetOption(0, "GRCurrency", "BaseCurrency")
+                    ' A new document is registered by its data object's Update, once it is valid.
+                    If name = "DocUpdate" AndAlso CBool(lDoc.Attributes(CType(AttrIsNew, ISAFObjectAttributeEnum))) AndAlso CLng(lDoc.Field("ID")) = 0 Then Return True
+                    ' Only the values the record holds are written.
+                    Dim lNames As List(Of String) = Nothing, lArgs As List(Of Object) = Nothing
+                    If Columns(lConnect, Function(n) If(n.Equals("DocName", StringComparison.OrdinalIgnoreCase), lDocName, If(lDoc.Fields.Exists(n) AndAlso lDoc.Field(n) IsNot Nothing, ToDb(lDoc.Field(n)), Nothing)), lNames, lArgs) Then
+                        lArgs.Add(lDoc.Field("ID"))
+                        lConnect.ExecuteSQL("UPDATE GDocument SET " & String.Join(", ", lNames.Select(Function(n, i) "[" & n & "]=@p" & i)) & " WHERE ID=@p" & lNames.Count, , lArgs.ToArray())
                     End If
                     Return True
                 Case "GetExplanation"

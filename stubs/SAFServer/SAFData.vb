@@ -219,7 +219,7 @@ Namespace Mellaria.SAF.Server
                 Dim lKey As SAFField = If(lFields.Find(Function(f) f.Has(MarkKey)), lFields.Find(Function(f) f.Name.Equals("ID", StringComparison.OrdinalIgnoreCase)))
                 Dim lColumns As New List(Of String)
                 For Each lField As SAFField In lFields
-                    lColumns.Add("[" & lField.Name & "] " & If(lField Is lKey, "INTEGER PRIMARY KEY", ColumnDefinition(lField)))
+                    lColumns.Add("[" & lField.Name & "] " & If(lField Is lKey, "INTEGER PRIMARY KEY AUTOINCREMENT", ColumnDefinition(lField)))
                 Next
                 If lDocName <> "" AndAlso Not lFields.Exists(Function(f) f.Name.Equals("DocName", StringComparison.OrdinalIgnoreCase)) Then lColumns.Add("DocName NVARCHAR(20) COLLATE NOCASE")
                 mConnect.ExecuteSQL("CREATE TABLE " & lTable & " (" & String.Join(", ", lColumns) & ")")
@@ -241,6 +241,8 @@ Namespace Mellaria.SAF.Server
                 End If
             Next
             If lDocName <> "" Then
+                ' A document deleted from GDocument is gone from its own table too.
+                mConnect.ExecuteSQL("CREATE TRIGGER IF NOT EXISTS GDocument_" & lTable & " AFTER DELETE ON GDocument BEGIN DELETE FROM " & lTable & " WHERE ID=OLD.ID; END")
                 mConnect.ExecuteSQL("DROP VIEW IF EXISTS " & QueryTable())
                 mConnect.ExecuteSQL("CREATE VIEW " & QueryTable() & " AS SELECT * FROM " & lTable & " WHERE DocName='" & lDocName & "'")
             End If
@@ -472,6 +474,7 @@ Namespace Mellaria.SAF.Server
             Dim lDocName As String = ""
             mConnect.ExecuteSQL("DELETE FROM " & SaveTable(lDocName) & " WHERE ID=@p0", , New Object() {lRow("ID")})
             If lDocName <> "" Then mConnect.ExecuteSQL("DELETE FROM GDocument WHERE ID=@p0", , New Object() {lRow("ID")})
+            mConnect.DeleteLinked(mFields, CStr(lRow("ID")), False)
             mBuffer = Nothing
             mRows.RemoveAt(mPos)
             Return True

@@ -2,6 +2,7 @@
 ' database file. It makes the module's classes by their ProgId, hands each a connection and a
 ' generic data object, and runs the SQL they write after one translation step.
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Runtime.InteropServices
 Imports Microsoft.Data.Sqlite
 Imports Mellaria.SAF.SAFTypeLibNET
@@ -165,15 +166,52 @@ Namespace Mellaria.SAF.Server
             Return lCommand
         End Function
 
+        ''' <summary>Runs a statement; a DELETE FROM a kind's table with the cascade option deletes the rows its links reach too.</summary>
         Public Function ExecuteSQL(ByVal pSQL As String, Optional ByVal pOptions As SQLExecuteEnum = 0, Optional ByVal pValues As Object() = Nothing) As Object Implements ISAFConnect.ExecuteSQL
+            Dim lDelete As Match = Regex.Match(pSQL, "^\s*DELETE\s+FROM\s+(?:dbo\.)?(\w+)(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim lIDs As String = If(pOptions = SQLExecuteEnum.SQLExecute_Cascade AndAlso lDelete.Success, IDList("SELECT ID FROM " & lDelete.Groups(1).Value & lDelete.Groups(2).Value, pValues), "")
             Using lCommand As SqliteCommand = Command(pSQL, pValues)
                 Try
-                    Return lCommand.ExecuteNonQuery()
+                    ExecuteSQL = lCommand.ExecuteNonQuery()
                 Catch ex As SqliteException
                     Throw Failure(ex, lCommand)
                 End Try
             End Using
+            If lIDs <> "" Then DeleteLinked(mServer.NewObject(lDelete.Groups(1).Value).Fields, lIDs, True)
         End Function
+
+        ' The first column of a SELECT's rows, as a list for IN (...).
+        Private Function IDList(ByVal pSQL As String, Optional ByVal pValues As Object() = Nothing) As String
+            Dim lIDs As New List(Of String)
+            Using lCommand As SqliteCommand = Command(pSQL, pValues)
+                Using lReader As SqliteDataReader = lCommand.ExecuteReader()
+                    Do While lReader.Read()
+                        If Not lReader.IsDBNull(0) Then lIDs.Add(CStr(lReader.GetInt64(0)))
+                    Loop
+                End Using
+            End Using
+            Return String.Join(",", lIDs)
+        End Function
+
+        ''' <summary>
+        ''' Deletes the rows that the link fields of the records pIDs reach through their ID (a link
+        ''' whose LinkProperty.Value is ID): every such link when pAll (the cascade option), else those
+        ''' marked cascading; the deleted rows' own cascading links follow.
+        ''' </summary>
+        Friend Sub DeleteLinked(ByVal pFields As ISAFFields, ByVal pIDs As String, ByVal pAll As Boolean)
+            For i As Integer = 0 To pFields.Count - 1
+                Dim lLink As ISAFField = pFields(i)
+                If lLink.LinkObject = "" OrElse Not String.Equals(CStr(lLink.LinkProperty.Value), "ID", StringComparison.OrdinalIgnoreCase) Then Continue For
+                If Not pAll AndAlso (lLink.LinkAttributes And LinkAttributeEnum.SAFCascade) = 0 Then Continue For
+                Dim lChild As ISAFObject = mServer.NewObject(lLink.LinkObject)
+                Dim lTable As String = Regex.Match(lChild.Query, "\bFROM\s+(?:dbo\.)?(\w+)", RegexOptions.IgnoreCase).Groups(1).Value
+                If IDList("SELECT COUNT(*) FROM sqlite_master M, pragma_table_info(M.name) C WHERE M.type='table' AND M.name=@p0 AND C.name IN ('ID', @p1) HAVING COUNT(*)=2", New Object() {lTable, lLink.LinkProperty.Name}) = "" Then Continue For
+                Dim lIDs As String = IDList("SELECT ID FROM " & lTable & " WHERE [" & lLink.LinkProperty.Name & "] IN (" & pIDs & ")")
+                If lIDs = "" Then Continue For
+                ExecuteSQL("DELETE FROM " & lTable & " WHERE ID IN (" & lIDs & ")")
+                DeleteLinked(lChild.Fields, lIDs, False)
+            Next
+        End Sub
 
         ' The error of a failed statement, with its SQL; SAF_TRACE prints it.
         Friend Shared Function Failure(ByVal pError As SqliteException, ByVal pCommand As SqliteCommand) As Exception

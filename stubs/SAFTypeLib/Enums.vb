@@ -1227,6 +1227,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         typeObject = 1000
         Varchar = 10
     End Enum
+    ' The names of a cascading (content-bound) link share 8192, the bit of the 8195 that the files
+    ' write: the server deletes the rows such a link reaches with the record.
     Public Enum LinkAttributeEnum
         AF_O_CONTAINER = 1
         AFFCollection = 2
@@ -1235,7 +1237,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         attrArrayLink = 5
         attrParallelQuery = 6
         attrParentLink = 7
-        Cascade = 8
+        Cascade = 8192
         cntLink = 9
         enaLnk_RefPrimary = 10
         enuSAFLinkAttributeMemberAddID = 11
@@ -1252,7 +1254,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         liaGet = 22
         LinkAttribute_New = 23
         LinkAttributeFwdLink = 24
-        LinkCascade = 25
+        LinkCascade = 8192
         linkClustered = 26
         LinkDetailsIn = 27
         LinkDetailsOut = 28
@@ -1261,7 +1263,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         LinkLookupMandatory = 31
         LinkMasterSlave = 32
         LinkOnDemand = 33
-        lnkAutoMasterDetail = 34
+        lnkAutoMasterDetail = 8192
         lnkFkScalar = 35
         lnkForDisplaying = 36
         lnkIsQueryable = 37
@@ -1277,13 +1279,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAF_LINK_PrefetchOneToMany = 47
         saf_OwnTable = 48
         SAFAllowNull = 49
-        SAFCascade = 50
-        SAFCascadeDelete = 51
+        SAFCascade = 8192
+        SAFCascadeDelete = 8192
         SAFChildLink = 52
         SAFClusteredLink = 53
         SAFCompositeAI = 54
         SAFCSLink = 55
-        SAFDeleteCascade = 56
+        SAFDeleteCascade = 8192
         SAFFieldLinkAttributeOuter = 57
         SAFFOAllowSetNULL = 58
         SAFFollowLink = 59
@@ -1291,14 +1293,14 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFLA_ClusteredRecords = 61
         SAFLA_CollectionLink = 62
         SAFLA_Table = 63
-        SAFlaCascadeDelete = 64
+        SAFlaCascadeDelete = 8192
         SAFlaChildren = 65
         SAFLADefLink = 66
         SAFLAOneToMany = 67
         SAFLAOneToOne = 68
         SAFlaParent = 69
         saflByRef = 70
-        SAFLink_Delete = 71
+        SAFLink_Delete = 8192
         SAFLINK_DEPENDENT = 72
         SAFLINK_FULL_MANUALSEARCH = 73
         SAFLINK_FULLSTRUCTURE = 74
@@ -1311,7 +1313,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safLinkBeforeSAVE = 81
         SAFLinkCascadeSet = 82
         safLinkCollection = 83
-        safLinkContentbound = 84
+        safLinkContentbound = 8192
         SAFLinkCPI = 85
         SAFLinkEnabled = 86
         SAFLinkExtEdit = 87
@@ -1342,7 +1344,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFReadOnlyNavigation = 112
         SAFReferenceMember = 113
         SAFT_LA_APPENDCOND = 114
-        SAFT_LA_CASCADE = 115
+        SAFT_LA_CASCADE = 8192
         SAFT_LA_GUI = 116
         saJoinOnDemand = 117
         saLinkDirect = 118
