@@ -102,10 +102,22 @@ Public Class WDHoldbackJobTests
         Dim lAccounts As Integer = lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "PayoutDate", #6/5/2024#)
         lServer.Run("WDAccount", "CreateWDAccount", lAccounts)
         lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocumentRow SET Amount=2103")
+        lServer.SetOption("GRCurrency", "BaseCurrency", 7)
         Dim lDoc As Integer = NewHoldback(lServer, 2024)
         lServer.Run("WDHoldback", "CreateWDHoldback", lDoc)
         Assert.Equal(421D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lDoc & " AND IDWRPayHoldback=" & lTax)))
-        Assert.Equal(1, CInt(lServer.Scalar("SELECT COUNT(*) FROM GDocRel WHERE IDPrevDoc=" & lDoc & " AND NextDocName='WDPayout'")))
+        Assert.Equal("WDPayout", CStr(lServer.Scalar("SELECT G.DocName FROM GDocRel R INNER JOIN GDocument G ON G.ID=R.IDNextDoc WHERE R.IDPrevDoc=" & lDoc & " AND R.NextDocName='WDPayout'")))
+        Assert.Equal(7, CInt(lServer.Scalar("SELECT IDGRCurrency FROM WDocument WHERE ID=" & lDoc)))
+    End Sub
+
+    <Fact>
+    Public Sub HoldbackRefusedOnSaveLeavesNoDocument()
+        Dim lServer As New TestServer
+        Dim lDoc As ISAFObject = lServer.Server.InitObject("WDHoldback", "", "0=1")
+        lDoc.AddNew()
+        lDoc.Field("DocDate") = #5/31/2024#
+        Assert.False(lDoc.Update())
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT COUNT(*) FROM GDocument")))
     End Sub
 
     <Fact>

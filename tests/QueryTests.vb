@@ -59,6 +59,14 @@ Public Class WQJobTests
     End Sub
 
     <Fact>
+    Public Sub DeletedListTakesItsConditionRows()
+        Dim lServer As New TestServer
+        Report(lServer)
+        Assert.True(lServer.Server.InitObject("WQList", "", "ID=1").Delete())
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WQListRow")))
+    End Sub
+
+    <Fact>
     Public Sub ReportSwitchBaseRefFieldsShowsTheReferenceAmounts()
         Dim lServer As New TestServer
         Dim lReport As Integer = Report(lServer)

@@ -47,4 +47,25 @@ Public Class WPTSDJobTests
         lServer.Run("WPTSD_15", "MakeReport", lTSD, "ReportSubType", "TSM")
         Assert.Equal(200D, CDec(lServer.Scalar("SELECT c1170_Tm FROM WPTSDL1_15 WHERE IDWPTSD_15=" & lTSD)))
     End Sub
+
+    <Fact>
+    Public Sub MakeReportRunTwiceGivesTheSameAnnexes()
+        Dim lServer As New TestServer
+        Payout(lServer)
+        Dim lRegister As Integer = lServer.Add("WRTSD_15", "YearNum", 2024, "MonthNum", 5)
+        lServer.Add("WRTSDL3_2_15", "IDWRTSD_15", lRegister, "IDWRIncome", 1, "IDGRCompany", lServer.Add("GRCompany", "Code", "C1"), "c3120_Tulu", 900)
+        lServer.Add("WRTSDL7_200_15", "IDWRTSD_15", lRegister, "IDGRCompany", 1, "IDWROECD", lServer.Add("WROECD", "Code", "EE", "Name", "EE"), "c7250_Summa", 400)
+        Dim lTSD As Integer = lServer.Add("WPTSD_15", "DocDate", #5/31/2024#)
+        Dim lFigures As String = ""
+        For lRun As Integer = 1 To 2
+            lServer.Run("WPTSD_15", "MakeReport", lTSD)
+            Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT (SELECT SUM(c3200_VKokku) FROM WPTSDL3_15) || '/' || (SELECT SUM(c7290_MvVm) FROM WPTSDL7_15) || '/' || (SELECT COUNT(*) FROM WPTSDL7_200_15) AS Figures")
+            If lRun = 2 Then Assert.Equal(lFigures, CStr(lRow.Field("Figures")))
+            lFigures = CStr(lRow.Field("Figures"))
+        Next
+        ' Deleting the declaration and its register takes their rows with them.
+        lServer.Server.InitObject("WPTSD_15", "", "ID=" & lTSD).Delete()
+        lServer.Server.InitObject("WRTSD_15", "", "ID=" & lRegister).Delete()
+        Assert.Equal("0000", CStr(lServer.Scalar("SELECT (SELECT COUNT(*) FROM WPTSDL3_15) || (SELECT COUNT(*) FROM WPTSDL7_200_15) || (SELECT COUNT(*) FROM WRTSDL3_2_15) || (SELECT COUNT(*) FROM WRTSDL7_200_15)")))
+    End Sub
 End Class

@@ -38,6 +38,14 @@ Public Class WPVacationJobTests
     End Sub
 
     <Fact>
+    Public Sub DeletedVacationTakesItsRows()
+        Dim lServer As New TestServer
+        Dim lVacation As Integer = Vacation(lServer)
+        Assert.True(lServer.Server.InitObject("WPVacation", "", "ID=" & lVacation).Delete())
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT (SELECT COUNT(*) FROM WPVacation) + (SELECT COUNT(*) FROM WPVacationRow) + (SELECT COUNT(*) FROM WPVacationMonth)")))
+    End Sub
+
+    <Fact>
     Public Sub CreateWDHoldbackPaysTheVacationRows()
         Dim lServer As New TestServer
         Dim lVacation As Integer = Vacation(lServer)

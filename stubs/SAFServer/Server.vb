@@ -196,7 +196,7 @@ Namespace Mellaria.SAF.Server
         ''' <summary>
         ''' Deletes the rows that the link fields of the records pIDs reach through their ID (a link
         ''' whose LinkProperty.Value is ID): every such link when pAll (the cascade option), else those
-        ''' marked cascading; the deleted rows' own cascading links follow.
+        ''' marked cascading; so do the rows that link to the rows deleted, which were their content.
         ''' </summary>
         Friend Sub DeleteLinked(ByVal pFields As ISAFFields, ByVal pIDs As String, ByVal pAll As Boolean)
             For i As Integer = 0 To pFields.Count - 1
@@ -209,7 +209,7 @@ Namespace Mellaria.SAF.Server
                 Dim lIDs As String = IDList("SELECT ID FROM " & lTable & " WHERE [" & lLink.LinkProperty.Name & "] IN (" & pIDs & ")")
                 If lIDs = "" Then Continue For
                 ExecuteSQL("DELETE FROM " & lTable & " WHERE ID IN (" & lIDs & ")")
-                DeleteLinked(lChild.Fields, lIDs, False)
+                DeleteLinked(lChild.Fields, lIDs, True)
             Next
         End Sub
 
