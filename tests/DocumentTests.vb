@@ -154,6 +154,14 @@ Public Class WDHoldbackJobTests
     End Sub
 
     <Fact>
+    Public Sub DeleteRemovesTheHoldback()
+        Dim lServer As New TestServer
+        Dim lDoc As Integer = NewHoldback(lServer, 2024)
+        Assert.True(lServer.Server.InitObject("WDHoldback", "", "ID=" & lDoc).Delete())
+        Assert.Equal(0, CInt(lServer.Scalar("SELECT COUNT(*) FROM WDHoldback WHERE ID=" & lDoc)))
+    End Sub
+
+    <Fact>
     Public Sub UpdateTableStrucWidensTheDocumentTable()
         Dim lServer As New TestServer
         lServer.Server.SAFConnect.ExecuteSQL("ALTER TABLE WDocument DROP COLUMN FileSource")

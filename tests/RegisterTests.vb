@@ -63,17 +63,16 @@ Public Class RegisterTests
     <Fact>
     Public Sub ScheduleDocumentBuildsTheWageAccount()
         Dim lServer As New TestServer
-        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna")
+        lServer.Add("WRHoliday", "Code", "H1", "Name", "Spring Day", "BeginDate", #5/1/2024#)
+        lServer.Add("WRHoliday", "Code", "H2", "Name", "Ascension", "BeginDate", #5/9/2024#)
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna", "WorkDayHours", 8, "WorkDays", "12345")
         Dim lAccount As Integer = lServer.Add("WRPayAccount", "Code", "A1", "Name", "Salary", "ScheduleRatio", 1)
         Dim lShift As Integer = lServer.Add("WRShift", "Code", "S1", "Name", "Day", "IDWRPayAccount", lAccount)
         Dim lDoc As Integer = lServer.Add("WRScheduleDoc", "SourceDocNo", "S1", "DocDate", #5/1/2024#)
         Dim lSP As Integer = lServer.Add("WRSchedulePerson", "IDWRScheduleDoc", lDoc, "IDWRPerson", lPerson)
-        lServer.Add("Q_WRSchedulePerson", "ID", lSP, "IDWRScheduleDoc", lDoc, "IDWRPerson", lPerson, "SR_WorkHours", 0, "SR_RestHours", 0, "SR_UnusedRestHours", 0, "SR_PlannedShiftDiff", 0)
-        lServer.Add("Q_PersonWorkdays_YM", "IDWRPerson", lPerson, "YearNum", 2024, "MonthNum", 5, "WorkHours", 8, "WorkDays", 21, "RestHours", 0)
         lServer.Add("WRPersonAccount", "IDWRPerson", lPerson, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "EndDate", #12/30/1899#, "Amount", 2100, "TariffType", "K")
         For lDay As Integer = 2 To 3
-            lServer.Add("Q_WRScheduleRec", "IDWRPerson", lPerson, "IDWRSchedulePerson", lSP, "IDWRShift", lShift, "BeginDate", New Date(2024, 5, lDay), "CountAsHoliday", 0,
-                        "ActualTime", 480, "ActualTimeE", 0, "ActualTimeN", 0, "HolidayTime", 0, "LunchBreakTime", 0, "WorkHours", 8, "CalendarWorkHours", 8, "UnusedRestHours", 0, "PlannedShiftDiff", 0, "RestHours", 0)
+            lServer.Add("WRScheduleRec", "IDWRPerson", lPerson, "IDWRSchedulePerson", lSP, "IDWRShift", lShift, "IDPlannedShift", lShift, "BeginDate", New Date(2024, 5, lDay), "ActualTime", #8:00:00 AM#)
         Next
         lServer.SetOption("Wages", "SchedulePayAccount", lAccount)
         lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
@@ -81,6 +80,19 @@ Public Class RegisterTests
         Assert.Equal(16D, CDec(lRow.Field("HourCount")))
         Assert.Equal(2D, CDec(lRow.Field("DayCount")))
         Assert.Equal(200D, CDec(lRow.Field("Amount")))
+    End Sub
+
+    <Fact>
+    Public Sub HoldbackCategoryRelationKeepsOneCategoryOfAKind()
+        Dim lServer As New TestServer
+        Dim lHoldback As Integer = lServer.Add("WRPayHoldback", "Code", "H1", "Name", "Union")
+        lServer.Add("WRPayHoldbackCatRel", "IDWRPayHoldback", lHoldback, "IDWRPayHoldbackCat", lServer.Add("WRPayHoldbackCat", "Category", "Kind"))
+        Dim lSameKind As Integer = lServer.Add("WRPayHoldbackCat", "Category", "Kind")
+        Dim lRel As ISAFObject = lServer.Server.InitObject("WRPayHoldbackCatRel", "", "0=1")
+        lRel.AddNew()
+        lRel.Field("IDWRPayHoldback") = lHoldback : lRel.Field("IDWRPayHoldbackCat") = lSameKind
+        Assert.False(lRel.Update())
+        Assert.Equal("Err_CatRel", Mellaria.SAF.Host.Program.Refusal(lRel))
     End Sub
 
     <Fact>
