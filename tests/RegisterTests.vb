@@ -75,7 +75,10 @@ Public Class RegisterTests
             lServer.Add("WRScheduleRec", "IDWRPerson", lPerson, "IDWRSchedulePerson", lSP, "IDWRShift", lShift, "IDPlannedShift", lShift, "BeginDate", New Date(2024, 5, lDay), "ActualTime", #8:00:00 AM#)
         Next
         lServer.SetOption("Wages", "SchedulePayAccount", lAccount)
+        ' Run again (the host answers Yes to making the document anew): one document with its rows.
         lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
+        lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
+        Assert.Equal(1L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WDocument")))
         Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT R.HourCount, R.DayCount, R.Amount FROM WDocumentRow R INNER JOIN WRSchedulePerson SP ON SP.IDWDocument=R.IDWDocument WHERE SP.ID=" & lSP)
         Assert.Equal(16D, CDec(lRow.Field("HourCount")))
         Assert.Equal(2D, CDec(lRow.Field("DayCount")))
