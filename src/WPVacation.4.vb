@@ -46,7 +46,7 @@ Partial Public Class WPVacation
             Case "UpdateTableStruc"
                 Return UpdateTableStruc(params)
             Case "MakeReport"
-                Return CalculateDisabilityReport(params)
+                Return MakeReport(params)
             Case Else
                 ' pID is not forwarded here. The data layer sees it only if it was copied into
                 ' params above.

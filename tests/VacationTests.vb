@@ -59,4 +59,38 @@ Public Class WPVacationJobTests
         Assert.False(lVacation.Update())
         Assert.Contains("Err_MustHaveAValue", Mellaria.SAF.Host.Program.Refusal(lVacation))
     End Sub
+
+    ''' <summary>Two persons paid 1000/1200 and 2000/2400 in May and June 2024, on vacation 8-12 and 15-19 July; P2 took 4-8 March too and keeps a balance of 28 days a year.</summary>
+    Private Function VacationReport(ByVal pServer As TestServer, ByVal pBalance As Boolean) As Integer
+        Dim lPay As Integer = pServer.Add("WRPayAccount", "Code", "PAY", "Name", "Pay", "Type", "A")
+        Dim lDoc As Integer = pServer.Add("WDAccount", "DocDate", #6/30/2024#, "BeginDate", #5/1/2024#, "EndDate", #6/30/2024#)
+        For lPerson As Integer = 1 To 2
+            pServer.Add("WRPerson", "Code", "P" & lPerson, "Name", "P" & lPerson, "WorkBeginDate", #1/1/2020#)
+            pServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "IDWRPayAccount", lPay, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "Amount", 1000 * lPerson)
+            pServer.Add("WDocumentRow", "IDWDocument", lDoc, "IDWRPerson", lPerson, "IDWRPayAccount", lPay, "BeginDate", #6/1/2024#, "EndDate", #6/30/2024#, "Amount", 1200 * lPerson)
+            pServer.Add("WRPersonVacation", "IDWRPerson", lPerson, "BeginDate", New Date(2024, 7, 7 * lPerson + 1), "EndDate", New Date(2024, 7, 7 * lPerson + 5))
+        Next
+        pServer.Add("WRPersonVacation", "IDWRPerson", 2, "BeginDate", #3/4/2024#, "EndDate", #3/8/2024#)
+        pServer.Add("WRPersonVBalance", "IDWRPerson", 2, "BeginDate", #1/1/2024#, "TariffVacation", 28, "VacationBalance", 2)
+        VacationReport = pServer.Add("WPVacation", "Type", "V", "AccountBegDate", #5/1/2024#, "AccountEndDate", #6/30/2024#, "BeginDateFrom", #7/1/2024#, "BeginDateTo", #7/31/2024#, "WRPayAccountIDs", CStr(lPay), "CalculateBalance", pBalance, "VacationBalanceBegin", #1/1/2024#)
+        pServer.Run("WPVacation", "MakeReport", VacationReport)
+    End Function
+
+    <Fact>
+    Public Sub VacationReportPaysTheVacationDaysAtTheDayPayOfTheEarnings()
+        Dim lServer As New TestServer
+        VacationReport(lServer, False)
+        ' 2200 and 4400 over the 61 days of May and June; 5 days each.
+        Assert.Equal("V 5.0 36.07 180.35|V 5.0 72.13 360.65", CStr(lServer.Scalar("SELECT group_concat(VacationType || ' ' || VacationDays || ' ' || DayAmount || ' ' || VacationAmount, '|') FROM (SELECT * FROM WPVacationRow ORDER BY IDWRPerson)")))
+        Assert.Equal(2L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WPVacationMonth")))
+    End Sub
+
+    <Fact>
+    Public Sub VacationBalanceTakesTheTariffLessTheDaysUsed()
+        Dim lServer As New TestServer
+        Dim lVacation As Integer = VacationReport(lServer, True)
+        ' 2 carried in + 28 - 5 used in March - 5 now.
+        Assert.Equal("5.0 20.0", CStr(lServer.Scalar("SELECT UsedVacation || ' ' || VacationBalance FROM WPVacationRow WHERE IDWRPerson=2")))
+        Assert.Equal("2 2024 28.0 10.0", CStr(lServer.Scalar("SELECT IDWRPerson || ' ' || YearNum || ' ' || TVacationDays || ' ' || VacationDays FROM WPVacationYear WHERE IDWPVacation=" & lVacation)))
+    End Sub
 End Class
