@@ -24,6 +24,19 @@ Public Class RegisterTests
     End Sub
 
     <Fact>
+    Public Sub DuplicateCodeIsRefusedWithItsMessage()
+        Dim lServer As New TestServer
+        For Each lKind As String In New String() {"WRHoliday", "WRSchedule", "WRFormula", "WRIncome", "WROECD", "WRPayAccountCat", "WQList", "WQStatement"}
+            lServer.Add(lKind, "Code", "C1", "Name", "One")
+            Dim lDuplicate As ISAFObject = lServer.Server.InitObject(lKind, "", "0=1")
+            lDuplicate.AddNew()
+            lDuplicate.Field("Code") = "C1" : lDuplicate.Field("Name") = "Two"
+            Assert.False(lDuplicate.Update())
+            Assert.Contains("Err_NotUnique", Mellaria.SAF.Host.Program.Refusal(lDuplicate))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub CreateNewYearMovesEasterAndPentecost()
         Dim lServer As New TestServer
         Dim lFirst As Integer = lServer.Add("WRHoliday", "Code", "2024NY", "Name", "New Year", "BeginDate", #1/1/2024#)

@@ -642,7 +642,10 @@ Namespace Mellaria.SAF.Server
 
         Public Sub let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
             Select Case CInt(pIndex)
-                Case AttrError : mErrorDescription = CStr(pValue)
+                Case AttrError
+                    ' An error text set on the record (a refused save) marks it invalid too.
+                    mErrorDescription = CStr(pValue)
+                    If mErrorDescription <> "" Then mValid = False
                 Case AttrValid : mValid = CBool(pValue)
                 Case AttrIsNew
                 Case Else : mAttributes(pIndex) = pValue

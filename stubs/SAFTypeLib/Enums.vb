@@ -5,7 +5,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         AClusteredIndex = 100
         ADelete = 101
         AErrorDescription = 37
-        AErrorNumber = 102
+        AErrorNumber = 22
         AF_OA_ERRORDESCRIPTION = 37
         AF_OA_IS_CLOSED = 103
         AF_OA_IS_NEW = 6
@@ -80,7 +80,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ErrorDescription = 37
         Errors = 37
         ErrorText = 37
-        ErrorTextFocus = 148
+        ErrorTextFocus = 22
         ftAddNewMode = 6
         ftClusterOptions = 55
         ftDebugMode = 149
@@ -185,7 +185,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAF_OA_MARKNEW = 207
         SAF_OA_MARKOLD = 208
         SAF_OA_OBJECT_CATEGORY = 209
-        SAF_OA_ONSYSTEM = 210
+        SAF_OA_ONSYSTEM = 22
         SAF_OA_REMOVEFROMREVISIONS = 211
         SAF_OA_SERVERREVISION = 212
         SAF_OA_SUBCLASSES = 213
@@ -208,7 +208,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFAttr_CanExistOutOfGroup = 226
         SAFAttr_Close = 227
         SAFAttr_CodeAuthorizations = 228
-        SAFAttr_Enabled = 229
+        SAFAttr_Enabled = 22
         SAFAttr_ErrorDescription = 37
         SAFAttr_IsGroup = 230
         SAFAttr_ReadWriteThrough = 231
@@ -373,13 +373,13 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFObjectAttributeDELETING = 336
         SAFObjectAttributeDescription = 37
         SAFObjectAttributeErrorDescription = 37
-        SAFObjectAttributeErrorDetected = 337
+        SAFObjectAttributeErrorDetected = 22
         SAFObjectAttributeFieldsParams = 338
         SAFObjectAttributeForceMemberChanges = 339
         SAFObjectAttributeHELPCONTEXTID = 340
         SAFObjectAttributeIDType = 341
         SAFObjectAttributeIgnoreChangeMemberCascade = 342
-        SAFObjectAttributeIsDirty = 343
+        SAFObjectAttributeIsDirty = 22
         SAFObjectAttributeIsValid = 22
         SAFObjectAttributeKeyDefinition = 55
         SAFObjectAttributeLinked = 344
@@ -526,7 +526,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sfoCreatePermission = 442
         sfoDefaultIndex = 55
         sfoDeletePermission = 443
-        sfoEditMode = 444
+        sfoEditMode = 22
         sfoErrorDescription = 37
         sfoExtraSearch = 55
         sfoHelpFile = 445
