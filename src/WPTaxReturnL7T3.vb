@@ -140,7 +140,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V4"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -156,7 +156,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V6"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -164,7 +164,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V6REF"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -172,7 +172,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V7"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -180,7 +180,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V7REF"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -188,7 +188,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V8"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)
@@ -196,7 +196,7 @@ Public Class WPTaxReturnL7T3
             fld = .newField
             With fld
                 .Name = "V8REF"
-                .FType = SAFDataType.sdtDATETIME
+                .FType = SAFDataType.sdtCurrency
                 .Attributes(ISAFFieldAttributeEnum.sfaCalculated) = True
             End With
             .Add(fld)

@@ -46,7 +46,7 @@ Public Class WPTaxReturnL7T4
                 If ExistsTable(mSAFConnect, "WPTaxReturnL7T4") Then
                     ' If the probe query on V6 and V7 succeeds, all seven columns are copied
                     ' unchanged. Otherwise V3 becomes an empty string, and V4, V6 and V7 become 0.
-                    If RunQuery(mSAFConnect, "SELECT TOP 1 V6, V7 FROM WPTaxReturnL6T4") Then
+                    If RunQuery(mSAFConnect, "SELECT TOP 1 V6, V7 FROM WPTaxReturnL7T4") Then
                         mSAFConnect.ExecuteSQL("INSERT INTO tmpWPTaxReturnL7T4 (V1, V2, V3, V4, V5, V6, V7) SELECT V1, V2, V3, V4, V5, V6, V7 FROM WPTaxReturnL7T4", Normal)
                     Else
                         mSAFConnect.ExecuteSQL("INSERT INTO tmpWPTaxReturnL7T4 (V1, V2, V3, V4, V5, V6, V7) SELECT V1, V2, '', 0, V5, 0, 0 FROM WPTaxReturnL7T4", Normal)
@@ -164,7 +164,7 @@ Public Class WPTaxReturnL7T4
         wFld = wFields.newField
         With wFld
             .Name = "V3"
-            .FType = SAFDate
+            .FType = SAFCurrency
             .Attributes(dbFldRequired) = True
         End With
         wFields.Add(wFld)
@@ -180,7 +180,7 @@ Public Class WPTaxReturnL7T4
         wFld = wFields.newField
         With wFld
             .Name = "V5"
-            .FType = SAFDate
+            .FType = SAFCurrency
             .Attributes(dbFldRequired) = True
         End With
         wFields.Add(wFld)
@@ -188,7 +188,7 @@ Public Class WPTaxReturnL7T4
         wFld = wFields.newField
         With wFld
             .Name = "V5REF"
-            .FType = SAFDate
+            .FType = SAFCurrency
             .Attributes(dbFldRequired) = True
         End With
         wFields.Add(wFld)

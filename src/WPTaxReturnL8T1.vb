@@ -146,7 +146,7 @@ Public Class WPTaxReturnL8T1
         lvField = lvFields.newField
         With lvField
             .Name = "V7"
-            .FType = Mellaria.SAF.SAFTypeLibNET.SAFDataType.saftDouble
+            .FType = Mellaria.SAF.SAFTypeLibNET.SAFDataType.saftDate
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.saffaUserUpdate) = True
         End With
         lvFields.Add(lvField)

@@ -73,6 +73,31 @@ Public Class WPTaxReturnJobTests
     End Sub
 
     <Fact>
+    Public Sub AnnexDatesAndAmountsKeepTheirTypes()
+        Dim lServer As New TestServer
+        Dim lReturn As Integer = lServer.Add("WPTaxReturn", "DocDate", #5/31/2009#)
+        lServer.Add("WPTaxReturnL6T5", "V1", "Smith", "V5", #5/10/2009#, "V6", 1000, "V7", 100, "V9", 50)
+        lServer.Run("WPTaxReturn", "CountTaxReturnExtras_09", lReturn)
+        Assert.Equal(150D, CDec(lServer.Scalar("SELECT L6T5V10 FROM WPTaxRetExtras2_09 WHERE IDWPTaxReturn=" & lReturn)))
+        lServer.Run("WPTaxReturnL7T3", "AfterUpdate", lServer.Add("WPTaxReturnL7T3", "V1", "A", "V5", #5/10/2009#, "V6", 250))
+        Assert.Equal(250D, CDec(lServer.Scalar("SELECT V6 FROM WPTaxReturnL7T3")))
+    End Sub
+
+    <Fact>
+    Public Sub OldL7T4KeepsItsColumnsThroughUpdateTableStruc()
+        Dim lServer As New TestServer
+        lServer.Server.SAFConnect.ExecuteSQL("DROP TABLE WPTaxReturnL7T4")
+        lServer.Server.SAFConnect.ExecuteSQL("CREATE TABLE WPTaxReturnL7T4 (ID INTEGER PRIMARY KEY, V1 nvarchar(255), V2 nvarchar(255), V3 nvarchar(255), V4 money, V5 datetime, V6 int, V7 int)")
+        lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO WPTaxReturnL7T4 (V1, V2, V3, V4, V5, V6, V7) VALUES ('Firm', 'EE', 'Dividend', 300, '2009-05-10 00:00:00', 40, 60)")
+        lServer.SetOption("Database", "LastStrucChange", 38000)
+        lServer.Run("WPTaxReturnL7T4", "UpdateTableStruc", 0, "Action", "Update_Table")
+        lServer.Run("WPTaxReturnL7T3", "UpdateTableStruc", 0, "Action", "Update_View")
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT * FROM WPTaxReturnL7T3")
+        Assert.Equal("Dividend", CStr(lRow.Field("V3")))
+        Assert.Equal(New Decimal() {300, 40, 60}, New Decimal() {CDec(lRow.Field("V4")), CDec(lRow.Field("V6")), CDec(lRow.Field("V8"))})
+    End Sub
+
+    <Fact>
     Public Sub ReturnWithoutDocDateIsRefused()
         Dim lServer As New TestServer
         Dim lReturn As ISAFObject = lServer.Server.InitObject("WPTaxReturn", "", "0=1")

@@ -993,7 +993,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         enuSAFDTTextValue = 10
         FieldTypeAutonumber = 4
         FieldTypeCurrency = 5
-        FieldTypeDouble = 20
+        FieldTypeDouble = 8
         FieldTypeLongInt = 4
         FieldTypeString = 10
         FldTypeCurrency = 5
@@ -1010,7 +1010,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ftCurrency = 5
         ftDescription = 10
         ftInteger = 4
-        ftLargeInteger = 4
+        ftLargeInteger = 8
         ftLink = 1000
         ftLongInteger = 4
         ftMoney = 10
@@ -1027,7 +1027,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Reference = 1000
         saCharFixed = 10
         saDate = 8
-        saf_Currency = 5
+        saf_Currency = 8
         saf_Double = 20
         saf_FixedString = 10
         SAF_FLOAT = 20
@@ -1079,7 +1079,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFDateTime = 8
         SAFDateTimeType = 8
         SAFDDate = 8
-        SAFDecimal = 5
+        SAFDecimal = 8
         SAFDECIMALDataType = 5
         SAFDefAmount = 5
         SAFDefBoolean = 11
@@ -1199,7 +1199,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sdtCurrency = 5
         sdtDateTime = 8
         sdtDoubleWord = 20
-        sdtFLOAT = 20
+        sdtFLOAT = 8
         sdtINT = 4
         sdtInteger = 4
         sdtLong = 4
