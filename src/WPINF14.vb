@@ -103,14 +103,14 @@ Imports Mellaria.SAF.ServFunctions
                         GoTo CleanUp
                     Else
                         If lTempTable = "WDAccount" Then
-                            lDtmpPeriod = "PayoutDate"
+                            lDtmpPeriod = "case when D.PayoutDate>cast('1899-12-30T00:00:00' as datetime) then D.PayoutDate else D.DocDate end"
                             ' For account documents, PayoutDate decides the period. A PayoutDate
                             ' equal to 1899-12-30 is taken as unset, and DocDate is used for that
                             ' row instead.
                             lDthPeriod = " AND ((D.PayoutDate>cast('1899-12-30T00:00:00' as datetime) and D.PayoutDate BETWEEN " & SQLDate(.Field("BeginDate"), False, False) & " AND " & SQLDate(.Field("EndDate"), False, False) & ")" & vbNewLine & _
                                 "       or (D.PayoutDate=cast('1899-12-30T00:00:00' as datetime) and D.DocDate BETWEEN " & SQLDate(.Field("BeginDate"), False, False) & " AND " & SQLDate(.Field("EndDate"), False, False) & "))"
                         Else
-                            lDtmpPeriod = "DocDate"
+                            lDtmpPeriod = "D.DocDate"
                             lDthPeriod = " AND D.DocDate BETWEEN " & SQLDate(.Field("BeginDate"), False, False) & " AND " & SQLDate(.Field("EndDate"), False, False)
                         End If
                         
@@ -165,22 +165,22 @@ Imports Mellaria.SAF.ServFunctions
                             "   , floor((row_number() over (order by A.IDWRPerson, A.ID)-1)/5)+1" & vbNewLine & _
                             "FROM (" & lAutoSQL & ") A" & vbNewLine & _
                             "	LEFT JOIN (" & vbNewLine & _
-                            "		SELECT R.IDWRPerson, YEAR(D." & lDtmpPeriod & ") AS YearA, MONTH(D." & lDtmpPeriod & ") AS MonthA, 0 AS YearN, 0 AS MonthN" & vbNewLine & _
+                            "		SELECT R.IDWRPerson, YEAR(" & lDtmpPeriod & ") AS YearA, MONTH(" & lDtmpPeriod & ") AS MonthA, 0 AS YearN, 0 AS MonthN" & vbNewLine & _
                             "			, SUM(R.AmountBase) AS AmountA, SUM(R.AmountRef) AS AmountARef" & vbNewLine & _
                             "			, case when SUM(R.AmountBase)>" & lPayBaseAmt & " then SUM(R.AmountBase)-" & lPayBaseAmt & " else 0 end AS EAmountA" & vbNewLine & _
                             "			, case when SUM(R.AmountRef)>" & lPayBaseRefAmt & " then SUM(R.AmountRef)-" & lPayBaseRefAmt & " else 0 end AS EAmountARef" & vbNewLine & _
                             "			, 0 AS AmountN, 0 AS AmountNRef, 0 AS EAmountN, 0 AS EAmountNRef" & vbNewLine & _
                             "		FROM " & lTempTable & " D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument" & vbNewLine & _
                             "		WHERE " & lPayBaseFilter & lDthPeriod & vbNewLine & _
-                            "		GROUP BY R.IDWRPerson, YEAR(D." & lDtmpPeriod & "), MONTH(D." & lDtmpPeriod & ")" & vbNewLine & _
-                            "		UNION ALL SELECT R.IDWRPerson, 0 AS YearA, 0 AS MonthA, YEAR(D." & lDtmpPeriod & ") AS YearN, MONTH(D." & lDtmpPeriod & ") AS MonthN" & vbNewLine & _
+                            "		GROUP BY R.IDWRPerson, YEAR(" & lDtmpPeriod & "), MONTH(" & lDtmpPeriod & ")" & vbNewLine & _
+                            "		UNION ALL SELECT R.IDWRPerson, 0 AS YearA, 0 AS MonthA, YEAR(" & lDtmpPeriod & ") AS YearN, MONTH(" & lDtmpPeriod & ") AS MonthN" & vbNewLine & _
                             "			, 0 AS AmountA, 0 AS AmountARef, 0 AS EAmountA, 0 AS EAmountARef" & vbNewLine & _
                             "			, SUM(R.AmountBase) AS AmountN, SUM(R.AmountRef) AS AmountNRef" & vbNewLine & _
                             "			, case when SUM(R.AmountBase)>" & lPayRefAmt & " then SUM(R.AmountBase)-" & lPayRefAmt & " else 0 end AS EAmountN" & vbNewLine & _
                             "			, case when SUM(R.AmountRef)>" & lPayRefRefAmt & " then SUM(R.AmountRef)-" & lPayRefRefAmt & " else 0 end AS EAmountNRef" & vbNewLine & _
                             "		FROM " & lTempTable & " D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument" & vbNewLine & _
                             "		WHERE " & lPayRefFilter & lDthPeriod & vbNewLine & _
-                            "		GROUP BY R.IDWRPerson, YEAR(D." & lDtmpPeriod & "), MONTH(D." & lDtmpPeriod & ")" & vbNewLine & _
+                            "		GROUP BY R.IDWRPerson, YEAR(" & lDtmpPeriod & "), MONTH(" & lDtmpPeriod & ")" & vbNewLine & _
                             "			) R ON A.IDWRPerson=R.IDWRPerson AND ((A.YearNum=R.YearA AND A.MonthNum=R.MonthA) OR (A.YearNum=R.YearN AND A.MonthNum=R.MonthN))" & vbNewLine & _
                             "GROUP BY A.IDWRPerson, A.ID" & vbNewLine & _
                             "HAVING NOT (isnull(SUM(R.AmountA),0)=0 AND isnull(SUM(R.AmountN),0)=0)"

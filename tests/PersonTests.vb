@@ -86,6 +86,18 @@ Public Class WPINF14JobTests
     End Sub
 
     <Fact>
+    Public Sub AccountWithoutPayoutDateCountsInItsDocumentsMonth()
+        Dim lServer As New TestServer
+        Dim lReport As Integer = Report(lServer, #1/1/2024#, #12/31/2024#)
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P2", "Name", "P2")
+        lServer.Add("WRPersonAuto", "IDWRPerson", lPerson, "BeginDate", #1/1/2024#)
+        lServer.Add("WDocumentRow", "IDWDocument", lServer.Add("WDAccount", "DocDate", #4/30/2024#), "IDWRPerson", lPerson, "IDWRPayAccount", 1, "Amount", 5000)
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WPINF14 SET WRPayAccountNIDs='1'")
+        lServer.Run("WPINF14", "MakeReport", lReport)
+        Assert.Equal(5000D, CDec(lServer.Scalar("SELECT AmountN FROM WPINF14Row WHERE IDWRPerson=" & lPerson)))
+    End Sub
+
+    <Fact>
     Public Sub QuartersReportGivesTheLoans()
         Dim lServer As New TestServer
         Dim lReport As Integer = Report(lServer, #4/1/2024#, #6/30/2024#)
