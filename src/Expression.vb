@@ -121,12 +121,12 @@ Friend Class Expression
     End Function
 
     Private Function Term() As ParserOB
-        Term = Power()
+        Term = Unary()
         Do
             Select Case TakeOperator("*", "/")
-                Case "*" : Term = Operand(NumberOf(Term) * NumberOf(Power()))
+                Case "*" : Term = Operand(NumberOf(Term) * NumberOf(Unary()))
                 Case "/"
-                    Dim lLeft As Decimal = NumberOf(Term), lRight As Decimal = NumberOf(Power())
+                    Dim lLeft As Decimal = NumberOf(Term), lRight As Decimal = NumberOf(Unary())
                     If lRight = 0 Then Throw New FormulaException("Division by zero")
                     Term = Operand(lLeft / lRight)
                 Case Else : Exit Function
@@ -134,9 +134,12 @@ Friend Class Expression
         Loop
     End Function
 
+    ' As in Basic, ^ binds tighter than a sign and groups left to right: -2^2 is -4, 2^3^2 is 64.
     Private Function Power() As ParserOB
-        Power = Unary()
-        If TakeOperator("^") <> "" Then Power = Operand(CDec(Math.Pow(NumberOf(Power), NumberOf(Power()))))
+        Power = Primary()
+        Do While TakeOperator("^") <> ""
+            Power = Operand(CDec(Math.Pow(NumberOf(Power), NumberOf(If(TakeOperator("-") <> "", Operand(-NumberOf(Primary())), Primary())))))
+        Loop
     End Function
 
     Private Function Unary() As ParserOB
@@ -144,7 +147,7 @@ Friend Class Expression
             Case "-" : Return Operand(-NumberOf(Unary()))
             Case "+" : Return Operand(NumberOf(Unary()))
         End Select
-        Return Primary()
+        Return Power()
     End Function
 
     Private Function Primary() As ParserOB

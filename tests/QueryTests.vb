@@ -18,14 +18,39 @@ Public Class WQJobTests
         lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 1, "ReportVar", "GROSS", "QuantField", "Amount", "IDWQList", lList)
         lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 2, "ReportVar", "DAYS", "QuantField", "PeriodCalendarDays")
         lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 3, "ReportVar", "NET", "Formula", "GROSS - DAYS * 10")
-        lServer.Run("WQStatement", "MakeQuery", lStatement, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#)
-        Dim lAmounts As ISAFObject = lServer.Server.InitObject("SELECT Amount FROM WPStatmAmount WHERE IDWQStatement=" & lStatement & " ORDER BY SortNo")
+        Assert.Equal(New Decimal() {1500, 31, 1190}, Amounts(lServer, lStatement))
+    End Sub
+
+    ''' <summary>Runs the statement over May 2024 and gives its amounts in row order.</summary>
+    Private Function Amounts(ByVal pServer As TestServer, ByVal pStatement As Integer) As Decimal()
+        pServer.Run("WQStatement", "MakeQuery", pStatement, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#)
+        Dim lAmounts As ISAFObject = pServer.Server.InitObject("SELECT Amount FROM WPStatmAmount WHERE IDWQStatement=" & pStatement & " ORDER BY SortNo")
         Dim lValues As New List(Of Decimal)
         Do While Not lAmounts.EOF
             lValues.Add(CDec(lAmounts.Field("Amount")))
             lAmounts.NextRec()
         Loop
-        Assert.Equal(New Decimal() {1500, 31, 1190}, lValues.ToArray())
+        Return lValues.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub StatementFormulasTakeBasicsFormsAndValues()
+        Dim lServer As New TestServer
+        Dim lList As Integer = List(lServer)
+        Dim lStatement As Integer = lServer.Add("WQStatement", "Code", "S1", "Name", "Statement")
+        lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 1, "ReportVar", "Sal", "QuantField", "Amount", "IDWQList", lList)
+        lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 2, "ReportVar", "Mix", "Formula", "IIf(Sal > 1000, 1, 0) + Int(Sal / 7) + (Sal Mod 7)")
+        lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 3, "ReportVar", "Big", "Formula", "Sal > 1000")
+        Assert.Equal(New Decimal() {1500, 217, -1}, Amounts(lServer, lStatement))
+    End Sub
+
+    <Fact>
+    Public Sub HavingConditionRefusesTheListByName()
+        Dim lServer As New TestServer
+        Dim lList As Integer = List(lServer)
+        lServer.Add("WQListRow", "IDWQList", lList, "SortNo", 1, "Field", "SUM(Amount)", "Condition", "HAVING", "Argument", "> 2000")
+        Dim lError As Exception = Assert.ThrowsAny(Of Exception)(Sub() lServer.Run("WQList", "MakeQuery", lList, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#))
+        Assert.Contains("HAVING", lError.Message)
     End Sub
 
     <Fact>
@@ -38,7 +63,7 @@ Public Class WQJobTests
         Assert.DoesNotContain("MsgBox", lServer.Host.Output.ToString())
         lServer.Server.SAFConnect.ExecuteSQL("UPDATE WQStatementRow SET Formula='GROSS * (0.8' WHERE ID=" & lNet)
         lServer.Run("WQStatement", "AfterUpdate", lStatement)
-        Assert.Contains("Error in formula definiton", lServer.Host.Output.ToString())
+        Assert.Contains("Error in formula definiton: NET - Expecting )", lServer.Host.Output.ToString())
     End Sub
 
     ''' <summary>A report of the list narrowed by a condition row to the salary account, beside a bonus row.</summary>

@@ -17,6 +17,17 @@ Public Class FormulaParserTests
     End Sub
 
     <Fact>
+    Public Sub PowerGoesBeforeTheSignAndLeftToRight()
+        Dim lServer As New TestServer
+        Dim lParams As ISAFParams = lServer.Server.newISAFParams()
+        ParamsValue(lParams, "SAFServer") = lServer.Server
+        Dim lParser As ISAFParserCallback = New Mellaria.SAF.SAFWages.WQExprParser
+        lParser.Init(lParams)
+        Assert.Equal(-4D, CDec(lParser.Evaluate("-2^2")))
+        Assert.Equal(64D, CDec(lParser.Evaluate("2^3^2")))
+    End Sub
+
+    <Fact>
     Public Sub BadFormulaGivesNothingAndTheErrorText()
         Dim lServer As New TestServer
         Dim lParams As ISAFParams = lServer.Server.newISAFParams()

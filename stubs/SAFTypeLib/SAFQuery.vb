@@ -38,7 +38,8 @@ Namespace Mellaria.SAF.ServFunctions
         End Function
 
         ' The SQL condition of the condition rows: Field, Condition and Argument, joined by AND
-        ' unless a row's Condition is Or; brackets and EXISTS take their text as it is.
+        ' unless a row's Condition is Or; brackets and EXISTS take their text as it is; a +-, DB-CR
+        ' or HAVING row, whose working no caller shows, refuses the list by name.
         Private Function Conditions(ByVal pConnect As ISAFConnect, ByVal pSQL As String, ByVal pRowColumns As List(Of String)) As String
             Dim lWhere As String = "", lJoin As String = ""
             Dim lRS As ISAFObject = pConnect.Parent.InitObject(pSQL)
@@ -54,6 +55,7 @@ Namespace Mellaria.SAF.ServFunctions
                     Case ")"
                         lWhere &= ")"
                     Case "+-", "DB-CR", "HAVING"
+                        Throw New NotSupportedException("The query stand-in can't carry the condition " & lCondition)
                     Case Else
                         Dim lPart As String
                         If lCondition.ToUpperInvariant().Contains("EXISTS") Then
