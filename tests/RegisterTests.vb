@@ -48,6 +48,10 @@ Public Class RegisterTests
         Assert.Equal(#4/20/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025ES'")))
         Assert.Equal(#6/8/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025PE'")))
         Assert.Equal(#1/1/2025#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2025NY'")))
+        ' Run again for the same year: the unique codes refuse it.
+        lServer.Run("WRHoliday", "CreateNewYear", lFirst)
+        Assert.Contains("Err_YearExists", lServer.Host.Output.ToString())
+        Assert.Equal(8L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WRHoliday")))
     End Sub
 
     <Fact>

@@ -240,6 +240,16 @@ Namespace Mellaria.SAF.Server
                         lName & "REF=IFNULL(NEW." & lName & "REF, IFNULL(NEW." & lName & "BASE, NEW." & lName & ")) WHERE rowid=NEW.rowid; END")
                 End If
             Next
+            ' The class's unique keys (the U_... entries with Unique of its index definition) become unique indexes.
+            Dim lKeys As ISAFParams = TryCast(If(mParent, Me).Attributes(CType(55, ISAFObjectAttributeEnum)), ISAFParams)
+            For Each lName As String In If(lKeys Is Nothing, New String() {}, lKeys.Names)
+                If Not lKeys.Item(lName).Exists("Unique") OrElse Not CBool(ServFunctions.ParamsValue(lKeys, lName, "Unique")) Then Continue For
+                Dim lKey As New List(Of String)
+                Do While lKeys.Item(lName).Exists("Field_" & (lKey.Count + 1))
+                    lKey.Add("[" & CStr(ServFunctions.ParamsValue(lKeys, lName, "Field_" & (lKey.Count + 1))) & "]")
+                Loop
+                mConnect.ExecuteSQL("CREATE UNIQUE INDEX IF NOT EXISTS " & lName & " ON " & lTable & " (" & String.Join(", ", lKey) & ")")
+            Next
             If lDocName <> "" Then
                 ' A document deleted from GDocument is gone from its own table too.
                 mConnect.ExecuteSQL("CREATE TRIGGER IF NOT EXISTS GDocument_" & lTable & " AFTER DELETE ON GDocument BEGIN DELETE FROM " & lTable & " WHERE ID=OLD.ID; END")

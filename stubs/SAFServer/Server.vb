@@ -216,7 +216,8 @@ Namespace Mellaria.SAF.Server
         ' The error of a failed statement, with its SQL; SAF_TRACE prints it.
         Friend Shared Function Failure(ByVal pError As SqliteException, ByVal pCommand As SqliteCommand) As Exception
             If Environment.GetEnvironmentVariable("SAF_TRACE") <> "" Then Console.Error.WriteLine("ERROR: " & pError.Message)
-            Return New InvalidOperationException(pError.Message & " in: " & pCommand.CommandText, pError)
+            ' A unique key's violation reads as the database server words it.
+            Return New InvalidOperationException(If(pError.SqliteExtendedErrorCode = 2067, "Cannot insert duplicate key row: ", "") & pError.Message & " in: " & pCommand.CommandText, pError)
         End Function
 
         Public Function GetISAFObjectImpl() As ISAFObject Implements ISAFConnect.GetISAFObjectImpl

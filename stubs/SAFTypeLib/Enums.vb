@@ -2,7 +2,7 @@
 ' names of one meaning share one value, and the values the files fix are kept.
 Namespace Mellaria.SAF.SAFTypeLibNET
     Public Enum ISAFObjectAttributeEnum
-        AClusteredIndex = 100
+        AClusteredIndex = 55
         ADelete = 101
         AErrorDescription = 37
         AErrorNumber = 22
