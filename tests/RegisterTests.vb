@@ -78,6 +78,22 @@ Public Class RegisterTests
     End Sub
 
     <Fact>
+    Public Sub TimeSheetCountTakesHolidaysAndTariffDays()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P1", "Name", "Anna")
+        lServer.Add("WRHoliday", "Code", "H1", "Name", "Spring", "BeginDate", #5/1/2024#)
+        lServer.Add("WRPersonTimeSheet", "IDWRPerson", lPerson, "YearNum", 2024, "MonthNum", 5, "D1", "8", "D2", "8", "D3", "7.5")
+        For lDay As Integer = 1 To 3
+            lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO SAFDay (SAFDate) VALUES (@p0)", , New Object() {New Date(2024, 5, lDay)})
+            lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO Q_PersonCalendarDays (IDWRPerson, SAFDate, TariffDay) VALUES (@p0, @p1, @p2)", , New Object() {lPerson, New Date(2024, 5, lDay), If(lDay < 3, 1, 0)})
+        Next
+        Dim lHolidays As ISAFParams = lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson, "Holidays", True)
+        Assert.Equal("1 8", CStr(ParamsValue(lHolidays, "Days")) & " " & CStr(ParamsValue(lHolidays, "Hours")))
+        Dim lTariff As ISAFParams = lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson, "Tariff", True)
+        Assert.Equal("2 16", CStr(ParamsValue(lTariff, "Days")) & " " & CStr(ParamsValue(lTariff, "Hours")))
+    End Sub
+
+    <Fact>
     Public Sub ScheduleDocumentBuildsTheWageAccount()
         Dim lServer As New TestServer
         lServer.Add("WRHoliday", "Code", "H1", "Name", "Spring Day", "BeginDate", #5/1/2024#)

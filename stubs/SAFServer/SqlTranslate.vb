@@ -29,6 +29,7 @@ Namespace Mellaria.SAF.Server
             s = Regex.Replace(s, "\)\s*\r?\n\s*\r?\n\s*(create|drop)\b", ");" & vbCrLf & "$1", Opt)
             s = Regex.Replace(s, "('(?:[^']|'')*')\s*\+(?!\s*\d)", "$1 ||")
             s = Regex.Replace(s, "(?<![\d\s])\s*\+\s*('(?:[^']|'')*')", " || $1")
+            s = Pivot(s)
             s = MoveTop(s)
             s = UpdateFrom(s)
             s = DeleteFrom(s)
@@ -87,6 +88,28 @@ Namespace Mellaria.SAF.Server
             Dim m As Match = Regex.Match(s, "^\s*DELETE\s+(?!FROM\b)(\w+)\s+FROM\s+(.*)$", Opt Or RegexOptions.Singleline)
             If Not m.Success Then Return s
             Return "DELETE FROM " & TableOf(m.Groups(2).Value, m.Groups(1).Value) & " WHERE rowid IN (SELECT " & m.Groups(1).Value & ".rowid FROM " & m.Groups(2).Value & ")"
+        End Function
+
+        ' (SELECT ... FROM ...) X PIVOT (AGG(v) FOR k IN (K1, ...)) AS A: the subquery's other
+        ' columns grouped, with a column AGG(CASE WHEN k='K1' THEN v END) AS K1 for each key.
+        Private Function Pivot(ByVal s As String) As String
+            Return Regex.Replace(s, "\((?<sub>(?>[^()]+|\((?<d>)|\)(?<-d>))*(?(d)(?!)))\)\s*(?<x>\w+)\s+pivot\s*\(\s*(?<agg>\w+)\s*\(\s*(?<v>\w+)\s*\)\s+for\s+(?<k>\w+)\s+in\s*\((?<keys>[^)]*)\)\s*\)\s*as\s+(?<a>\w+)",
+                Function(m)
+                    Dim lSub As String = m.Groups("sub").Value, lGroup As New List(Of String), lStart As Integer = lSub.IndexOf("select", StringComparison.OrdinalIgnoreCase) + 6
+                    Dim lList As String = lSub.Substring(lStart, TopLevel(lSub, "from", lStart) - lStart)
+                    Do
+                        Dim lComma As Integer = TopLevel(lList, ",", 0)
+                        Dim lName As String = Regex.Match(If(lComma < 0, lList, lList.Substring(0, lComma)), "(\w+)\s*$").Groups(1).Value
+                        If Not lName.Equals(m.Groups("k").Value, StringComparison.OrdinalIgnoreCase) AndAlso Not lName.Equals(m.Groups("v").Value, StringComparison.OrdinalIgnoreCase) Then lGroup.Add(lName)
+                        If lComma < 0 Then Exit Do
+                        lList = lList.Substring(lComma + 1)
+                    Loop
+                    Dim lColumns As New List(Of String)(lGroup)
+                    For Each lKey As String In m.Groups("keys").Value.Split(","c)
+                        lColumns.Add(m.Groups("agg").Value & "(CASE WHEN " & m.Groups("k").Value & "='" & lKey.Trim() & "' THEN " & m.Groups("v").Value & " END) AS " & lKey.Trim())
+                    Next
+                    Return "(SELECT " & String.Join(", ", lColumns) & " FROM (" & lSub & ") " & m.Groups("x").Value & " GROUP BY " & String.Join(", ", lGroup) & ") AS " & m.Groups("a").Value
+                End Function, Opt)
         End Function
 
         ' SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, the LIMIT closing the
