@@ -39,9 +39,11 @@ Public Class WQJobTests
         Dim lList As Integer = List(lServer)
         Dim lStatement As Integer = lServer.Add("WQStatement", "Code", "S1", "Name", "Statement")
         lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 1, "ReportVar", "Sal", "QuantField", "Amount", "IDWQList", lList)
-        lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 2, "ReportVar", "Mix", "Formula", "IIf(Sal > 1000, 1, 0) + Int(Sal / 7) + (Sal Mod 7)")
+        lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 2, "ReportVar", "Mix", "Formula", "IIf(Sal > 1000, 1, 0) + Int(Sal / 7) + (Sal Mod 7)", "Description", "Int(Sal / 7)")
         lServer.Add("WQStatementRow", "IDWQStatement", lStatement, "SortNo", 3, "ReportVar", "Big", "Formula", "Sal > 1000")
         Assert.Equal(New Decimal() {1500, 217, -1}, Amounts(lServer, lStatement))
+        ' The description is stored as written.
+        Assert.Equal("Int(Sal / 7)", CStr(lServer.Scalar("SELECT Description FROM WPStatmAmount WHERE Name='Mix'")))
     End Sub
 
     <Fact>

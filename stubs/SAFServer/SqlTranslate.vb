@@ -14,18 +14,18 @@ Namespace Mellaria.SAF.Server
             s = Regex.Replace(s, "\s+with\s*\(\s*nolock\s*\)", "", Opt)
             s = Regex.Replace(s, "\bdbo\.", "", Opt)
             s = Regex.Replace(s, "(?<![\w'])N'", "'")
-            s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", Opt)
+            s = Outside(s, "\bISNULL\s*\(", "IFNULL(", Opt)
             s = Regex.Replace(s, "IF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*(,\s*'\w+'\s*)?\)\s+IS\s+NOT\s+NULL\s+DROP\s+TABLE\s+\w+", "DROP TABLE IF EXISTS $1", Opt)
             s = Regex.Replace(s, "cast\s*\(\s*'(\d{4}-\d\d-\d\d)T(\d\d:\d\d:\d\d)'\s+as\s+datetime\s*\)", "'$1 $2'", Opt)
             s = Regex.Replace(s, "'(\d{4}-\d\d-\d\d)'", "'$1 00:00:00'")
             s = Regex.Replace(s, "'(\d{4}-\d\d-\d\d)T(\d\d:\d\d:\d\d)'", "'$1 $2'")
-            s = Regex.Replace(s, "\bmoney\b(?!\s+REAL)", "MONEY REAL", Opt)
-            s = Regex.Replace(s, "cast\s*\(\s*([\w.]*Date\w*)\s+as\s+(big)?int\s*\)", "CAST(julianday($1)-julianday('1900-01-01') AS INTEGER)", Opt)
-            s = Regex.Replace(s, "\b(DATEADD|DATEDIFF|DATEPART)\s*\(\s*(\w+)\s*,", "$1('$2',", Opt)
-            s = Regex.Replace(s, "(DATEADD(\((?>[^()]+|(?<o>\()|(?<-o>\)))*(?(o)(?!))\)))\s*([-+])\s*(\d+)(?![\d.])", "DATEADD('d',$3$4,$1)", Opt)
-            s = Regex.Replace(s, "\b([\w.]*Date)\s*([-+])\s*(\d+)(?![\d.])", "DATEADD('d',$2$3,$1)", Opt)
-            s = Regex.Replace(s, "\b([\w.]*Date)\s*-\s*\(\s*DATEPART\('d',\s*\1\s*\)\s*\)\s*\+\s*1", "DATEADD('d',1-DAY($1),$1)", Opt)
-            s = Regex.Replace(s, "/\s*(\d+)(?![\d.\w])", "/$1.0")
+            s = Outside(s, "\bmoney\b(?!\s+REAL)", "MONEY REAL", Opt)
+            s = Outside(s, "cast\s*\(\s*([\w.]*Date\w*)\s+as\s+(big)?int\s*\)", "CAST(julianday($1)-julianday('1900-01-01') AS INTEGER)", Opt)
+            s = Outside(s, "\b(DATEADD|DATEDIFF|DATEPART)\s*\(\s*(\w+)\s*,", "$1('$2',", Opt)
+            s = Outside(s, "(DATEADD(\((?>[^()]+|(?<o>\()|(?<-o>\)))*(?(o)(?!))\)))\s*([-+])\s*(\d+)(?![\d.])", "DATEADD('d',$3$4,$1)", Opt)
+            s = Outside(s, "\b([\w.]*Date)\s*([-+])\s*(\d+)(?![\d.])", "DATEADD('d',$2$3,$1)", Opt)
+            s = Outside(s, "\b([\w.]*Date)\s*-\s*\(\s*DATEPART\('d',\s*\1\s*\)\s*\)\s*\+\s*1", "DATEADD('d',1-DAY($1),$1)", Opt)
+            s = Outside(s, "/\s*(\d+)(?![\d.\w])", "/$1.0")
             s = Regex.Replace(s, "\)\s*\r?\n\s*\r?\n\s*(create|drop)\b", ");" & vbCrLf & "$1", Opt)
             s = Regex.Replace(s, "('(?:[^']|'')*')\s*\+(?!\s*\d)", "$1 ||")
             s = Regex.Replace(s, "(?<![\d\s])\s*\+\s*('(?:[^']|'')*')", " || $1")
@@ -34,6 +34,11 @@ Namespace Mellaria.SAF.Server
             s = UpdateFrom(s)
             s = DeleteFrom(s)
             Return s
+        End Function
+
+        ' A rule for the SQL's own text: the quoted texts stay as written.
+        Private Function Outside(ByVal s As String, ByVal pPattern As String, ByVal pReplacement As String, Optional ByVal pOptions As RegexOptions = RegexOptions.None) As String
+            Return Regex.Replace(s, "(?<text>'(?:[^']|'')*')|" & pPattern, Function(m) If(m.Groups("text").Success, m.Value, m.Result(pReplacement)), pOptions)
         End Function
 
         ' Where a keyword stands outside brackets and quotes, from pStart on; -1 if nowhere.
