@@ -145,14 +145,28 @@ Public Class RegisterTests
     End Sub
 
     <Fact>
+    Public Sub AggregatedHoldbackLeavesNoLinkBehind()
+        Dim lServer As New TestServer
+        Dim lTarget As Integer = lServer.Add("WRPayHoldback", "Code", "H1", "Name", "Kept")
+        Dim lMerged As Integer = lServer.Add("WRPayHoldback", "Code", "H2", "Name", "Merged")
+        lServer.Add("WRPerson", "Code", "P1", "Name", "P1", "IDWRPayHoldback2", lMerged, "IDWRPayHoldback3", lMerged)
+        lServer.Add("WRPayHoldbackRel", "IDWRPayHoldback", lTarget, "IDNotCountHoldback", lMerged)
+        lServer.Run("WRPayHoldback", "AggregateRecords", lMerged, "TargetID", lTarget)
+        Assert.Equal(0L, CLng(lServer.Scalar("SELECT (SELECT COUNT(*) FROM WRPerson WHERE " & lMerged & " IN (IDWRPayHoldback2, IDWRPayHoldback3)) + (SELECT COUNT(*) FROM WRPayHoldbackRel WHERE IDNotCountHoldback=" & lMerged & ")")))
+    End Sub
+
+    <Fact>
     Public Sub PayAccountRelationsOfAnOldDatabaseAreCarriedOver()
         Dim lServer As New TestServer
         lServer.Server.SAFConnect.ExecuteSQL("ALTER TABLE WRPayAccountRel ADD COLUMN IDWRPayAccount INTEGER")
         lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO WRPayAccountRel (ID, IDWRPayAccount, IDWRPayHoldback) VALUES (1, 7, 3), (2, NULL, 3)")
         lServer.SetOption("Database", "LastStrucChange", 38000)
-        lServer.Run("WRPayAccountRel", "UpdateTableStruc", 0, "Action", "Update_Table")
-        lServer.Run("WRPayAccountRel", "UpdateTableStruc", 0, "Action", "Update_View")
+        lServer.Server.Setup(GetType(Mellaria.SAF.SAFWages.WDAccount).Assembly)
         Assert.Equal(7, CInt(lServer.Scalar("SELECT IDNotCountWRPayAccount FROM WRPayAccountRel WHERE ID=1")))
         Assert.Equal(1, CInt(lServer.Scalar("SELECT COUNT(*) FROM WRPayAccountRel")))
+        ' The setup recorded its structure version: a later one leaves the edited link as it is.
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WRPayAccountRel SET IDNotCountWRPayAccount=9")
+        lServer.Server.Setup(GetType(Mellaria.SAF.SAFWages.WDAccount).Assembly)
+        Assert.Equal(9, CInt(lServer.Scalar("SELECT IDNotCountWRPayAccount FROM WRPayAccountRel WHERE ID=1")))
     End Sub
 End Class

@@ -50,7 +50,8 @@ Namespace Mellaria.SAF.Server
 
         ''' <summary>
         ''' Sets the database up: the schema file beside the module (the tables and views of other
-        ''' modules), then every class's UpdateTableStruc, as Update_Table and then Update_View.
+        ''' modules), then every class's UpdateTableStruc, as Update_Table and then Update_View; the
+        ''' option Database/LastStrucChange then holds the day of the update.
         ''' </summary>
         Public Sub Setup(ByVal pModule As Assembly)
             mConnect.ExecuteSQL(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(pModule.Location), "Schema.sql")))
@@ -65,6 +66,8 @@ Namespace Mellaria.SAF.Server
                     lObject.Execute("UpdateTableStruc", lParams)
                 Next
             Next
+            ' The structure is now today's, as the server records after an update.
+            mConnect.SetUserOption(0, "Database", "LastStrucChange", CInt(Date.Today.ToOADate()))
         End Sub
 
         ''' <summary>The module's class whose ProgId is Name_NET.Name (or whose name is Name), or Nothing.</summary>

@@ -269,9 +269,22 @@ Namespace Mellaria.SAF.ServFunctions
             If lTargetID = 0 OrElse lTargetID = pFromID Then Return False
             Dim lConnect As ISAFConnect = pObject.SAFConnect
             Dim lType As String = pObject.SAFType
-            Dim lTables As ISAFObject = lConnect.Parent.InitObject("SELECT m.name AS T FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type='table' AND c.name=@p0 COLLATE NOCASE", "", "", "", 0, New Object() {"ID" & lType})
+            ' The columns that link to the kind: ID<Kind>, ID<Kind>2, ... in any table, and those a
+            ' kind's link fields read the kind's ID from.
+            Dim lTables As ISAFObject = lConnect.Parent.InitObject("SELECT m.name AS T, c.name AS C FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type='table' ORDER BY 1")
+            Dim lTable As String = "", lLinks As New List(Of String)
             Do While Not lTables.EOF
-                lConnect.ExecuteSQL("UPDATE " & CStr(lTables.Field("T")) & " SET ID" & lType & "=@p0 WHERE ID" & lType & "=@p1", , New Object() {lTargetID, pFromID})
+                If CStr(lTables.Field("T")) <> lTable Then
+                    lTable = CStr(lTables.Field("T")) : lLinks.Clear()
+                    Dim lFields As ISAFFields = lConnect.Parent.NewObject(lTable).Fields
+                    For i As Integer = 0 To lFields.Count - 1
+                        If String.Equals(lFields(i).LinkObject, lType, StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(lFields(i).LinkProperty.Name, "ID", StringComparison.OrdinalIgnoreCase) Then lLinks.Add(CStr(lFields(i).LinkProperty.Value).ToUpperInvariant())
+                    Next
+                End If
+                Dim lColumn As String = CStr(lTables.Field("C"))
+                If Text.RegularExpressions.Regex.IsMatch(lColumn, "^ID" & lType & "\d*$", Text.RegularExpressions.RegexOptions.IgnoreCase) OrElse lLinks.Contains(lColumn.ToUpperInvariant()) Then
+                    lConnect.ExecuteSQL("UPDATE " & lTable & " SET [" & lColumn & "]=@p0 WHERE [" & lColumn & "]=@p1", , New Object() {lTargetID, pFromID})
+                End If
                 lTables.NextRec()
             Loop
             lConnect.ExecuteSQL("DELETE FROM " & TableOf(pObject) & " WHERE ID=@p0", , New Object() {pFromID})
