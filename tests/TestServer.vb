@@ -17,12 +17,12 @@ Public Class TestServer
 
     ''' <summary>Adds a record through the kind's object and returns its ID.</summary>
     Public Function Add(ByVal pKind As String, ByVal ParamArray pValues() As Object) As Integer
-        Dim lObject As ISAFObject = Server.InitObject(pKind, "", "0=1")
-        lObject.AddNew()
+        Dim lObject As ISAFObject = Program.NewRecord(Server, pKind, "", Nothing)
         For i As Integer = 0 To pValues.Length - 1 Step 2
             lObject.Field(CStr(pValues(i))) = pValues(i + 1)
         Next
         Assert.True(lObject.Update(), Program.Refusal(lObject))
+        Program.AfterUpdate(Server, lObject)
         Return CInt(lObject.Field("ID"))
     End Function
 

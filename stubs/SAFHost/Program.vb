@@ -5,7 +5,7 @@
 '   SAFHost <db> setup
 '   SAFHost <db> add <Kind> Field=Value ...
 '   SAFHost <db> edit <Kind> <ID> Field=Value ...
-'   SAFHost <db> delete <Kind> <ID>
+'   SAFHost <db> delete <Kind> <ID> [--answer=No]
 '   SAFHost <db> list <Kind> [filter]
 '   SAFHost <db> run <Kind> <Command> <ID> Key=Value ... [--answer=No] [--cancel] [dialog:Key=Value ...] [OB=Up|Down[:ParentField]]
 '
@@ -73,6 +73,8 @@ Namespace Mellaria.SAF.Host
     End Class
 
     Public Module Program
+        ''' <summary>The ID of the form, and of its shortcut, that the example host is.</summary>
+        Public Const HostForm As Integer = 1
 
         ' A command-line value: a date or a number where it reads as one, else the text.
         Public Function Parse(ByVal pText As String, ByVal pNumbers As Boolean) As Object
@@ -111,15 +113,40 @@ Namespace Mellaria.SAF.Host
             Return CStr(pObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum)))
         End Function
 
-        ' Saves the record as the host does: its Update, which checks IsValid before writing.
-        Private Function Save(ByVal pObject As ISAFObject) As Integer
+        ' Saves the record as the host does: its Update, which checks IsValid before writing, then its AfterUpdate.
+        Private Function Save(ByVal pServer As ISAFServer, ByVal pObject As ISAFObject) As Integer
             If Not pObject.Update() Then
                 Console.WriteLine("Refused: " & Refusal(pObject))
                 pObject.CancelUpdate()
                 Return 1
             End If
             Console.WriteLine("Saved " & pObject.SAFType & " ID=" & CStr(pObject.Field("ID")))
+            AfterUpdate(pServer, pObject)
             Return 0
+        End Function
+
+        ''' <summary>The host's part after a save: the record's AfterUpdate with its ID and the record as DocObj.</summary>
+        Public Sub AfterUpdate(ByVal pServer As ISAFServer, ByVal pObject As ISAFObject)
+            Dim lParams As ISAFParams = pServer.newISAFParams()
+            ServFunctions.ParamsValue(lParams, "ID", "1") = CInt(pObject.Field("ID"))
+            ServFunctions.ParamsValue(lParams, "DocObj") = pObject
+            ServFunctions.ParamsValue(lParams, "CallBack") = pServer.SAFConnect.Attributes(ISAFConnectAttributeEnum.CBObject)
+            pObject.Execute("AfterUpdate", lParams)
+        End Sub
+
+        ''' <summary>
+        ''' A kind opened for a new record as the host's form shows it: among the records of the
+        ''' parent that its first link ID names (so a row's AddNew sees its siblings), and with the
+        ''' user and the IDs of the form and its shortcut, which the example host is.
+        ''' </summary>
+        Public Function NewRecord(ByVal pServer As ISAFServer, ByVal pKind As String, ByVal pParent As String, ByVal pParentID As Object) As ISAFObject
+            Dim lObject As ISAFObject = pServer.InitObject(pKind, "", If(pParent = "", "0=1", pParent & "=" & CLng(pParentID)))
+            lObject.AddNew()
+            For Each lName As String In New String() {"IDSAFShortCut", "IDSAFForms"}
+                If lObject.Fields.Exists(lName) Then lObject.Field(lName) = HostForm
+            Next
+            If lObject.Fields.Exists("IDSAFUser") AndAlso CLng(lObject.Field("IDSAFUser")) = 0 Then lObject.Field("IDSAFUser") = pServer.SAFConnect.UserID
+            Return lObject
         End Function
 
         Private Sub SetFields(ByVal pObject As ISAFObject, ByVal pArgs As IEnumerable(Of String))
@@ -143,22 +170,24 @@ Namespace Mellaria.SAF.Host
                         lServer.Setup(GetType(Mellaria.SAF.SAFWages.WDAccount).Assembly)
                         Console.WriteLine("Database set up: " & args(0))
                     Case "add"
-                        Dim lObject As ISAFObject = lServer.InitObject(args(2), "", "0=1")
-                        lObject.AddNew()
+                        Dim lParent As String = If(args.Skip(3).FirstOrDefault(Function(a) a.StartsWith("ID", StringComparison.OrdinalIgnoreCase)), "=")
+                        Dim lObject As ISAFObject = NewRecord(lServer, args(2), lParent.Split("="c)(0), lParent.Split("="c)(1))
                         SetFields(lObject, args.Skip(3))
-                        Return Save(lObject)
+                        Return Save(lServer, lObject)
                     Case "edit"
                         Dim lObject As ISAFObject = lServer.InitObject(args(2), "", "ID=" & CLng(args(3)))
                         If lObject.EOF Then Console.WriteLine("No " & args(2) & " ID=" & args(3)) : Return 1
                         SetFields(lObject, args.Skip(4))
-                        Return Save(lObject)
+                        Return Save(lServer, lObject)
                     Case "delete"
                         Dim lObject As ISAFObject = lServer.InitObject(args(2), "", "ID=" & CLng(args(3)))
                         If lObject.EOF Then Console.WriteLine("No " & args(2) & " ID=" & args(3)) : Return 1
-                        lObject.Delete()
+                        If args.Skip(4).Contains("--answer=No", StringComparer.OrdinalIgnoreCase) Then lHost.Answer = SAFMsgBoxResult.saf_vbNo
+                        If Not lObject.Delete() Then Console.WriteLine("Refused: " & CStr(lObject.Attributes(CType(SAFData.AttrError, ISAFObjectAttributeEnum)))) : Return 1
                         Console.WriteLine("Deleted " & args(2) & " ID=" & args(3))
                     Case "list"
-                        Dim lObject As ISAFObject = lServer.InitObject(args(2), "ID", If(args.Length > 3, args(3), ""))
+                        Dim lObject As ISAFObject = lServer.InitObject(args(2), "", If(args.Length > 3, args(3), ""))
+                        If lObject.Fields.Exists("ID") Then lObject.Order = "ID" : lObject.Requery()
                         Do While Not lObject.EOF
                             PrintRecord(lObject)
                             lObject.NextRec()

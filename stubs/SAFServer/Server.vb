@@ -111,7 +111,7 @@ Namespace Mellaria.SAF.Server
             Dim lObject As ISAFObject = NewObject(pName)
             lObject.Order = If(pOrder, "")
             lObject.Filter = If(pFilter, "")
-            lObject.Requery()
+            lObject.Init()
             Return lObject
         End Function
     End Class
