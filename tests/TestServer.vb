@@ -8,9 +8,10 @@ Imports Mellaria.SAF.ServFunctions
 Public Class TestServer
     Public ReadOnly Server As SAFServer
     Public ReadOnly Host As New HostCallback
+    Public ReadOnly DatabaseFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "wages-" & Guid.NewGuid().ToString("N") & ".db")
 
     Public Sub New()
-        Server = New SAFServer(IO.Path.Combine(IO.Path.GetTempPath(), "wages-" & Guid.NewGuid().ToString("N") & ".db"))
+        Server = New SAFServer(DatabaseFile)
         Server.Setup(GetType(Mellaria.SAF.SAFWages.WDAccount).Assembly)
         Server.SAFConnect.Attributes(ISAFConnectAttributeEnum.CBObject) = Host
     End Sub
