@@ -13,9 +13,10 @@ Partial Public Class WDHoldback
     ''' narrows the source documents (alias D) or the deduction types (alias H).
     ''' A payout takes the rows of the holdback documents that GDocRel links to it.
     ''' A holdback document takes the rows of the period's account documents, then one row per
-    ''' person and deduction type: the person's fixed amount, else TaxPercent of the counted
-    ''' amounts (pay accounts that WRPayAccountRel does not exclude, less the tax-free amount
-    ''' when asked and less the deductions that WRPayHoldbackRel names), rounded to MinValue.
+    ''' person and deduction type: the person's fixed amount, else the formula (the person's, else
+    ''' the type's; S is the counted amount) or TaxPercent of the counted amounts (pay accounts
+    ''' that WRPayAccountRel does not exclude, less the tax-free amount when asked and less the
+    ''' deductions that WRPayHoldbackRel says the type does not count), rounded to MinValue.
     ''' Deduction types are taken in SortPayHoldback's order, so a deduction that others count
     ''' is there before them.
     ''' </summary>
@@ -24,13 +25,15 @@ Partial Public Class WDHoldback
                                         ByVal FixedQuantity As Decimal, ByVal IsTaxFreeIncome As Boolean, ByVal FromSourceDoc As Boolean) As String
         Const RowColumns As String = "DayCount, HourCount, Description, SortNo, Amount, AmountBase, AmountRef, AccountAmount, AccountAmountBase, AccountAmountRef" &
             ", TaxFreeAmount, TaxFreeAmountBase, TaxFreeAmountRef, Quantity, BeginDate, EndDate, IDWRPerson, IDWRPayAccount, IDWRPayHoldback, IDWorker" &
-            ", IDGRDepartment, IDGRProject, IDGRArticle, IDGRCompany, IDDRStore, IDBRAccount, IDInterimAccount, IDExpenseAccount, IDWRIncome, IDWROECD"
+            ", IDGRDepartment, IDGRProject, IDGRArticle, IDGRCompany, IDDRStore, IDBRAccount, IDInterimAccount, IDExpenseAccount, IDWRIncome, IDWROECD, NoPayout" &
+            ", IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5"
         Dim SourceDoc As String = If(DocName = "WDPayout", "WDHoldback", "WDAccount")
         Dim Period() As Object = {DocID, BeginDate, EndDate, PayoutDate, FixedAmount, FixedQuantity}
         Dim HoldbackList As String = "tmpPayHoldbackList_" & mSAFConnect.UserID
         Dim DocFilter As String = If(InStr(HoldbackFilter, "D.") > 0, HoldbackFilter, "")
         Dim TypeFilter As String = If(DocFilter = "", HoldbackFilter, "")
         Dim Rows As ISAFObject
+        Dim ParserParams As SAFParamsTypeLib.ISAFParams, Parser As WQExprParser
         On Error GoTo Err_Handler
 
         mSAFConnect.ExecuteSQL("INSERT INTO WDocumentRow (IDWDocument, " & RowColumns & ")" & vbCrLf &
@@ -45,10 +48,15 @@ Partial Public Class WDHoldback
         mSAFConnect.ExecuteSQL("CREATE TABLE " & HoldbackList & " (HoldbackID int, SortNo int, HoldbackLevel smallint, [Type] nvarchar(10), TaxPercent money)")
         SortPayHoldback(False, HoldbackList)
         If Not CallBack Is Nothing Then CallBack.Notify(1001, enuSAFNotifies.saftProgress)
+        ParserParams = mSAFConnect.Parent.newISAFParams
+        ParamsValue(ParserParams, "SAFServer") = mSAFConnect.Parent
+        ParamsValue(ParserParams, "QueryTable") = "WQList"
+        Parser = New WQExprParser
+        Parser.Init(ParserParams)
 
-        Rows = mSAFConnect.Parent.InitObject("SELECT P.ID AS IDWRPerson, H.ID AS IDWRPayHoldback, H.TaxPercent, H.MinValue, PH.Amount AS PHAmount, T.SortNo" & vbCrLf &
+        Rows = mSAFConnect.Parent.InitObject("SELECT P.ID AS IDWRPerson, H.ID AS IDWRPayHoldback, H.TaxPercent, H.MinValue, PH.Amount AS PHAmount, T.SortNo, ISNULL(F.Formula, F2.Formula) AS Formula" & vbCrLf &
             "FROM WRPerson P INNER JOIN WRPersonHoldback PH ON PH.IDWRPerson=P.ID INNER JOIN WRPayHoldback H ON H.ID=PH.IDWRPayHoldback" & vbCrLf &
-            "   INNER JOIN " & HoldbackList & " T ON T.HoldbackID=H.ID" & vbCrLf &
+            "   INNER JOIN " & HoldbackList & " T ON T.HoldbackID=H.ID LEFT JOIN WRFormula F ON F.ID=PH.IDWRFormula LEFT JOIN WRFormula F2 ON F2.ID=H.IDWRFormula" & vbCrLf &
             "WHERE EXISTS (SELECT * FROM WDocumentRow R WHERE R.IDWDocument=@p0 AND R.IDWRPerson=P.ID" & PersonFilter & ")" & vbCrLf &
             "   AND (PH.BeginDate IS NULL OR PH.BeginDate<=@p3) AND (PH.EndDate IS NULL OR PH.EndDate=cast('1899-12-30T00:00:00' as datetime) OR PH.EndDate>=@p3)" & TypeFilter & vbCrLf &
             "ORDER BY T.SortNo, P.ID", "", "", "", SAFRecordSetType.slForwardOnly, Period)
@@ -62,9 +70,23 @@ Partial Public Class WDHoldback
                 Dim Counted As ISAFObject = mSAFConnect.Parent.InitObject("SELECT SUM(CASE WHEN R.IDWRPayAccount IS NULL THEN -R.Amount ELSE R.Amount" & If(IsTaxFreeIncome, " - R.TaxFreeAmount", "") & " END) AS Base" & vbCrLf &
                     "FROM WDocumentRow R WHERE R.IDWDocument=@p0 AND R.IDWRPerson=@p1" & vbCrLf &
                     "   AND ((R.IDWRPayAccount IS NOT NULL AND NOT EXISTS (SELECT * FROM WRPayAccountRel REL WHERE REL.IDWRPayHoldback=@p2 AND REL.IDNotCountWRPayAccount=R.IDWRPayAccount))" & vbCrLf &
-                    "       OR EXISTS (SELECT * FROM WRPayHoldbackRel REL WHERE REL.IDWRPayHoldback=@p2 AND REL.IDNotCountHoldback=R.IDWRPayHoldback))", "", "", "", SAFRecordSetType.slForwardOnly,
+                    "       OR EXISTS (SELECT * FROM WRPayHoldbackRel REL WHERE REL.IDNotCountHoldback=@p2 AND REL.IDWRPayHoldback=R.IDWRPayHoldback))", "", "", "", SAFRecordSetType.slForwardOnly,
                     New Object() {DocID, Rows.Field("IDWRPerson"), Rows.Field("IDWRPayHoldback")})
-                Amount = ApproxAmount(Math.Max(CDec(Counted.Field("Base")), 0D) * CDec(Rows.Field("TaxPercent")) / 100, CDec(Rows.Field("MinValue")))
+                If Trim(CStr(Rows.Field("Formula"))) = "" Then
+                    Amount = ApproxAmount(Math.Max(CDec(Counted.Field("Base")), 0D) * CDec(Rows.Field("TaxPercent")) / 100, CDec(Rows.Field("MinValue")))
+                Else
+                    ParamsValue(ParserParams, "Filter") = "IDWDocument <> " & DocID
+                    ParamsValue(ParserParams, "WRPERSONIDS") = Rows.Field("IDWRPerson")
+                    ParamsValue(ParserParams, "IDWRPayHoldback") = Rows.Field("IDWRPayHoldback")
+                    ParamsValue(ParserParams, "BeginDate") = BeginDate
+                    ParamsValue(ParserParams, "EndDate") = EndDate
+                    ParamsValue(ParserParams, "DocDate") = PayoutDate
+                    ParamsValue(ParserParams, "AmountField") = "AmountBase"
+                    ParamsValue(ParserParams, "Amount") = Math.Max(CDec(Counted.Field("Base")), 0D)
+                    Dim Result As Object = Parser.Evaluate(Trim(CStr(Rows.Field("Formula"))), False)
+                    If IsNothing(Result) Then Err.Raise(vbObjectError + 1, , mSAFConnect.Parent.Translate("Err_FormulaDefinition", 2, 1) & ": " & CStr(ParamsValue(ParserParams, "Error")))
+                    Amount = ApproxAmount(CDec(Result), CDec(Rows.Field("MinValue")))
+                End If
             End If
             If Amount <> 0 Then
                 mSAFConnect.ExecuteSQL("INSERT INTO WDocumentRow (IDWDocument, IDWRPerson, IDWRPayHoldback, Amount, AmountBase, Quantity, BeginDate, EndDate, SortNo)" & vbCrLf &

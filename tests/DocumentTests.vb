@@ -153,6 +153,56 @@ Public Class WDHoldbackJobTests
         Assert.Equal(100D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
     End Sub
 
+    ''' <summary>Runs CreateWDAccount and then CreateWDHoldback for May 2024 and returns the holdback document.</summary>
+    Private Function HoldbackOfMay(ByVal pServer As TestServer) As Integer
+        Dim lAccounts As Integer = pServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "PayoutDate", #6/5/2024#)
+        pServer.Run("WDAccount", "CreateWDAccount", lAccounts)
+        Return CInt(ParamsValue(pServer.Run("WDAccount", "CreateWDHoldback", lAccounts), "TargetID"))
+    End Function
+
+    Private Function Amount(ByVal pServer As TestServer, ByVal pDoc As Integer, ByVal pHoldback As Integer) As Decimal
+        Return CDec(pServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & pDoc & " AND IDWRPayHoldback=" & pHoldback))
+    End Function
+
+    <Fact>
+    Public Sub TaxLeavesOutTheHoldbackItDoesNotCount()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Employee("P1", 1000)
+        Dim lPension As Integer = lServer.Add("WRPayHoldback", "Code", "PENSION", "Name", "Pension", "Type", "I", "TaxPercent", 2)
+        Dim lTax As Integer = lServer.Add("WRPayHoldback", "Code", "TAX", "Name", "Tax", "Type", "I", "TaxPercent", 20)
+        lServer.Add("WRPersonHoldback", "IDWRPerson", lPerson, "IDWRPayHoldback", lPension)
+        lServer.Add("WRPersonHoldback", "IDWRPerson", lPerson, "IDWRPayHoldback", lTax)
+        lServer.Add("WRPayHoldbackRel", "IDNotCountHoldback", lTax, "IDWRPayHoldback", lPension)
+        Dim lDoc As Integer = HoldbackOfMay(lServer)
+        Assert.Equal(196D, Amount(lServer, lDoc, lTax))
+        Assert.Equal(20D, Amount(lServer, lDoc, lPension))
+    End Sub
+
+    <Fact>
+    Public Sub PartialPayoutLeavesOutTheNoPayoutRowsAndKeepsTheRegisters()
+        Dim lServer As New TestServer
+        Dim lKept As Integer = lServer.Employee("P1", 1000)
+        Dim lPaid As Integer = lServer.Employee("P2", 1200)
+        lServer.Run("WDAccount", "CreateWDAccount", lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#))
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocumentRow SET IDGARegister1=7, NoPayout=(IDWRPerson=" & lKept & ")")
+        Dim lDoc As Integer = NewHoldback(lServer, 2024)
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocument SET PartialPayout=1 WHERE ID=" & lDoc)
+        lServer.Run("WDHoldback", "CreateWDHoldback", lDoc)
+        Dim lPayout As Integer = CInt(lServer.Scalar("SELECT IDNextDoc FROM GDocRel WHERE IDPrevDoc=" & lDoc))
+        Assert.Equal(CStr(lPaid), CStr(lServer.Scalar("SELECT GROUP_CONCAT(IDWRPerson) FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+        Assert.Equal(7, CInt(lServer.Scalar("SELECT IDGARegister1 FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+    End Sub
+
+    <Fact>
+    Public Sub HoldbackWithAFormulaTakesItsCountedAmountAsS()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Employee("P1", 1000)
+        Dim lFormula As Integer = lServer.Add("WRFormula", "Code", "F1", "Name", "Tenth", "Formula", "S*0.1")
+        Dim lUnion As Integer = lServer.Add("WRPayHoldback", "Code", "UNION", "Name", "Union", "Type", "I", "IDWRFormula", lFormula)
+        lServer.Add("WRPersonHoldback", "IDWRPerson", lPerson, "IDWRPayHoldback", lUnion)
+        Assert.Equal(100D, Amount(lServer, HoldbackOfMay(lServer), lUnion))
+    End Sub
+
     <Fact>
     Public Sub UpdateTableStrucWidensTheDocumentTable()
         Dim lServer As New TestServer
