@@ -30,8 +30,8 @@ Public Class WPPersonRows : Implements ISAFObject
 	''' WRPersonHoldback row for WRPAYHOLDBACK to each person, from BEGINDATE to ENDDATE. C ends the
 	''' persons' rows of APAYACCOUNT and APAYHOLDBACK that are valid on DOCDATE the day before
 	''' BEGINDATE and then adds as A does. D deletes those rows. With PERSONTARIFF an added account
-	''' row takes the amount of the person's APAYACCOUNT row valid on DOCDATE; the cost accounts and
-	''' registers are written only with ADDREGISTERS.
+	''' row takes the amount of the person's APAYACCOUNT row valid on DOCDATE, the row C has just
+	''' ended included; the cost accounts and registers are written only with ADDREGISTERS.
 	''' </summary>
 	Public Function MakeReport(ByRef pParams As SAFParamsTypeLib.ISAFParams)
         Dim lRec As ISAFObject = mSAFConnect.Parent.InitObject("WPPersonRows", "", "ID=" & CLng(ParamsValue(pParams, "ID", "1")))
@@ -48,7 +48,8 @@ Public Class WPPersonRows : Implements ISAFObject
             Dim lOwn As String = "FROM " & lTable & " X WHERE X.IDWR" & lKind & "=@p2" & lValid
             Dim lOld As String = lOwn & " AND X.IDWRPerson IN (SELECT P.ID" & lPersons & ")"
             Dim lArgs As Object() = {lRec.Field("DOCDATE"), DateAdd(DateInterval.Day, -1, CDate(lRec.Field("BEGINDATE"))), lRec.Field("IDA" & lKind), Trim(lRec.Field("EREMPLOYEECTGR")), lRec.Field("AMOUNT")}
-            Dim lAmount As String = If(lKind = "PAYACCOUNT" AndAlso CBool(lRec.Field("PERSONTARIFF")), "IFNULL((SELECT TOP 1 X.Amount " & lOwn & " AND X.IDWRPerson=P.ID ORDER BY X.BeginDate DESC),@p4)", "@p4")
+            Dim lTariff As String = "FROM WRPersonAccount X WHERE X.IDWRPayAccount=@p2 AND X.IDWRPerson=P.ID AND X.BeginDate<=@p0 AND (X.EndDate<=cast('1899-12-30T00:00:00' as datetime) OR X.EndDate>=@p0" & If(lAction = "C", " OR X.EndDate=@p1", "") & ")"
+            Dim lAmount As String = If(lKind = "PAYACCOUNT" AndAlso CBool(lRec.Field("PERSONTARIFF")), "IFNULL((SELECT TOP 1 X.Amount " & lTariff & " ORDER BY X.BeginDate DESC),@p4)", "@p4")
             If lAction = "D" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("DELETE FROM " & lTable & " WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
             If lAction = "C" And CLng(lRec.Field("IDA" & lKind)) <> 0 Then mSAFConnect.ExecuteSQL("UPDATE " & lTable & " SET EndDate=@p1 WHERE ID IN (SELECT X.ID " & lOld & ")", , lArgs)
             If lAction <> "D" And CLng(lRec.Field("IDWR" & lKind)) <> 0 Then
@@ -56,11 +57,13 @@ Public Class WPPersonRows : Implements ISAFObject
                 If lKind = "PAYACCOUNT" Then lColumns.AddRange(New String() {"QUANTITY", "TARIFFTYPE", "IDDAYFORMULA", "IDHOURFORMULA", "IDWROECD", "IDWRINCOME"})
                 If CBool(lRec.Field("ADDREGISTERS")) Then lColumns.AddRange(("IDEXPENSEACCOUNT IDGRCOMPANY IDGRARTICLE IDGRPROJECT IDGRDEPARTMENT IDDRSTORE IDWORKER IDGAREGISTER1 IDGAREGISTER2 IDGAREGISTER3 IDGAREGISTER4 IDGAREGISTER5 IDGBREGISTER1 IDGBREGISTER2 IDGBREGISTER3 IDGBREGISTER4 IDGBREGISTER5" & If(lKind = "PAYACCOUNT", " IDBRACCOUNT", "")).Split(" "c))
                 Dim lValues As New List(Of Object)(lArgs)
+                Dim lParamList As String = ""
                 For Each lColumn As String In lColumns
+                    lParamList = lParamList & ", @p" & lValues.Count
                     lValues.Add(If(lColumn.StartsWith("ID") AndAlso CLng(lRec.Field(lColumn)) = 0, DBNull.Value, lRec.Field(lColumn)))
                 Next
                 mSAFConnect.ExecuteSQL("INSERT INTO " & lTable & " (IDWRPerson, Amount, " & String.Join(", ", lColumns) & ")" & vbCrLf & _
-                    "SELECT P.ID, " & lAmount & String.Concat(lColumns.Select(Function(c, i) ", @p" & (i + 5))) & lPersons, , lValues.ToArray())
+                    "SELECT P.ID, " & lAmount & lParamList & lPersons, , lValues.ToArray())
             End If
         Next
         ParamsValue(pParams, "ReturnID") = lRec.Field("ID")

@@ -19,6 +19,19 @@ Public Class WPPersonRowsJobTests
         lServer.Run("WPPersonRows", "MakeReport", lDelete)
         Assert.Equal(1L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WRPersonAccount")))
     End Sub
+
+    <Fact>
+    Public Sub ChangeTakesEachPersonsTariffFromTheRowItEnds()
+        Dim lServer As New TestServer
+        Dim lSalary As Integer = lServer.Add("WRPayAccount", "Code", "SALARY", "Name", "Salary")
+        Dim lHourly As Integer = lServer.Add("WRPayAccount", "Code", "HOURLY", "Name", "Hourly")
+        For Each lTariff As Integer In New Integer() {1500, 1700}
+            lServer.Add("WRPersonAccount", "IDWRPerson", lServer.Add("WRPerson", "Code", "P" & lTariff, "Name", "P"), "IDWRPayAccount", lSalary, "BeginDate", #1/1/2024#, "Amount", lTariff)
+        Next
+        Dim lChange As Integer = lServer.Add("WPPersonRows", "ACTION", "C", "IDAPAYACCOUNT", lSalary, "IDWRPAYACCOUNT", lHourly, "DOCDATE", #6/15/2024#, "BEGINDATE", #6/1/2024#, "PERSONTARIFF", True)
+        lServer.Run("WPPersonRows", "MakeReport", lChange)
+        Assert.Equal("1500,1700", CStr(lServer.Scalar("SELECT GROUP_CONCAT(CAST(Amount AS INT)) FROM (SELECT Amount FROM WRPersonAccount WHERE IDWRPayAccount=" & lHourly & " ORDER BY IDWRPerson)")))
+    End Sub
 End Class
 
 Public Class WPPersonalAccountJobTests
