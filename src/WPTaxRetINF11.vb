@@ -330,15 +330,15 @@ Public Class WPTaxRetINF11
         End Set
     End Property
 
+    Private Sub let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
+        Attributes(pIndex) = pValue
+    End Sub
+
     ''' <summary>
     ''' Some attributes are answered here and are not taken from mData. The key is ID, both
     ''' clustered and primary. The detail link is described by a row array. Deletable and
     ''' Updatable always read False, whatever mData holds.
     ''' </summary>
-    Private Sub let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
-        Attributes(pIndex) = pValue
-    End Sub
-
     Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Dim params As ISAFParams

@@ -485,7 +485,7 @@ Partial Public Class WPVacation
             "group by IDWPVacationRow, IDWRPerson, BeginDate, EndDate, VacationDays" & vbCrLf & _
             "order by IDWPVacationRow, IDWRPerson, BeginDate", SQLExecuteEnum.SQLExecuteForwardOnly)
 
-        ' Must run after the merge, or the interim rows would be gone before being summed.
+        ' Must run after the merge, or the interim rows would be gone before their maximum is taken.
         mSAFConnect.ExecuteSQL("DELETE FROM WPVacationMonth" & vbCrLf & _
             "WHERE idsafuser is null" & vbCrLf & _
             vbTab & "and exists(select * from WPVacationRow R where R.IDWPVacation=" & lID & " and R.ID=WPVacationMonth.IDWPVacationRow)", SQLExecuteEnum.SQLExecuteForwardOnly)

@@ -53,6 +53,12 @@ Public Class WRPayAccountCat
                 If SAFServFunctions.AggrRec(mData, CInt(SAFServFunctions.ParamsValue(lIDParams, "")), pParams) Then AggregateRecords = True
             End If
         Next
+        ' A log entry is written only when GetAudit returns 4 and the TargetID record exists; it
+        ' carries that record's Code.
+        If mSAFConnect.GetAudit(0, "REGISTER", SAFType, 0, 4) = 4 Then
+            Dim lTarget As ISAFObject = mSAFConnect.Parent.InitObject("SELECT Code FROM " & SAFType & " WHERE ID=" & Val(SAFServFunctions.ParamsValue(pParams, "TargetID")), "", "", "", SAFRecordSetType.SAFRecordSetStatic)
+            If Not lTarget.EOF Then mSAFConnect.WriteLog(LogActionEnum.SAFLogAggrUpdate, SAFType, SAFServFunctions.ParamsValue(pParams, "TargetID"), SAFType & " Aggregated/Updated", CStr(lTarget.Field("Code")), 0)
+        End If
     End Function
 
     Private Function ISAFObject_Execute( _

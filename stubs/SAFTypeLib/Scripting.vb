@@ -8,15 +8,12 @@ Namespace Scripting
             Return mItems.ContainsKey(CStr(key))
         End Function
 
-        Default Public Property Item(ByVal key As Object) As Object
+        Default Public ReadOnly Property Item(ByVal key As Object) As Object
             Get
                 Dim value As Object = Nothing
                 mItems.TryGetValue(CStr(key), value)
                 Return value
             End Get
-            Set(ByVal value As Object)
-                mItems(CStr(key)) = value
-            End Set
         End Property
 
         Public Sub Add(ByVal key As Object, ByVal value As Object)
@@ -26,11 +23,5 @@ Namespace Scripting
         Public Sub RemoveAll()
             mItems.Clear()
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
     End Class
 End Namespace
