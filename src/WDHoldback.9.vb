@@ -40,7 +40,7 @@ Partial Public Class WDHoldback
             "SELECT @p0, R." & Replace(RowColumns, ", ", ", R.") & vbCrLf &
             "FROM " & SourceDoc & " D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument INNER JOIN WRPerson P ON P.ID=R.IDWRPerson" & vbCrLf &
             "   LEFT JOIN WRPayHoldback H ON H.ID=R.IDWRPayHoldback" & vbCrLf &
-            If(DocName = "WDPayout", "WHERE D.ID IN (SELECT IDPrevDoc FROM GDocRel WHERE IDNextDoc=@p0)" & TypeFilter,
+            If(DocName = "WDPayout", "WHERE D.ID IN (SELECT IDPrevDoc FROM GDocRel WHERE IDNextDoc=@p0)" & If(DocFilter = "", TypeFilter, Mid(DocFilter, InStr(DocFilter & " AND R.", " AND R."))),
                "WHERE D.DocDate BETWEEN @p1 AND @p2 AND R.IDWRPayAccount IS NOT NULL" & DocFilter) & PersonFilter, , Period)
         If DocName = "WDPayout" Then Return ""
 

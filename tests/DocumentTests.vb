@@ -192,17 +192,22 @@ Public Class WDHoldbackJobTests
 
     <Fact>
     Public Sub PartialPayoutLeavesOutTheNoPayoutRowsAndKeepsTheRegisters()
-        Dim lServer As New TestServer
-        Dim lKept As Integer = lServer.Employee("P1", 1000)
-        Dim lPaid As Integer = lServer.Employee("P2", 1200)
-        lServer.Run("WDAccount", "CreateWDAccount", lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#))
-        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocumentRow SET IDGARegister1=7, NoPayout=(IDWRPerson=" & lKept & ")")
-        Dim lDoc As Integer = NewHoldback(lServer, 2024)
-        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocument SET PartialPayout=1 WHERE ID=" & lDoc)
-        lServer.Run("WDHoldback", "CreateWDHoldback", lDoc)
-        Dim lPayout As Integer = CInt(lServer.Scalar("SELECT IDNextDoc FROM GDocRel WHERE IDPrevDoc=" & lDoc))
-        Assert.Equal(CStr(lPaid), CStr(lServer.Scalar("SELECT GROUP_CONCAT(IDWRPerson) FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
-        Assert.Equal(7, CInt(lServer.Scalar("SELECT IDGARegister1 FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+        For Each lRoute As String In New String() {"WDHoldback", "WDAccount"}
+            Dim lServer As New TestServer
+            Dim lKept As Integer = lServer.Employee("P1", 1000)
+            Dim lPaid As Integer = lServer.Employee("P2", 1200)
+            Dim lAccount As Integer = lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "PayoutDate", #6/5/2024#)
+            lServer.Run("WDAccount", "CreateWDAccount", lAccount)
+            lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocumentRow SET IDGARegister1=7, NoPayout=(IDWRPerson=" & lKept & ")")
+            lServer.SetOption("Wages", "PartialPayout", 1)
+            Dim lDoc As Integer = If(lRoute = "WDHoldback", NewHoldback(lServer, 2024), 0)
+            If lRoute = "WDHoldback" Then lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocument SET PartialPayout=1 WHERE ID=" & lDoc)
+            Dim lResult As ISAFParams = lServer.Run(lRoute, "CreateWDHoldback", If(lRoute = "WDHoldback", lDoc, lAccount))
+            If lRoute = "WDAccount" Then lDoc = CInt(ParamsValue(lResult, "TargetID"))
+            Dim lPayout As Integer = CInt(lServer.Scalar("SELECT IDNextDoc FROM GDocRel WHERE IDPrevDoc=" & lDoc))
+            Assert.Equal(CStr(lPaid), CStr(lServer.Scalar("SELECT GROUP_CONCAT(IDWRPerson) FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+            Assert.Equal(7, CInt(lServer.Scalar("SELECT IDGARegister1 FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+        Next
     End Sub
 
     <Fact>
