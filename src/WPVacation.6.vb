@@ -273,6 +273,7 @@ Partial Public Class WPVacation
 ' Success also reaches this label. lReturn decides whether the error message is shown.
 ErrorPresent:
 		On Error Resume Next
+		CalculateVacationReport = lReturn
 		lData = Nothing
 		If Not lCallBack Is Nothing Then
 			If Not lReturn Then
