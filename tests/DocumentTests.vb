@@ -224,8 +224,9 @@ Public Class WDHoldbackJobTests
     Public Sub DeleteRemovesTheHoldback()
         Dim lServer As New TestServer
         Dim lDoc As Integer = NewHoldback(lServer, 2024)
+        lServer.Add("WDocumentRow", "IDWDocument", lDoc, "Amount", 10)
         Assert.True(lServer.Server.InitObject("WDHoldback", "", "ID=" & lDoc).Delete())
-        Assert.Equal(0, CInt(lServer.Scalar("SELECT COUNT(*) FROM WDHoldback WHERE ID=" & lDoc)))
+        Assert.Equal(0, CInt(lServer.Scalar("SELECT (SELECT COUNT(*) FROM WDHoldback WHERE ID=" & lDoc & ") + (SELECT COUNT(*) FROM WDocumentRow)")))
     End Sub
 
     <Fact>

@@ -25,10 +25,10 @@ Namespace Mellaria.SAF.Server
             Return pNames.Count > 0
         End Function
 
-        ''' <summary>Registers a new document of kind pDocName and gives its ID.</summary>
+        ''' <summary>Registers a new document of kind pDocName and gives its ID; one without a currency takes the base currency.</summary>
         Friend Shared Function Register(ByVal pConnect As SAFConnect, ByVal pDocName As String, ByVal pRecord As IDictionary(Of String, Object)) As Integer
             Dim lNames As List(Of String) = Nothing, lArgs As List(Of Object) = Nothing
-            Columns(pConnect, Function(n) If(n.Equals("DocName", StringComparison.OrdinalIgnoreCase), pDocName, If(pRecord.ContainsKey(n), pRecord(n), Nothing)), lNames, lArgs)
+            Columns(pConnect, Function(n) If(n.Equals("DocName", StringComparison.OrdinalIgnoreCase), pDocName, If(pRecord.ContainsKey(n) AndAlso Not IsDBNull(pRecord(n)), pRecord(n), If(n.Equals("IDGRCurrency", StringComparison.OrdinalIgnoreCase), pConnect.GetOption(0, "GRCurrency", "BaseCurrency"), Nothing))), lNames, lArgs)
             pConnect.ExecuteSQL("INSERT INTO GDocument ([" & String.Join("], [", lNames) & "]) VALUES (" & String.Join(", ", lNames.Select(Function(n, i) "@p" & i)) & ")", , lArgs.ToArray())
             Return CInt(pConnect.Parent.InitObject("SELECT last_insert_rowid() AS ID").Field("ID"))
         End Function
