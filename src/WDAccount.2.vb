@@ -90,9 +90,6 @@ Partial Public Class WDAccount
                 fDate = .Field("MxDate")
             Else
                 fMsg = mSAFConnect.Parent.Translate("Err_DiffMonthDate", SAFLanguageEnum.SAFBaseLanguage, SAFLanguageEnum.SAFUserLanguage)
-                If ParamsValue(pParams, "NoUI") Then
-                    fErrorProcess.MsgBox(1001, fMsg, SAFMsgBoxStyle.SAFMsgBoxExclamation, "", "", 0)
-                End If
                 GoTo ErrorProcess
             End If
         End With
@@ -237,6 +234,7 @@ Partial Public Class WDAccount
                                        SQLExecuteEnum.SAFExecute)
                 qDoc = mSAFConnect.Parent.InitObject("WDHoldback", "", "ID = " & CStr(q.Field("IDWDHoldback")), "", SAFRecordSetType.SAFOpenDynamic)
                 If qDoc.EOF Then
+                    qDoc.Attributes(ISAFObjectAttributeEnum.SAFReleaseObject) = True : qDoc = Nothing
                     ' The filter 0=1 opens an empty recordset only to call AddNew.
                     qDoc = mSAFConnect.Parent.InitObject("WDHoldback", "", "0=1", "", SAFRecordSetType.SAFOpenDynamic) : qDoc.AddNew() : fInsertNew = True
                 End If
@@ -303,6 +301,7 @@ ErrorProcess:
         Err.Clear()
         ' From here on, errors are ignored so that reporting cannot jump back into ErrorProcess.
         On Error Resume Next
+        If Not q Is Nothing Then q.Attributes(ISAFObjectAttributeEnum.SAFReleaseObject) = True : q = Nothing
         If Not hasError And fMsg = "" Then fMsg = mSAFConnect.Parent.Translate("Err_CreateDoc", SAFLanguageEnum.SAFBaseLanguage, SAFLanguageEnum.SAFUserLanguage)
         prI = Nothing
         If Not fErrorProcess Is Nothing Then
