@@ -336,6 +336,7 @@ Partial Public Class WDAccount
                     ' "A" counts calendar days inclusively, so the 1st to the 30th gives 30. "C"
                     ' does the same minus holidays whose BeginDate falls in the range. Other types
                     ' ask WorkdayCount for this person.
+                    ResHourCount = 0
                     If CStr(rsP.Field("TariffCount")) = "A" Then
                         ResDayCount = DateDiff(DateInterval.Day, LastDate, EndDateWork) + 1
                     ElseIf CStr(rsP.Field("TariffCount")) = "C" Then
@@ -530,16 +531,16 @@ NextRow:
         End If
 
         On Error Resume Next
-        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpWDAccountRows', N'U') IS NOT NULL DROP TABLE tmpWDAccountRows", SQLExecuteEnum.sqlexecRowCount)
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpWDAccountRows" & UserID & "', N'U') IS NOT NULL DROP TABLE tmpWDAccountRows" & UserID, SQLExecuteEnum.sqlexecRowCount)
         On Error GoTo Err_Label
-        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWDAccountRows (IDWRPayAccount int, IDWRPerson int, IDWorker int" & vbCrLf & _
+        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWDAccountRows" & UserID & " (IDWRPayAccount int, IDWRPerson int, IDWorker int" & vbCrLf & _
             "	, IDBRAccount int, IDWRIncome int, IDWROECD int, PayoutDate datetime" & vbCrLf & _
             "	, DayCount int, HourCount int, Amount money, AccountAmount money" & vbCrLf & _
             "	, Quantity decimal(19,5), TaxFreeAmount decimal(19,5))", SQLExecuteEnum.sqlexecNoCount)
         ' Totals the rows of every other WDAccount whose DocDate falls in the period, grouped by
         ' the same keys the following UPDATE matches on. The Base columns of those rows are what
         ' gets subtracted.
-        mSAFConnect.ExecuteSQL("INSERT INTO tmpWDAccountRows(IDWRPayAccount, IDWRPerson, IDWorker, IDBRAccount, IDWRIncome, IDWROECD, DayCount, HourCount, Amount, AccountAmount, Quantity, TaxFreeAmount)" & vbCrLf & _
+        mSAFConnect.ExecuteSQL("INSERT INTO tmpWDAccountRows" & UserID & "(IDWRPayAccount, IDWRPerson, IDWorker, IDBRAccount, IDWRIncome, IDWROECD, DayCount, HourCount, Amount, AccountAmount, Quantity, TaxFreeAmount)" & vbCrLf & _
             "SELECT R.IDWRPayAccount, R.IDWRPerson, R.IDWorker, R.IDBRAccount, R.IDWRIncome, R.IDWROECD" & vbCrLf & _
             "	, SUM(R.DayCount), SUM(R.HourCount), SUM(R.AmountBase), SUM(R.AccountAmountBase)" & vbCrLf & _
             "	, SUM(R.Quantity), SUM(R.TaxFreeAmountBase)" & vbCrLf & _
@@ -556,14 +557,14 @@ NextRow:
         mSAFConnect.ExecuteSQL("UPDATE R" & vbCrLf & _
             "SET DayCount=R.DayCount-T.DayCount, HourCount=R.HourCount-T.HourCount, Amount=R.Amount-T.Amount" & vbCrLf & _
             "	, AccountAmount=R.AccountAmount-T.AccountAmount, Quantity=R.Quantity-T.Quantity, TaxFreeAmount=R.TaxFreeAmount-T.TaxFreeAmount" & vbCrLf & _
-            "from WDocumentRow R, tmpWDAccountRows T" & vbCrLf & _
+            "from WDocumentRow R, tmpWDAccountRows" & UserID & " T" & vbCrLf & _
             "WHERE R.IDWDocument=" & DocID & vbCrLf & _
             "	AND R.IDWRPayAccount=T.IDWRPayAccount AND R.IDWRPerson=T.IDWRPerson" & vbCrLf & _
             "	AND (R.IDWorker=T.IDWorker OR (R.IDWorker IS NULL AND T.IDWorker IS NULL))" & vbCrLf & _
             "	AND (R.IDBRAccount=T.IDBRAccount OR (R.IDBRAccount IS NULL AND T.IDBRAccount IS NULL))" & vbCrLf & _
             "	AND (R.IDWRIncome=T.IDWRIncome OR (R.IDWRIncome IS NULL AND T.IDWRIncome IS NULL))" & vbCrLf & _
             "	AND (R.IDWROECD=T.IDWROECD OR (R.IDWROECD IS NULL AND T.IDWROECD IS NULL))", SQLExecuteEnum.sqlexecNoCount)
-        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpWDAccountRows', N'U') IS NOT NULL DROP TABLE tmpWDAccountRows", SQLExecuteEnum.sqlexecRowCount)
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpWDAccountRows" & UserID & "', N'U') IS NOT NULL DROP TABLE tmpWDAccountRows" & UserID, SQLExecuteEnum.sqlexecRowCount)
         ' Rows that net to zero in all money and quantity columns are removed. DayCount and
         ' HourCount are ignored for this check.
         mSAFConnect.ExecuteSQL("DELETE FROM WDocumentRow WHERE IDWDocument=" & DocID & " AND Amount=0 AND AccountAmount=0 AND TaxFreeAmount=0 AND Quantity=0", SQLExecuteEnum.sqlexecNoCount)
