@@ -210,7 +210,7 @@ EndOfFunc:
         If fX = False And strErr = "" Then
             strErr = mSAFConnect.Parent.Translate("Err_CreateDoc")
         End If
-        mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE IDPrevDoc IS NULL OR IDNextDoc IS NULL AND SessionID=" & intSessionID)
+        mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE (IDPrevDoc IS NULL OR IDNextDoc IS NULL) AND SessionID=" & intSessionID)
         mSAFConnect.ExecuteSQL("UPDATE GDocRel SET SessionID=0 WHERE SessionID=" & intSessionID, SAFTypeLibNET.SQLExecuteEnum.SAFSQLGDocRelTables)
 
         rsX = Nothing
