@@ -110,7 +110,7 @@ Partial Public Class WDHoldback
         End If
 
         objRS = CType(mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM WDocumentRow WHERE IDWDocument=" & lngHoldbackID, "", "", "", SAFRecordSetType.saftAdoStatic), ISAFObject)
-        If CInt(objRS.Field("c")) > 0 Then
+        If CInt(objRS.Field("c")) > 0 AndAlso Not objSAFCallBack Is Nothing Then
             If objSAFCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_WagesCreateDocConfirm"), SAFMsgBoxStyle.saftYesNo Or SAFMsgBoxStyle.saftQuestion) = SAFMsgBoxResult.saftNo Then
                 blnReturnNoUI = True
                 GoTo Exit_
