@@ -84,7 +84,7 @@ Partial Public Class WDHoldback
         objWRPayHoldbackZ = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C" & vbCrLf & _
                                              "FROM WDocumentRow R with (nolock) INNER JOIN WRPayHoldback H ON H.ID=R.IDWRPayHoldback" & vbCrLf & _
                                              "WHERE IDWDocument=" & lIDDocument & " AND H.Type<>N'S' AND H.Type<>N'V'", "", "", "")
-        If CInt(objWRPayHoldbackZ.Field("c")) > 0 Then
+        If CInt(objWRPayHoldbackZ.Field("c")) > 0 And Not ISAFCallback Is Nothing Then
             If ISAFCallback.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_WagesCreateDocConfirm", SAFLanguageEnum.slDefault, SAFLanguageEnum.slUserSetting), SAFMsgBoxStyle.smbQuestion + SAFMsgBoxStyle.smbYesNo, "", "", 0) = SAFMsgBoxResult.smrNo Then
                 ' CreatePayoutRow = True marks an intended stop, so Err_ adds no generic
                 ' error.
@@ -288,6 +288,7 @@ Partial Public Class WDHoldback
                 CreateAmountRow1 = False
                 CreateAmountRow = False
                 MinAmount = 0
+                HoldbackRate = 0
                 ' 1899-12-30 is the empty-date marker; it makes the month loop start in
                 ' January.
                 NewBeginDate = #12/30/1899#
@@ -309,6 +310,7 @@ Partial Public Class WDHoldback
                     End If
 
                     sHoldbackList = ""
+                    sPaidList = ""
                     NewAmount = 0
                     wAmount = CDec(.Field("Amount"))
                     SarmuAmount = 0
@@ -559,7 +561,7 @@ Next1:
                     Do While Not IsCalculated
                         If AvailableAmount(UH - 1) = wAmount Or UH > UBound(OldAmount) - 1 Then
                             IsCalculated = True
-                            sWhereStr = " AND R.IDWRPayHoldback=" & .Field("IDWRPayHoldback") & " AND H.ID NOT IN(" & sHoldbackList & ")"
+                            sWhereStr = " AND R.IDWRPayHoldback=" & .Field("IDWRPayHoldback") & If(sHoldbackList = "", "", " AND H.ID NOT IN(" & sHoldbackList & ")")
                             OldAmount(UH) = NewAmount
                         Else
                             ' Each trial pass first removes this person's generated rows,
@@ -569,7 +571,7 @@ Next1:
                                                    "WHERE IDWDocument=" & lIDDocument & " AND IDWRPerson=" & .Field("IDWRPerson") & vbCrLf & _
                                                    vbTab & "AND IDWRPayHoldback<>" & .Field("IDWRPayHoldback"), SQLExecuteEnum.sqlAdministrate)
                             If UH > 2 Then
-                                sWhereStr = " AND H.ID IN(" & sHoldbackList & ")"
+                                sWhereStr = If(sHoldbackList = "", " AND 1=0", " AND H.ID IN(" & sHoldbackList & ")")
                                 ' Adjusts the gross by the net error. A gap above 2 * CurRate
                                 ' (0.02) moves the gross by the whole gap; a smaller gap moves
                                 ' it one cent toward the target. Example: net target 1000,
@@ -581,7 +583,7 @@ Next1:
                                     OldAmount(UH) = OldAmount(UH - 1) + If(AvailableAmount(UH - 1) < wAmount, CurRate, -CurRate)
                                 End If
                             Else
-                                sWhereStr = " AND H.ID IN(" & sHoldbackList & ")"
+                                sWhereStr = If(sHoldbackList = "", " AND 1=0", " AND H.ID IN(" & sHoldbackList & ")")
                                 OldAmount(UH) = NewAmount
                             End If
 
@@ -619,6 +621,7 @@ Next1:
                             If CDec(ObjWRPayHoldback.Field("PHAmount")) = 0 Then
                                 If CDec(ObjWRPayHoldback.Field("MinimumCount")) > 0 And Not CStr(ObjWRPayHoldback.Field("Type")) = "O" Then
                                     SarmuAmount1 = 0
+                                    NewAmount1 = 0
                                     If CStr(ObjWRPayHoldback.Field("Type")) = "T3" Then
                                         MinAmountS = MAmount
                                         ' Graduated T3 minimum, used only when a duration
@@ -685,6 +688,7 @@ Next1:
 
                                     If AvailableTaxFreeAmount < CDec(objWRPayHoldbackZ.Field("Amount")) Then
                                         NewAmount1 = NewAmount1 + AvailableTaxFreeAmount * CDec(objWRPayHoldbackZ.Field("TaxPercent")) / 100
+                                        AvailableTaxFreeAmount = 0
                                     Else
                                         NewAmount1 = NewAmount1 + CDec(objWRPayHoldbackZ.Field("Amount")) * CDec(objWRPayHoldbackZ.Field("TaxPercent")) / 100
                                         AvailableTaxFreeAmount = AvailableTaxFreeAmount - CDec(objWRPayHoldbackZ.Field("Amount"))
@@ -700,7 +704,7 @@ Next1:
                                 If CDec(ObjWRPayHoldback.Field("MinimumCount")) > 0 And Not CStr(ObjWRPayHoldback.Field("Type")) = "O" And wAmount = MinAmount Then
                                     NewAmount1 = 0
                                 Else
-                                    NewAmount1 = Round(AvailableTaxFreeAmount * CDec(ObjWRPayHoldback.Field("TaxPercent")) / 100, 2)
+                                    NewAmount1 = NewAmount1 + Round(AvailableTaxFreeAmount * CDec(ObjWRPayHoldback.Field("TaxPercent")) / 100, 2)
                                 End If
                             Else
                                 NewAmount1 = CDec(ObjWRPayHoldback.Field("PHAmount"))
