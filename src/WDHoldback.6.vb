@@ -43,7 +43,7 @@ Partial Public Class WDHoldback
 		end if
 		
 		c = mSAFConnect.Parent.InitObject("SELECT COUNT(*) AS C FROM WDocumentRow WHERE IDWDocument=" & lIDWDocument, "", "", "", SAFRecordSetType.saf_RecordSet_Dynamic)
-		If CInt(c.Field("c")) > 0 Then
+		If CInt(c.Field("c")) > 0 And not cb is nothing Then
 			' Answering No keeps the existing rows and exits as a success, so no error message is
 			' shown.
 			If cb.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_WagesCreateDocConfirm", SAFLanguageEnum.saf_Language_Viet, SAFLanguageEnum.saf_Language_English), SAFMsgBoxStyle.saf_vbYesNo Or SAFMsgBoxStyle.saf_vbQuestion) = SAFMsgBoxResult.saf_vbNo Then
@@ -111,16 +111,6 @@ Partial Public Class WDHoldback
 		
 		
 		
-		' An unset payout date comes from the user option. "Current" pays on the last day of the
-		' period; any other value, including the default "Next", pays on the following day.
-		If PayoutDate < #1/1/1900# Then
-			If UserPayoutDate = "Current" Then
-				PayoutDate = lEndDate
-			Else
-				PayoutDate = lEndDate.AddDays(1)
-			End If
-		End If
-		
 		p = mSAFConnect.Parent.newISAFParams()
 		' The period can be edited only with a callback and without NoUI. Cancelling counts as
 		' success and changes nothing.
@@ -139,6 +129,16 @@ Partial Public Class WDHoldback
 				Goto Err_Proc
 			End If
 		end if
+		
+		' An unset payout date comes from the user option. "Current" pays on the last day of the
+		' period; any other value, including the default "Next", pays on the following day.
+		If PayoutDate < #1/1/1900# Then
+			If UserPayoutDate = "Current" Then
+				PayoutDate = lEndDate
+			Else
+				PayoutDate = lEndDate.AddDays(1)
+			End If
+		End If
 		
 		'Clear detail and master
 		mSAFConnect.ExecuteSQL("DELETE FROM WDocumentRow WHERE IDWDocument=" & lIDWDocument, SQLExecuteEnum.saf_SQL_FillLog)
