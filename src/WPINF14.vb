@@ -253,6 +253,7 @@ CleanUp:
         ' notification from being sent.
         On Error Resume Next
         lWPINF14 = Nothing
+        MakeReport = lResult
         
         If CBCallBack IsNot Nothing Then
             CBCallBack.Notify(1001, enuSAFNotifies.SAFMsgCheckCancel, String.Empty, Nothing)
