@@ -55,6 +55,7 @@
             .name = "SYS_FLAGS"
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.ClustersIndex) = True
+            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFBitFields) = True
         End With
         mFields.Add(newField)
 
@@ -129,7 +130,6 @@
             .name = "IDWPINF14"
             .FType = SAFTypeLibNET.SAFDataType.SAFInteger
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.ClustersIndex) = True
-            .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFBitFields) = True
             .indexType = SAFTypeLibNET.IndexTypeEnum.WidxSecondary
         End With
         mFields.Add(newField)
