@@ -372,10 +372,10 @@ Public Class WPPayrollTax
                 If Not recSet2.EOF And CDec(recSet.Field("TaxAmount")) <> 0 Then
                     Do While Not recSet2.EOF
                         ' Splits the holdback's levy over its cost-dimension groups, largest
-                        ' first, in proportion to each group's AmountBase against the person's
-                        ' TaxAmount. The result is rounded to cents, then to the MinValue step.
-                        ' Example: WPAmount 6, group 50, TaxAmount 100 gives 3.00.
-                        crowCount = Round((WPAmount * CDec(recSet2.Field("Amount"))) / CDec(recSet.Field("TaxAmount")), 2)
+                        ' first, in proportion to each group's AmountBase against the holdback's
+                        ' Amount. The result is rounded to cents, then to the MinValue step.
+                        ' Example: WPAmount 6, group 50, Amount 100 gives 3.00.
+                        crowCount = Round((WPAmount * CDec(recSet2.Field("Amount"))) / CDec(recSet.Field("Amount")), 2)
 
                         If crowCount > 0 And CDec(recSet.Field("MinValue")) <> 0 Then
                             If (crowCount * 100) Mod (CDec(recSet.Field("MinValue")) * 100) < ((CDec(recSet.Field("MinValue")) * 100) / 2) Then
@@ -462,6 +462,13 @@ Public Class WPPayrollTax
             recSet.NextRec()
         Loop
 
+        If currAmount <> curWPAmount And curMId <> 0 Then
+            mSAFConnect.ExecuteSQL("UPDATE WPPayrollTaxRow" & vbCrLf & _
+                "SET Amount=Amount+" & SQLDouble(curWPAmount - currAmount) & vbCrLf & _
+                vbTab & ", AmountBase=AmountBase+" & SQLDouble(curWPAmount - currAmount) & vbCrLf & _
+                "WHERE ID=" & curMId, SQLExecuteEnum.saExecute)
+        End If
+
         recSet1 = Nothing
         recSet = Nothing
 
@@ -480,6 +487,7 @@ Public Class WPPayrollTax
         ' Returns the processed header ID to the caller.
         ParamsValue(pParams, "ReturnID") = ParamsValue(pParams, "ID", "1")
         result = True
+        MakeReport = True
 ' Reached on success, on a runtime error, and on early exits. Errors are suppressed from here on,
 ' so reporting failures never raise.
 Handler:
