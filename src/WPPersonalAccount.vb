@@ -338,6 +338,7 @@ Public Class WPPersonalAccount
 
 				mSAFConnect.Attributes(ISAFConnectAttributeEnum.sfModifiedObjects) = "WPReportRow"
 				NoErrors = True
+				MakeReport = True
 
 		End Select
 
