@@ -617,6 +617,7 @@ CAN:    SAFServFunctions.ParamsValue(pParams, "Cancelled") = True
             End If
             RS = Nothing
         Else
+            If _ARegister = "Owner" Then IDPartner = GRCompanyID
             Info = "X.IDGRCompany=" & IDPartner
             If _ARegister = "Owner" Then
                 RS = mSAFConnect.Parent.InitObject("SELECT Name, LocationAddr, ReferenceNo, Country, PaymentBalanceCode, PaymentCost FROM GRCompany WHERE ID=" & GRCompanyID, , , , SAFRecordSetType.SAFDataFastForward)
