@@ -51,7 +51,7 @@ Imports Mellaria.SAF.ServFunctions
 			f = .newField()
 			With f
 				.Name = "SYS_FLAGS"
-				.FType = SAFDataType.SAFAutoIncrement
+				.FType = SAFDataType.SAFInteger
 				.Attributes(ISAFFieldAttributeEnum.SAFFAMandatory) = True
 			End With
 			.Add(f)
