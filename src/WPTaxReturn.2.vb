@@ -20,7 +20,7 @@ Partial Public Class WPTaxReturn
 
 		Select Case SAF.ServFunctions.SAFServFunctions.ParamsCount(pParams, "ID")
 			Case Is >= 1 'existuje parametr ID
-				objTaxReturn = Me.mSAFConnect.Parent.InitObject("SELECT * FROM WPTaxReturn WHERE ID=" & CStr(SAF.ServFunctions.SAFServFunctions.ParamsValue(pParams, "ID", "1")), "", "", "", SAF.SAFTypeLibNET.SAFRecordSetType.SAFRSTWrite)
+				objTaxReturn = Me.mSAFConnect.Parent.InitObject("SELECT * FROM WPTaxReturn WHERE ID=" & IdList(CStr(SAF.ServFunctions.SAFServFunctions.ParamsValue(pParams, "ID", "1"))), "", "", "", SAF.SAFTypeLibNET.SAFRecordSetType.SAFRSTWrite)
 
 				With objTaxReturn
 					If .EOF Then GoTo exit1
@@ -152,7 +152,7 @@ Partial Public Class WPTaxReturn
 							If dMaxTaxFree = 0 Then
 							Else
 								If dMaxTaxFree > CDec(.Field("L1V7")) Then
-									dTaxFree = 0
+									dTaxFree = CDec(.Field("L1V7"))
 									dMaxTaxFree = dMaxTaxFree - CDec(.Field("L1V7"))
 								Else
 									dTaxFree = dMaxTaxFree
