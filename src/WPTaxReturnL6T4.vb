@@ -38,7 +38,7 @@ Implements ISAFObject
                     If ExistsTable(mSAFConnect, "tmpWPTaxReturnL6T4") Then
                         mSAFConnect.ExecuteSQL("DELETE FROM tmpWPTaxReturnL6T4")
                     Else
-                        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWPTaxReturnL6T4 (ID int, DocDate datetime, Amount int)")
+                        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWPTaxReturnL6T4 (ID int, DocDate datetime, Amount float)")
                     End If
                     ' The copy happens here, before the base call at the end of this method, so it
                     ' reads the columns as they are before the base handles the same action.
