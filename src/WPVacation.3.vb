@@ -513,6 +513,7 @@ Partial Public Class WPVacation
 		mSAFConnect.Attributes(ISAFConnectAttributeEnum.ISAFConnectAttributeCurrentTable) = "WPVacationAmount"
 
         lReturn = True
+        CalculateDisabilityReport = True
 
 ' Success also reaches this label. lReturn decides whether the error message is shown.
 ErrorPresent:
