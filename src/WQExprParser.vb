@@ -150,7 +150,9 @@ Err_Init:
 
                     ' A nested formula that fails evaluates to Nothing, which CDec turns into 0;
                     ' its error text is still reported through _error and the Error parameter.
+                    Dim savedError As String = _error
                     ComputeFunction = CDec(Evaluate(loWRFormula.Field("Formula"), _checkOnly))
+                    _error = savedError & _error
                     loWRFormula.Attributes(DirectCast(
                         ISAFObjectAttributeEnum.satReadOnly +
                         ISAFObjectAttributeEnum.satDontSaveParams +
@@ -163,6 +165,7 @@ Err_Init:
                 Case "S", "SUM", "SUMMA", "Q", "QUANTITY", "K", "KOGUS", "D", "DAYS", "P", "PÄEVAD", "H", "HOURS", "T", "TUNNID"
                     Dim Dates As Object
                     Dates = GetDates(fValue11, fValue12, fValue13)
+                    If Dates Is Nothing Then Return 0
 
                     Dim WQCalc As ISAFObject, lParams As ISAFParams
                     WQCalc = _safServer.InitObject(_queryTable, "", "Code = '" & Replace(fValue11, "'", "''") & "'", "")
@@ -221,6 +224,7 @@ Err_Init:
                     If IsNumeric(fValue11) Then Return CDec(fValue11)
                     Dim Dates As Object
                     Dates = GetDates("", fValue12, fValue13)
+                    If Dates Is Nothing Then Return 0
 
                     Return CDec(GetFieldValue(fValue11, CDate(DirectCast(Dates, Object())(0)), CDate(DirectCast(Dates, Object())(1)), True))
                 ' Timesheet counts. The second letter picks the unit (P/D days, T/H hours). An
@@ -232,6 +236,7 @@ Err_Init:
                     ' The symbol is also passed as the list code, so a non-empty symbol never
                     ' takes the EndDate branch for date code "P" in GetDates.
                     Dates = GetDates(fValue11, fValue12, fValue13)
+                    If Dates Is Nothing Then Return 0
 
                     TimeSheet = _safServer.NewObject("WRPersonTimeSheet")
                     lParams = _safServer.NewISAFParams()
@@ -257,6 +262,7 @@ Err_Init:
                 Case Else
                     Dim Holiday As ISAFObject, lParams As ISAFParams, Dates As Object
                     Dates = GetDates("", fValue11, fValue12)
+                    If Dates Is Nothing Then Return 0
 
                     Holiday = _safServer.NewObject("WRHoliday")
                     lParams = _safServer.NewISAFParams()
@@ -428,6 +434,7 @@ Err_Init:
                    "ID = " & CStr(ParamsValue(_params, "IDWRPayHoldback")), "")
         End Select
 
+        If WRMellariaTable Is Nothing Then Return Nothing
         ' With no row, TotalValue stays Nothing; AF/AV turn that into 0.
         If WRMellariaTable.EOF = False Then
             If WRMellariaTable.Fields.Exists(FieldName) Then
