@@ -147,10 +147,11 @@ Public Class WRFormula
         mData.let_Field("SYS_FLAGS", (CInt(mData.Field("SYS_FLAGS")) And (CInt(mData.Field("SYS_FLAGS")) Xor 256)))
 
         ' A duplicate CODE or DXCODE cancels the pending edit and exits, so the function returns
-        ' False. The message goes to the data engine's attributes, not to mErrorDescription.
+        ' False. The message goes to the data engine's attributes and to mErrorDescription.
         msgerror = SAFServFunctions.CheckUniqueFields(mData)
         If msgerror <> "" Then
             ISAFObject_CancelUpdate()
+            mErrorDescription = msgerror
             mData.Attributes(ISAFObjectAttributeEnum.AErrorNumber) = False
             mData.Attributes(ISAFObjectAttributeEnum.AErrorDescription) = msgerror
             Exit Function
@@ -350,7 +351,7 @@ Public Class WRFormula
                      {"WPTimeSheet", "IDWRFORMULA", False}}
                 ISAFObject_Attributes = l
             ElseIf index = ISAFObjectAttributeEnum.AErrorDescription Then
-                ' Returns only the message last set by IsValid here. It is not read from the data
+                ' Returns only the message last set by IsValid or Update here. It is not read from the data
                 ' engine.
                 Return mErrorDescription
             ElseIf index = ISAFObjectAttributeEnum.ADelete Then
