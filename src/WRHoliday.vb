@@ -207,6 +207,7 @@ Imports Mellaria.SAF.ServFunctions
 		End If
 		
 		RecHoli = mSAFConnect.Parent.newISAFParams()
+		lngYear = Year(RecGlobal.Field("BeginDate")) + 1
 		If codCalendar IsNot Nothing And Not CBool(SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
 			SAFServFunctions.ParamsValue(RecHoli, "YearNum") = Year(RecGlobal.Field("BeginDate")) + 1
 			SAFServFunctions.ParamsValue(RecHoli, "YearNum", "DefaultValue") = Year(RecGlobal.Field("BeginDate")) + 1
@@ -226,6 +227,7 @@ Imports Mellaria.SAF.ServFunctions
 		
 		'nastaveni velikonoc
 		pEasterFriday = Date.FromOADate(EasterSunday(CShort(lngYear)).ToOADate - 2)
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		RecGlobal = mSAFConnect.Parent.InitObject("WRHoliday", "BeginDate", "BeginDate BETWEEN " & SAFServFunctions.SQLDate(DateSerial(lngYear, 3, 20)) & " AND " & SAFServFunctions.SQLDate(DateSerial(lngYear, 4, 25)), "", SAFRecordSetType.SAFRecordSet_Updateable)
 		If RecGlobal.Count = 2 Then
@@ -238,22 +240,24 @@ Imports Mellaria.SAF.ServFunctions
 			Loop
 		Else
 		End If
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		'letnici
 		RecGlobal = mSAFConnect.Parent.InitObject("WRHoliday", "BeginDate", "BeginDate BETWEEN " & SAFServFunctions.SQLDate(DateSerial(lngYear, 5, 8)) & " AND " & SAFServFunctions.SQLDate(DateSerial(lngYear, 6, 13)), "", SAFRecordSetType.SAFRecordSet_Updateable)
 		If RecGlobal.Count = 1 Then
 			'zakladni svatek
-			RecGlobal.Field("BeginDate") = Date.FromOADate(pEasterFriday.ToOADate + 47)
+			RecGlobal.Field("BeginDate") = Date.FromOADate(EasterSunday(CShort(lngYear)).ToOADate + 49)
 			RecGlobal.Update()
 		Else
 		End If
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		SAFServFunctions.ParamsValue(pParams, "ReturnID") = lngActYear
 		SAFServFunctions.ParamsValue(pParams, "RefreshAll") = True
 		
 		mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttr_UpdateItem) = "WRHoliday"
 ErrorHandler:
-		If InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
+		If codCalendar IsNot Nothing AndAlso InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
 			codCalendar.MsgBox(1, mSAFConnect.Parent.Translate("Err_YearExists", SAFLanguageEnum.SAFLanguage_Default, SAFLanguageEnum.SAFLanguage_User), SAFMsgBoxStyle.SAFMsgBox_Exclamation, "", "", 0)
 		End If
 		RecGlobal = Nothing
