@@ -199,7 +199,7 @@ End Function
  Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 	' An empty DXCode is always generated. A filled one is overwritten with Code only when the
 	' UpdateRegisterXML user option is set. Otherwise it is kept as entered.
-	If CStr(mData.Field("DXCode")) = "" Then
+	If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
         mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
     ElseIf CBool(mSAFConnect.GetUserOption(0,"GDocument","UpdateRegisterXML",0,False)) Then
         mData.Field("DXCode") = mData.Field("Code")
@@ -217,11 +217,12 @@ End Function
 
     If checkUniqueString <> "" Then
         ' A clash cancels the pending edit and never reaches mData.Update. The message is written
-        ' after the cancel, and is stored on the inner object rather than in mErrorDescription.
+        ' after the cancel, and is stored on the inner object and in mErrorDescription.
         ISAFObject_CancelUpdate()
 
         mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttributeIsDirty) = False
         mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttributeDescription) = checkUniqueString
+        mErrorDescription = checkUniqueString
 
         Return False
     End If
