@@ -934,6 +934,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 			ISAFObject_CancelUpdate()
 			mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttributeIsValid) = False 'Nem hiteles a record.
 			mData.Attributes(ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription) = UpdateError
+			mErrorDescription = UpdateError
 			Return False
 		End If
 
@@ -1176,8 +1177,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 					Members(18, 2) = True
 					Return Members
 
-				' Returns this object's own message, which IsValid sets. It does not return the
-				' description that Update stores on the delegate.
+				' Returns this object's own message, which IsValid and Update set.
 				Case SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription
 					Return mErrorDescription
 
