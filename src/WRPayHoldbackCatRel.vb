@@ -349,7 +349,7 @@ Imports System.Runtime.InteropServices
                     SAFServFunctions.ParamsValue(hParams, "Clustered") = "IDWRPayHoldback"
                     SAFServFunctions.ParamsValue(hParams, "Primary") = "ID"
                     SAFServFunctions.ParamsValue(hParams, "I_WRPayHoldbackCatRel_IDWRPAYHOLDBACK", "Field_1") = "IDWRPAYHOLDBACK"
-                    SAFServFunctions.ParamsValue(hParams, "I_WRPayHoldbackCatRel_IDWRPAYHOLDBACK", "Field_1") = "IDWRPAYHOLDBACKCAT"
+                    SAFServFunctions.ParamsValue(hParams, "I_WRPayHoldbackCatRel_IDWRPAYHOLDBACK", "Field_2") = "IDWRPAYHOLDBACKCAT"
 
                     Return hParams
                 Case ISAFObjectAttrib_WhyNotValid
