@@ -204,7 +204,7 @@ Public Class WRSchedule
         ' DXCode is settled before the uniqueness check so the check sees the value that will be
         ' saved. An empty DXCode is generated. A filled one is overwritten with Code only when the
         ' user option is on.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         Else
             If mSAFConnect.GetUserOption(SAFOptionFormEnum.sfoOptionFormUser, "GDocument", "UpdateRegisterXML", 0, False) Then
@@ -224,6 +224,7 @@ Public Class WRSchedule
             CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.sfoEditMode) = False
             mData.Attributes(ISAFObjectAttributeEnum.sfoErrorDescription) = r_str
+            mErrorDescription = r_str
             Return False
         End If
         Update = mData.Update
