@@ -339,7 +339,7 @@ sFieldsCheck = ""
 151:        While Not .EOF
 152:            If (CDec(rsData.Field("SR_WorkHours")) + CDec(rsData.Field("SR_UnusedRestHours"))) * 60 + CDec(rsData.Field("SR_PlannedShiftDiff")) > 0 Then
 153:                If (CDec(rsData.Field("SR_WorkHours")) - CDec(rsData.Field("SR_RestHours")) + CDec(rsData.Field("SR_UnusedRestHours"))) * 60 + CDec(rsData.Field("SR_PlannedShiftDiff")) > 0 And (CDec(rsData.Field("SR_WorkHours")) + CDec(rsData.Field("SR_UnusedRestHours"))) * 60 + CDec(rsData.Field("SR_PlannedShiftDiff")) < CDec(.Field("ActualTime")) Then
-154:                    DHours = Round((CDec(.Field("ActualTime")) - (CDec(rsData.Field("SR_WorkHours")) - CDec(rsData.Field("SR_RestHours")) + CDec(rsData.Field("SR_UnusedRestHours"))) * 60 + CDec(rsData.Field("SR_PlannedShiftDiff"))) / 60, 2)
+154:                    DHours = Round((CDec(.Field("ActualTime")) - ((CDec(rsData.Field("SR_WorkHours")) - CDec(rsData.Field("SR_RestHours")) + CDec(rsData.Field("SR_UnusedRestHours"))) * 60 + CDec(rsData.Field("SR_PlannedShiftDiff")))) / 60, 2)
 155:                Else
 156:                    DHours = 0
 157:                End If
@@ -468,16 +468,16 @@ sFieldsCheck = ""
 262: End If
 263: mSAFConnect.ExecuteSQL("insert into WDocumentRow (IDWDocument, BeginDate, EndDate, IDWRPerson, IDWRPayAccount" & vbCrLf & _
     "   , DayCount, HourCount, Amount" & vbCrLf & _
-    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker" & vbCrLf & _
+    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker, IDWRIncome, IDWROECD" & vbCrLf & _
     "   , IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5)" & vbCrLf & _
     "select IDWDocument, BeginDate, EndDate, IDWRPerson, IDWRPayAccount" & vbCrLf & _
     "   , round(sum(DayCount),0), round(sum(HourCount)," & infReturns & "), sum(Amount)" & vbCrLf & _
-    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker" & vbCrLf & _
+    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker, IDWRIncome, IDWROECD" & vbCrLf & _
     "   , IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5" & vbCrLf & _
     "from WDocumentRow with (nolock)" & vbCrLf & _
     "where IDWDocument=" & lNewID & " and SYS_FLAGS=1" & vbCrLf & _
     "group by IDWDocument, BeginDate, EndDate, IDWRPerson, IDWRPayAccount" & vbCrLf & _
-    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker" & vbCrLf & _
+    "   , IDExpenseAccount, IDGRArticle, IDGRCompany, IDGRProject, IDGRDepartment, IDDRStore, IDWorker, IDWRIncome, IDWROECD" & vbCrLf & _
     "   , IDGARegister1, IDGARegister2, IDGARegister3, IDGARegister4, IDGARegister5, IDGBRegister1, IDGBRegister2, IDGBRegister3, IDGBRegister4, IDGBRegister5")
 264: mSAFConnect.ExecuteSQL("delete from WDocumentRow where IDWDocument=" & lNewID & " and SYS_FLAGS=1", SQLDeleteRecord)
 265: If Not oCB Is Nothing Then
