@@ -82,7 +82,7 @@ Public Class WRScheduleRow
         .FType = SAFDataType.typeInteger
         .Attributes(ISAFFieldAttributeEnum.fldaPrimary) = True
         .Attributes(ISAFFieldAttributeEnum.fldaAutoGenerate) = True
-        .IndexType = IndexTypeEnum.idxClustered
+        .IndexType = IndexTypeEnum.idxPrimary
       End With
       .Add(f)
 
@@ -107,6 +107,7 @@ Public Class WRScheduleRow
       With f
         .Name = "IDWRSCHEDULE"
         .FType = SAFDataType.typeInteger
+        .IndexType = IndexTypeEnum.idxClustered
         .Attributes(ISAFFieldAttributeEnum.fldaAutoGenerate) = True
         .Attributes(ISAFFieldAttributeEnum.fldaForcePrompt) = True
       End With
