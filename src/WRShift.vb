@@ -326,7 +326,7 @@ Imports System.Runtime.InteropServices
         ' An empty DXCode gets a generated value. A DXCode that is already filled is overwritten
         ' with Code only when the user option UpdateRegisterXML is on. Because of the ElseIf, a
         ' code generated in this call is never replaced by Code in the same call.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData)
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then
             mData.Field("DXCode") = mData.Field("Code")
