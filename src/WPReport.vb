@@ -371,6 +371,7 @@ Public Class WPReport
                 SAFServFunctions.ParamsValue(pParams, "ReturnID") = RepID
                 mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFCnAdmLogClass) = "WPReportRow"
                 pOK = True
+                MakeReport = True
         End Select
 
 EXX:    On Error Resume Next

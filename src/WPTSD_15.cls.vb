@@ -378,6 +378,7 @@ L_TSM:
 178: SAFServFunctions.ParamsValue(params, "ReturnID") = ID
 179: mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttr_RSrestricFieldsReportPart) = "WPTaxReturnRow"
 180: ReportOK = True
+    MakeReport = True
 
 ' Reached three ways: fall-through after success with ReportOK True, GoTo on a missing ID or
 ' record, and a runtime error. Only the last two show the error box, with the step number and

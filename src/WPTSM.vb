@@ -381,6 +381,7 @@ Public Class WPTSM
         ' Reached only when every step succeeded. ExitMakeReport reads it to decide whether to
         ' show the error message.
         vWPTSM_OK = True
+        vRet = True
     End Select
 ExitMakeReport:
     ' Cleanup ignores its own errors.
