@@ -152,12 +152,12 @@ Partial Public Class WDAccount
 		' Only the drop runs under Resume Next; if the table still exists, CREATE fails and goes
 		' to Err_.
 		On Error Resume Next
-		mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpPayAccountList', N'U') IS NOT NULL DROP TABLE tmpPayAccountList", SQLExecuteEnum.saExecuteNoRecords)
+		mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpPayAccountList_" & lngUserID & "', N'U') IS NOT NULL DROP TABLE tmpPayAccountList_" & lngUserID, SQLExecuteEnum.saExecuteNoRecords)
 		On Error GoTo Err_
 		' The main query inner-joins this table, so only accounts listed in it are calculated,
-		' ordered by its SortNo. It is a regular table under a fixed name, not a #temp table.
-		mSAFConnect.ExecuteSQL("CREATE TABLE tmpPayAccountList (AccountID int, SortNo int)", SQLExecuteEnum.saExecuteNoRecords)
-		SortPayAccount(False, "")
+		' ordered by its SortNo. It is a regular table named per user, not a #temp table.
+		mSAFConnect.ExecuteSQL("CREATE TABLE tmpPayAccountList_" & lngUserID & " (AccountID int, SortNo int)", SQLExecuteEnum.saExecuteNoRecords)
+		SortPayAccount(False, "tmpPayAccountList_" & lngUserID)
 		If Not (objCallBack Is Nothing) Then Call objCallBack.Notify(1001, enuSAFNotifies.saProgress, "", Nothing)
 		strKFields = ""
 		strKFields2 = ""
@@ -214,7 +214,7 @@ Partial Public Class WDAccount
 			", P.WorkBeginDate As WBegin, P.WorkEndDate As Wend" & strKFields & vbCrLf & _
 			"FROM WRPerson P INNER JOIN WRPersonAccount PA On P.ID=PA.IDWRPerson" & vbCrLf & vbTab & _
 			"INNER JOIN WRPayAccount A On A.ID=PA.IDWRPayAccount" & vbCrLf & vbTab & _
-			"INNER JOIN tmpPayAccountList T On A.ID=T.AccountID" & vbCrLf & vbTab & _
+			"INNER JOIN tmpPayAccountList_" & lngUserID & " T On A.ID=T.AccountID" & vbCrLf & vbTab & _
 			"LEFT JOIN WRFormula F On PA.IDWRFormula=F.ID LEFT JOIN WRFormula F2 On A.IDWRFormula=F2.ID" & vbCrLf & vbTab & _
 			"LEFT JOIN WRFormula F3 On PA.IDDayFormula=F3.ID LEFT JOIN WRFormula F4 On A.IDDayFormula=F4.ID" & vbCrLf & vbTab & _
 			"LEFT JOIN WRFormula F5 On PA.IDHourFormula=F5.ID LEFT JOIN WRFormula F6 On A.IDHourFormula=F6.ID" & vbCrLf & _

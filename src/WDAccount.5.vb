@@ -175,12 +175,12 @@ Partial Public Class WDAccount
         End If
         ' Dropping the table is allowed to fail.
         On Error Resume Next
-        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpPayAccountList', N'U') IS NOT NULL DROP TABLE tmpPayAccountList", SQLExecuteEnum.sqlexecRowCount)
+        mSAFConnect.ExecuteSQL("IF OBJECT_ID (N'tmpPayAccountList_" & UserID & "', N'U') IS NOT NULL DROP TABLE tmpPayAccountList_" & UserID, SQLExecuteEnum.sqlexecRowCount)
         On Error GoTo Err_Label
-        mSAFConnect.ExecuteSQL("CREATE TABLE tmpPayAccountList (AccountID int, SortNo int)", SQLExecuteEnum.sqlexecRowCount)
+        mSAFConnect.ExecuteSQL("CREATE TABLE tmpPayAccountList_" & UserID & " (AccountID int, SortNo int)", SQLExecuteEnum.sqlexecRowCount)
         ' SortPayAccount fills tmpPayAccountList, which both restricts and orders the pay accounts
         ' read below.
-        SortPayAccount(False, "")
+        SortPayAccount(False, "tmpPayAccountList_" & UserID)
         If Not hcb Is Nothing Then
             hcb.Notify(1001, enuSAFNotifies.SAFprogresIncrease, "", Nothing)
         End If
@@ -194,7 +194,7 @@ Partial Public Class WDAccount
             "	, P.IDExpenseAccount, P.IDGRCompany, NULL AS IDGRArticle, P.IDGRProject, P.IDGRDepartment, P.IDDRStore" & vbCrLf & _
             "	, " & If(WorkerSubType, "P.IDEREmployee", "P.IDWorker") & " as IDWorker" & vbCrLf & _
             "	, P.IDGARegister1, P.IDGARegister2, P.IDGARegister3, P.IDGARegister4, P.IDGARegister5, P.IDGBRegister1, P.IDGBRegister2, P.IDGBRegister3, P.IDGBRegister4, P.IDGBRegister5" & vbCrLf & _
-            "FROM WRPerson P, WRPayAccount A, tmpPayAccountList T" & vbCrLf & _
+            "FROM WRPerson P, WRPayAccount A, tmpPayAccountList_" & UserID & " T" & vbCrLf & _
             "WHERE A.ID=T.AccountID" & FilterOrder1 & FilterOrder & vbCrLf & _
             "	AND P.WorkBeginDate<=" & SQLDate(DocDate, False, False) & vbCrLf & _
             "	AND (P.WorkEndDate=cast('1899-12-30T00:00:00' as datetime) OR P.WorkEndDate>=" & SQLDate(DocDate, False, False) & ") and (P.EmplFreezeDate=cast('1899-12-30T00:00:00' as datetime) OR P.EmplFreezeDate>=" & SQLDate(DocDate, False, False) & ")" & vbCrLf & _
