@@ -33,7 +33,7 @@ Public Class WPTaxReturnL7T3
                     If ExistsTable(mSAFConnect, "tmpWPTaxReturnL7T3") Then
                         mSAFConnect.ExecuteSQL("DELETE FROM tmpWPTaxReturnL7T3", SQLExecuteEnum.sqlDDL) 'delete data in tmp table
                     Else
-                        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWPTaxReturnL7T3 (V1 nvarchar(255), V2 nvarchar(255), V3 money, DocDate datetime, Amount int)", SQLExecuteEnum.sqlDDL) 'create tmp table
+                        mSAFConnect.ExecuteSQL("CREATE TABLE tmpWPTaxReturnL7T3 (V1 nvarchar(255), V2 nvarchar(255), V3 money, DocDate datetime, Amount float)", SQLExecuteEnum.sqlDDL) 'create tmp table
                     End If
                     'copy data in tmp table
                     mSAFConnect.ExecuteSQL("INSERT INTO tmpWPTaxReturnL7T3 (V1, V2, V3, DocDate, Amount) SELECT V1, V2, V3, DocDate, Amount FROM WPTaxReturnL7T3", 0)
