@@ -60,6 +60,7 @@ Public Class WQList
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.IsNew) = False
             mData.Attributes(ISAFObjectAttributeEnum.ErrorDescription) = MsgT
+            mErrorDescription = MsgT
             Return False
         End If
 

@@ -103,6 +103,7 @@ Public Class WQStatement
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.ErrorTextFocus) = False
             mData.Attributes(ISAFObjectAttributeEnum.ErrorText) = res
+            mErrorDescription = res
             Return False
         End If
         ISAFObject_Update = mData.Update()

@@ -449,6 +449,7 @@ ErrorHandler:
 			Call ISAFObject_CancelUpdate()
 			mData.Attributes(ISAFObjectAttributeEnum.SAFAttr_Enabled) = False
 			mData.Attributes(ISAFObjectAttributeEnum.SAFAttr_ErrorDescription) = retValue
+			mErrorDescription = retValue
 			Return False
 		End If
 		

@@ -230,6 +230,7 @@ Option Strict Off
             ISAFObject_CancelUpdate()
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDetected) = False
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription) = vUniqueCheckMSG
+            mErrorDescription = vUniqueCheckMSG
             Return False
         End If
 
@@ -446,8 +447,7 @@ Option Strict Off
                     vArr(13, 1) = "IDWRINCOME"
                     vArr(13, 2) = False
                     Return vArr
-                ' This returns only the message IsValid stored here. The unique-check message from
-                ' Update goes to mData's attribute, not to this field.
+                ' This returns the message IsValid or Update stored here.
                 Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription
                     Return mErrorDescription
                 ' Records of this type are always reported as writable.

@@ -234,6 +234,7 @@ Public Class WRPayAccountCat
             Call ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAF_OA_ONSYSTEM) = False
             mData.Attributes(ISAFObjectAttributeEnum.SAF_OA_LASTERROR) = vError
+            mErrorDescription = vError
             Return False
         End If
         lResult = mData.Update()

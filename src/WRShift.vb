@@ -349,6 +349,7 @@ Imports System.Runtime.InteropServices
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.AttrValid) = False
             mData.Attributes(ISAFObjectAttributeEnum.AttrErrorDescription) = lError
+            mErrorDescription = lError
             Return False
         End If
         ISAFObject_Update = mData.Update()
