@@ -40,7 +40,7 @@ Public Class WQList
     End Property
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         Else
             'check program option

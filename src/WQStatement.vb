@@ -89,7 +89,7 @@ Public Class WQStatement
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData)
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML") Then
             mData.Field("DXCode") = mData.Field("Code")

@@ -136,7 +136,7 @@ Public Class WRFormula
         ' DXCode is filled before the uniqueness check so that the check covers the final value.
         ' An empty DXCode is always generated. A filled one is replaced by Code only when the user
         ' option UpdateRegisterXML is on.
-        If mData.Field("DXCode") = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse mData.Field("DXCode") = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then
             mData.Field("DXCode") = mData.Field("Code")

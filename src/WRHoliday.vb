@@ -433,7 +433,7 @@ ErrorHandler:
 	
 	Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 		Dim retValue As String
-		If CStr(mData.Field("DXCode")) = "" Then
+		If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
 			mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
 		ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then 
 			mData.Field("DXCode") = mData.Field("Code")

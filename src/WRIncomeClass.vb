@@ -210,7 +210,7 @@ Option Strict Off
     Private Function Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
         ' An empty DXCode is always generated. A non-empty one is overwritten with Code only when
         ' the user option UpdateRegisterXML is on. Otherwise it is kept as it is.
-        If mData.Field("DXCode") = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse mData.Field("DXCode") = "" Then
             mData.Field("DXCode") = Mellaria.SAF.ServFunctions.SAFServFunctions.GetDXCode(mData)
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0) = True Then
             mData.Field("DXCode") = mData.Field("Code")

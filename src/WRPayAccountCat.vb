@@ -214,7 +214,7 @@ Public Class WRPayAccountCat
         Dim vError As String, lResult As Boolean
         ' An empty DXCode is always generated. A non-empty one is replaced by Code only when the
         ' user option is on (it defaults to False); otherwise it is kept as entered.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then
             mData.Field("DXCode") = mData.Field("Code")

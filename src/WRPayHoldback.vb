@@ -905,7 +905,7 @@ Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
 		' An empty DXCode is generated. A filled DXCode is overwritten with Code only when the
 		' user option UpdateRegisterXML is on; otherwise it is left as it is.
-		If CStr(mData.Field("DXCode")) = "" Then
+		If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
 			mData.Field("DXCode") = GetDXCode(mData, "")
 		Else
 			If CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
