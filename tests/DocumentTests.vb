@@ -147,6 +147,12 @@ Public Class WDHoldbackJobTests
         lServer.Run("WDHoldback", "CreateBrutoAmounts", lDoc)
         Assert.Equal(200D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lDoc & " AND IDWRPayHoldback=" & lTax)))
         Assert.Equal(1000D, CDec(lServer.Scalar("SELECT AccountAmount FROM WDocumentRow WHERE IDWDocument=" & lDoc & " AND IDWRPayHoldback=" & lTax)))
+        ' Brackets of the tax: 10 % of the first 500, then 20 % of the next 1000; a base ending inside a bracket is taxed once.
+        lServer.Add("WRPayHoldbackRow", "IDWRPayHoldback", lTax, "Amount", 500, "TaxPercent", 10)
+        lServer.Add("WRPayHoldbackRow", "IDWRPayHoldback", lTax, "Amount", 1000, "TaxPercent", 20)
+        lServer.Run("WDHoldback", "CreateBrutoAmounts", lDoc)
+        Assert.Equal(137.5D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lDoc & " AND IDWRPayHoldback=" & lTax)))
+        Assert.Equal(937.5D, CDec(lServer.Scalar("SELECT AccountAmount FROM WDocumentRow WHERE IDWDocument=" & lDoc & " AND IDWRPayHoldback=" & lTax)))
     End Sub
 
     <Fact>
@@ -161,8 +167,17 @@ Public Class WDHoldbackJobTests
         Assert.Equal(100D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lDoc)))
         Assert.Equal(100D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
         lServer.Server.SAFConnect.ExecuteSQL("DELETE FROM WDocumentRow WHERE IDWDocument=" & lPayout)
+        ' Another session's payout in the making keeps its relation row.
+        lServer.Server.SAFConnect.ExecuteSQL("INSERT INTO GDocRel (SessionID, IDNextDoc, PrevDocName, NextDocName) VALUES (912345, 99, 'WDHoldback', 'WDPayout')")
         lServer.Run("WDHoldback", "CreateWDPayout", lDoc)
         Assert.Equal(100D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lPayout)))
+        Assert.Equal(1L, CLng(lServer.Scalar("SELECT COUNT(*) FROM GDocRel WHERE SessionID=912345")))
+        ' A call without a callback makes the rows anew.
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WRPersonHoldback SET Amount=150")
+        Dim lParams As ISAFParams = lServer.Server.newISAFParams()
+        ParamsValue(lParams, "ID", "1") = lDoc
+        lServer.Server.InitObject("WDHoldback", "", "ID=" & lDoc).Execute("CreateFixedAmounts", lParams)
+        Assert.Equal(150D, CDec(lServer.Scalar("SELECT Amount FROM WDocumentRow WHERE IDWDocument=" & lDoc)))
     End Sub
 
     ''' <summary>Runs CreateWDAccount and then CreateWDHoldback for May 2024 and returns the holdback document.</summary>

@@ -86,6 +86,9 @@ Public Class WPPayrollTaxJobTests
         Dim lServer As New TestServer
         Dim lTax As Integer = PayrollTax(lServer, 0)
         Assert.Equal(660D, CDec(lServer.Scalar("SELECT SUM(Amount) FROM WPPayrollTaxRow WHERE IDWPPayrollTax=" & lTax)))
+        Dim lParams As Mellaria.SAF.SAFParamsTypeLib.ISAFParams = lServer.Server.newISAFParams()
+        Mellaria.SAF.ServFunctions.SAFServFunctions.ParamsValue(lParams, "ID", "1") = lTax
+        Assert.True(CBool(lServer.Server.InitObject("WPPayrollTax", "", "ID=" & lTax).Execute("MakeReport", lParams)))
     End Sub
 
     <Fact>

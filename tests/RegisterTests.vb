@@ -52,6 +52,9 @@ Public Class RegisterTests
         lServer.Run("WRHoliday", "CreateNewYear", lFirst)
         Assert.Contains("Err_YearExists", lServer.Host.Output.ToString())
         Assert.Equal(8L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WRHoliday")))
+        ' Without the dialog the new year is the one after the record's.
+        lServer.Run("WRHoliday", "CreateNewYear", CInt(lServer.Scalar("SELECT ID FROM WRHoliday WHERE Code='2025NY'")), "NoUI", True)
+        Assert.Equal(#5/24/2026#, CDate(lServer.Scalar("SELECT BeginDate FROM WRHoliday WHERE Code='2026PE'")))
     End Sub
 
     <Fact>
@@ -103,7 +106,8 @@ Public Class RegisterTests
         Dim lShift As Integer = lServer.Add("WRShift", "Code", "S1", "Name", "Day", "IDWRPayAccount", lAccount)
         Dim lDoc As Integer = lServer.Add("WRScheduleDoc", "SourceDocNo", "S1", "DocDate", #5/1/2024#)
         Dim lSP As Integer = lServer.Add("WRSchedulePerson", "IDWRScheduleDoc", lDoc, "IDWRPerson", lPerson)
-        lServer.Add("WRPersonAccount", "IDWRPerson", lPerson, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "EndDate", #12/30/1899#, "Amount", 2100, "TariffType", "K")
+        Dim lIncome As Integer = lServer.Add("WRIncome", "Code", "10", "Name", "Wages")
+        lServer.Add("WRPersonAccount", "IDWRPerson", lPerson, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "EndDate", #12/30/1899#, "Amount", 2100, "TariffType", "K", "IDWRIncome", lIncome)
         For lDay As Integer = 2 To 3
             lServer.Add("WRScheduleRec", "IDWRPerson", lPerson, "IDWRSchedulePerson", lSP, "IDWRShift", lShift, "IDPlannedShift", lShift, "BeginDate", New Date(2024, 5, lDay), "ActualTime", #8:00:00 AM#)
         Next
@@ -112,10 +116,11 @@ Public Class RegisterTests
         lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
         lServer.Run("WRScheduleDoc", "CreateWDAccount", lDoc)
         Assert.Equal(1L, CLng(lServer.Scalar("SELECT COUNT(*) FROM WDocument")))
-        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT R.HourCount, R.DayCount, R.Amount FROM WDocumentRow R INNER JOIN WRSchedulePerson SP ON SP.IDWDocument=R.IDWDocument WHERE SP.ID=" & lSP)
+        Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT R.HourCount, R.DayCount, R.Amount, R.IDWRIncome FROM WDocumentRow R INNER JOIN WRSchedulePerson SP ON SP.IDWDocument=R.IDWDocument WHERE SP.ID=" & lSP)
         Assert.Equal(16D, CDec(lRow.Field("HourCount")))
         Assert.Equal(2D, CDec(lRow.Field("DayCount")))
         Assert.Equal(200D, CDec(lRow.Field("Amount")))
+        Assert.Equal(lIncome, CInt(lRow.Field("IDWRIncome")))
     End Sub
 
     <Fact>
