@@ -55,7 +55,7 @@ Partial Public Class WDAccount
 
             ISAFObject_IsValid = mData.IsValid
             If Not ISAFObject_IsValid Then
-                mErrorDescription = CStr(mData.Attributes(CType(37, ISAFObjectAttributeEnum)))
+                mErrorDescription = CStr(mData.Attributes(ISAFObjectAttributeEnum.ErrorDescription))
             ElseIf mData.EOF Then
                 ISAFObject_IsValid = True
             End If
@@ -63,7 +63,7 @@ Partial Public Class WDAccount
     End Property
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
-        Dim IsNew As Boolean = mData.Attributes(CType(17, ISAFObjectAttributeEnum))
+        Dim IsNew As Boolean = mData.Attributes(ISAFObjectAttributeEnum.IsNew)
         Dim lobjGDocument As ISAFObject
         Dim lparm As ISAFParams
 
@@ -81,7 +81,7 @@ Partial Public Class WDAccount
         If Not lobjGDocument.Execute("DocUpdate", lparm, 0) Then
             'Restore mData value in case of failure
             ISAFObject_CancelUpdate()
-            mData.let_Attributes(CType(22, ISAFObjectAttributeEnum), False)
+            mData.let_Attributes(ISAFObjectAttributeEnum.AttrValid, False)
             Return False
         Else
             lparm = Nothing
@@ -106,7 +106,7 @@ Partial Public Class WDAccount
 #Region "ISAFCallback Implementation"
     Private Function ISAFCallback_CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object Implements ISAFCallback.CallBack
     End Function
-    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = CType(1, SAFMsgBoxStyle), Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+    Private Function ISAFCallback_InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOkCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
     End Function
     Private Function ISAFCallback_MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult Implements ISAFCallback.MsgBox
     End Function

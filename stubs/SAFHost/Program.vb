@@ -36,7 +36,7 @@ Namespace Mellaria.SAF.Host
             Return Nothing
         End Function
 
-        Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = CType(1, SAFMsgBoxStyle), Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
+        Public Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOkCancel, Optional ByVal Title As String = "") As Boolean Implements ISAFCallback.InputBox
             Print("InputBox: " & Title)
             For Each lName As String In Params.Names
                 Dim lItem As ISAFParams = Params.Item(lName)
@@ -209,7 +209,7 @@ Namespace Mellaria.SAF.Host
                                 ' OB=Up|Down[:ParentField]: the row among the records shown with it (those of
                                 ' its parent, else of its cluster), in SortNo order.
                                 Dim lMove() As String = lArg.Substring(3).Split(":"c)
-                                Dim lCluster As Object = lObject.Attributes(CType(55, ISAFObjectAttributeEnum))
+                                Dim lCluster As Object = lObject.Attributes(ISAFObjectAttributeEnum.SAFClustered)
                                 Dim lColumn As String = If(lMove.Length > 1, lMove(1), If(TypeOf lCluster Is ISAFParams, CStr(ServFunctions.ParamsValue(CType(lCluster, ISAFParams), "Clustered")), ""))
                                 Dim lRows As ISAFObject = lServer.InitObject(args(2), "SortNo", If(lColumn = "" OrElse lColumn = "ID", "", lColumn & "=" & CLng(lObject.Field(lColumn))))
                                 lRows.Find("ID=" & CLng(args(4)))

@@ -241,7 +241,7 @@ Namespace Mellaria.SAF.Server
                 End If
             Next
             ' The class's unique keys (the U_... entries with Unique of its index definition) become unique indexes.
-            Dim lKeys As ISAFParams = TryCast(If(mParent, Me).Attributes(CType(55, ISAFObjectAttributeEnum)), ISAFParams)
+            Dim lKeys As ISAFParams = TryCast(If(mParent, Me).Attributes(ISAFObjectAttributeEnum.SAFClustered), ISAFParams)
             For Each lName As String In If(lKeys Is Nothing, New String() {}, lKeys.Names)
                 If Not lKeys.Item(lName).Exists("Unique") OrElse Not CBool(ServFunctions.ParamsValue(lKeys, lName, "Unique")) Then Continue For
                 Dim lKey As New List(Of String)

@@ -115,7 +115,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     Public Interface ISAFCallback
         Function CallBack(ByVal callerID As Integer, ByVal sCommand As String, Optional ByVal sMessage As String = "", Optional ByVal vParam As Object = Nothing) As Object
-        Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = CType(1, SAFMsgBoxStyle), Optional ByVal Title As String = "") As Boolean
+        Function InputBox(ByVal callerID As Integer, ByRef Params As ISAFParams, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOkCancel, Optional ByVal Title As String = "") As Boolean
         Function MsgBox(ByVal callerID As Integer, ByVal Prompt As String, Optional ByVal Buttons As SAFMsgBoxStyle = SAFMsgBoxStyle.MsgBoxOKOnly, Optional ByVal Title As String = "", Optional ByVal Helpfile As String = "", Optional ByVal Context As Integer = 0) As SAFMsgBoxResult
         Function Notify(ByVal LogMsgId As Integer, ByVal NotifyType As enuSAFNotifies, Optional ByVal NotifyText As String = "", Optional ByVal LogData As Object = Nothing) As Boolean
     End Interface
