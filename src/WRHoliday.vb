@@ -184,10 +184,10 @@ Imports Mellaria.SAF.ServFunctions
 	Public Function CreateNewYear(ByRef pParams As ISAFParams)
 		Dim lngActYear As Integer
 		Dim lngYear As Integer
-		Dim RecHoli As ISAFParams
+		Dim DialogParams As ISAFParams
 		Dim RecGlobal As ISAFObject
 		Dim pEasterFriday As Date
-		Dim codCalendar As ISAFCallback
+		Dim objCallBack As ISAFCallback
 		
 		On Error GoTo ErrorHandler
 		lngActYear = SAFServFunctions.ParamsValue(pParams, "ID", "1")
@@ -197,7 +197,7 @@ Imports Mellaria.SAF.ServFunctions
 		End If
 		
 		If pParams.Exists("CallBack") Then
-			codCalendar = SAFServFunctions.ParamsValue(pParams, "CallBack")
+			objCallBack = SAFServFunctions.ParamsValue(pParams, "CallBack")
 		End If
 		
 		RecGlobal = mSAFConnect.Parent.InitObject("SELECT BeginDate FROM WRHoliday WHERE ID=" & CStr(lngActYear), "", "", "", SAFRecordSetType.SAFRecordSet_SQL)
@@ -206,14 +206,14 @@ Imports Mellaria.SAF.ServFunctions
 			GoTo ErrorHandler
 		End If
 		
-		RecHoli = mSAFConnect.Parent.newISAFParams()
+		DialogParams = mSAFConnect.Parent.newISAFParams()
 		lngYear = Year(RecGlobal.Field("BeginDate")) + 1
-		If codCalendar IsNot Nothing And Not CBool(SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
-			SAFServFunctions.ParamsValue(RecHoli, "YearNum") = Year(RecGlobal.Field("BeginDate")) + 1
-			SAFServFunctions.ParamsValue(RecHoli, "YearNum", "DefaultValue") = Year(RecGlobal.Field("BeginDate")) + 1
-			If codCalendar.InputBox(1001, RecHoli, SAFMsgBoxStyle.SAFMsgBox_OKCancel, "") Then
-				If IsNumeric(SAFServFunctions.ParamsValue(RecHoli, "YearNum")) Then
-					lngYear = SAFServFunctions.ParamsValue(RecHoli, "YearNum")
+		If objCallBack IsNot Nothing And Not CBool(SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
+			SAFServFunctions.ParamsValue(DialogParams, "YearNum") = Year(RecGlobal.Field("BeginDate")) + 1
+			SAFServFunctions.ParamsValue(DialogParams, "YearNum", "DefaultValue") = Year(RecGlobal.Field("BeginDate")) + 1
+			If objCallBack.InputBox(1001, DialogParams, SAFMsgBoxStyle.SAFMsgBox_OKCancel, "") Then
+				If IsNumeric(SAFServFunctions.ParamsValue(DialogParams, "YearNum")) Then
+					lngYear = SAFServFunctions.ParamsValue(DialogParams, "YearNum")
 				Else
 					GoTo ErrorHandler
 				End If
@@ -257,8 +257,8 @@ Imports Mellaria.SAF.ServFunctions
 		
 		mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttr_UpdateItem) = "WRHoliday"
 ErrorHandler:
-		If codCalendar IsNot Nothing AndAlso InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
-			codCalendar.MsgBox(1, mSAFConnect.Parent.Translate("Err_YearExists", SAFLanguageEnum.SAFLanguage_Default, SAFLanguageEnum.SAFLanguage_User), SAFMsgBoxStyle.SAFMsgBox_Exclamation, "", "", 0)
+		If objCallBack IsNot Nothing AndAlso InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
+			objCallBack.MsgBox(1, mSAFConnect.Parent.Translate("Err_YearExists", SAFLanguageEnum.SAFLanguage_Default, SAFLanguageEnum.SAFLanguage_User), SAFMsgBoxStyle.SAFMsgBox_Exclamation, "", "", 0)
 		End If
 		RecGlobal = Nothing
 	End Function
