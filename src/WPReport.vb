@@ -371,6 +371,7 @@ Public Class WPReport
                 SAFServFunctions.ParamsValue(pParams, "ReturnID") = RepID
                 mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFCnAdmLogClass) = "WPReportRow"
                 pOK = True
+                MakeReport = True
         End Select
 
 EXX:    On Error Resume Next
@@ -617,6 +618,7 @@ CAN:    SAFServFunctions.ParamsValue(pParams, "Cancelled") = True
             End If
             RS = Nothing
         Else
+            If _ARegister = "Owner" Then IDPartner = GRCompanyID
             Info = "X.IDGRCompany=" & IDPartner
             If _ARegister = "Owner" Then
                 RS = mSAFConnect.Parent.InitObject("SELECT Name, LocationAddr, ReferenceNo, Country, PaymentBalanceCode, PaymentCost FROM GRCompany WHERE ID=" & GRCompanyID, , , , SAFRecordSetType.SAFDataFastForward)

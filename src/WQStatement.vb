@@ -89,7 +89,7 @@ Public Class WQStatement
 
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData)
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML") Then
             mData.Field("DXCode") = mData.Field("Code")
@@ -103,6 +103,7 @@ Public Class WQStatement
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.ErrorTextFocus) = False
             mData.Attributes(ISAFObjectAttributeEnum.ErrorText) = res
+            mErrorDescription = res
             Return False
         End If
         ISAFObject_Update = mData.Update()

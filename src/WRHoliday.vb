@@ -184,10 +184,10 @@ Imports Mellaria.SAF.ServFunctions
 	Public Function CreateNewYear(ByRef pParams As ISAFParams)
 		Dim lngActYear As Integer
 		Dim lngYear As Integer
-		Dim RecHoli As ISAFParams
+		Dim DialogParams As ISAFParams
 		Dim RecGlobal As ISAFObject
 		Dim pEasterFriday As Date
-		Dim codCalendar As ISAFCallback
+		Dim objCallBack As ISAFCallback
 		
 		On Error GoTo ErrorHandler
 		lngActYear = SAFServFunctions.ParamsValue(pParams, "ID", "1")
@@ -197,7 +197,7 @@ Imports Mellaria.SAF.ServFunctions
 		End If
 		
 		If pParams.Exists("CallBack") Then
-			codCalendar = SAFServFunctions.ParamsValue(pParams, "CallBack")
+			objCallBack = SAFServFunctions.ParamsValue(pParams, "CallBack")
 		End If
 		
 		RecGlobal = mSAFConnect.Parent.InitObject("SELECT BeginDate FROM WRHoliday WHERE ID=" & CStr(lngActYear), "", "", "", SAFRecordSetType.SAFRecordSet_SQL)
@@ -206,13 +206,14 @@ Imports Mellaria.SAF.ServFunctions
 			GoTo ErrorHandler
 		End If
 		
-		RecHoli = mSAFConnect.Parent.newISAFParams()
-		If codCalendar IsNot Nothing And Not CBool(SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
-			SAFServFunctions.ParamsValue(RecHoli, "YearNum") = Year(RecGlobal.Field("BeginDate")) + 1
-			SAFServFunctions.ParamsValue(RecHoli, "YearNum", "DefaultValue") = Year(RecGlobal.Field("BeginDate")) + 1
-			If codCalendar.InputBox(1001, RecHoli, SAFMsgBoxStyle.SAFMsgBox_OKCancel, "") Then
-				If IsNumeric(SAFServFunctions.ParamsValue(RecHoli, "YearNum")) Then
-					lngYear = SAFServFunctions.ParamsValue(RecHoli, "YearNum")
+		DialogParams = mSAFConnect.Parent.newISAFParams()
+		lngYear = Year(RecGlobal.Field("BeginDate")) + 1
+		If objCallBack IsNot Nothing And Not CBool(SAFServFunctions.ParamsValue(pParams, "NoUI")) Then
+			SAFServFunctions.ParamsValue(DialogParams, "YearNum") = Year(RecGlobal.Field("BeginDate")) + 1
+			SAFServFunctions.ParamsValue(DialogParams, "YearNum", "DefaultValue") = Year(RecGlobal.Field("BeginDate")) + 1
+			If objCallBack.InputBox(1001, DialogParams, SAFMsgBoxStyle.SAFMsgBox_OKCancel, "") Then
+				If IsNumeric(SAFServFunctions.ParamsValue(DialogParams, "YearNum")) Then
+					lngYear = SAFServFunctions.ParamsValue(DialogParams, "YearNum")
 				Else
 					GoTo ErrorHandler
 				End If
@@ -226,6 +227,7 @@ Imports Mellaria.SAF.ServFunctions
 		
 		'nastaveni velikonoc
 		pEasterFriday = Date.FromOADate(EasterSunday(CShort(lngYear)).ToOADate - 2)
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		RecGlobal = mSAFConnect.Parent.InitObject("WRHoliday", "BeginDate", "BeginDate BETWEEN " & SAFServFunctions.SQLDate(DateSerial(lngYear, 3, 20)) & " AND " & SAFServFunctions.SQLDate(DateSerial(lngYear, 4, 25)), "", SAFRecordSetType.SAFRecordSet_Updateable)
 		If RecGlobal.Count = 2 Then
@@ -238,23 +240,25 @@ Imports Mellaria.SAF.ServFunctions
 			Loop
 		Else
 		End If
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		'letnici
 		RecGlobal = mSAFConnect.Parent.InitObject("WRHoliday", "BeginDate", "BeginDate BETWEEN " & SAFServFunctions.SQLDate(DateSerial(lngYear, 5, 8)) & " AND " & SAFServFunctions.SQLDate(DateSerial(lngYear, 6, 13)), "", SAFRecordSetType.SAFRecordSet_Updateable)
 		If RecGlobal.Count = 1 Then
 			'zakladni svatek
-			RecGlobal.Field("BeginDate") = Date.FromOADate(pEasterFriday.ToOADate + 47)
+			RecGlobal.Field("BeginDate") = Date.FromOADate(EasterSunday(CShort(lngYear)).ToOADate + 49)
 			RecGlobal.Update()
 		Else
 		End If
+		RecGlobal.Attributes(ISAFObjectAttributeEnum.SAFAttr_Close) = True
 		RecGlobal = Nothing
 		SAFServFunctions.ParamsValue(pParams, "ReturnID") = lngActYear
 		SAFServFunctions.ParamsValue(pParams, "RefreshAll") = True
 		
 		mSAFConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttr_UpdateItem) = "WRHoliday"
 ErrorHandler:
-		If InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
-			codCalendar.MsgBox(1, mSAFConnect.Parent.Translate("Err_YearExists", SAFLanguageEnum.SAFLanguage_Default, SAFLanguageEnum.SAFLanguage_User), SAFMsgBoxStyle.SAFMsgBox_Exclamation, "", "", 0)
+		If objCallBack IsNot Nothing AndAlso InStr(1, Err.Description, "duplicate key", CompareMethod.Text) > 0 Then
+			objCallBack.MsgBox(1, mSAFConnect.Parent.Translate("Err_YearExists", SAFLanguageEnum.SAFLanguage_Default, SAFLanguageEnum.SAFLanguage_User), SAFMsgBoxStyle.SAFMsgBox_Exclamation, "", "", 0)
 		End If
 		RecGlobal = Nothing
 	End Function
@@ -429,7 +433,7 @@ ErrorHandler:
 	
 	Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 		Dim retValue As String
-		If CStr(mData.Field("DXCode")) = "" Then
+		If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
 			mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
 		ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then 
 			mData.Field("DXCode") = mData.Field("Code")
@@ -445,6 +449,7 @@ ErrorHandler:
 			Call ISAFObject_CancelUpdate()
 			mData.Attributes(ISAFObjectAttributeEnum.SAFAttr_Enabled) = False
 			mData.Attributes(ISAFObjectAttributeEnum.SAFAttr_ErrorDescription) = retValue
+			mErrorDescription = retValue
 			Return False
 		End If
 		

@@ -210,7 +210,7 @@ Option Strict Off
     Private Function Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
         ' An empty DXCode is always generated. A non-empty one is overwritten with Code only when
         ' the user option UpdateRegisterXML is on. Otherwise it is kept as it is.
-        If mData.Field("DXCode") = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse mData.Field("DXCode") = "" Then
             mData.Field("DXCode") = Mellaria.SAF.ServFunctions.SAFServFunctions.GetDXCode(mData)
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0) = True Then
             mData.Field("DXCode") = mData.Field("Code")
@@ -230,6 +230,7 @@ Option Strict Off
             ISAFObject_CancelUpdate()
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDetected) = False
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription) = vUniqueCheckMSG
+            mErrorDescription = vUniqueCheckMSG
             Return False
         End If
 
@@ -446,8 +447,7 @@ Option Strict Off
                     vArr(13, 1) = "IDWRINCOME"
                     vArr(13, 2) = False
                     Return vArr
-                ' This returns only the message IsValid stored here. The unique-check message from
-                ' Update goes to mData's attribute, not to this field.
+                ' This returns the message IsValid or Update stored here.
                 Case Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.SAFObjectAttributeErrorDescription
                     Return mErrorDescription
                 ' Records of this type are always reported as writable.
