@@ -262,6 +262,7 @@ Partial Public Class WDAccount
 				curTotalWorkHours = 0
 				curCheckAmount = 0
 				lngMonthDays = 1
+				curHours = 0
 				
 				'****************************************************************************************************
 				'i ukupnoj kolicini
@@ -532,7 +533,7 @@ Partial Public Class WDAccount
 					Else
 						' Default hours are days times daily hours minus curHours, set to 0 when
 						' that would be negative; e.g. 10 * 8 - 6 = 74. curHours is assigned only
-						' in the WorkdayCount branch above.
+						' in the WorkdayCount branch above, and is 0 for types A and C.
 						If curHours > 0 AndAlso curDays * curTotalWorkHours < curHours Then
 							curHourAmount = 0
 						Else
@@ -671,8 +672,9 @@ NextDetField:
 		
 		' Totals already posted by other WDAccount documents dated in the period, counting only
 		' rows inside their document's month. They are grouped by the same dimensions as this
-		' document's rows and offset against them below.
-		strSQL = "SELECT R.IDWRPayAccount, R.IDWRPerson, R.IDWorker, R.IDBRAccount, R.IDWRIncome, R.IDWROECD" & If(Not CBool(objBaseObj.Field("NotSaveWorkTime")), ", SUM(R.DayCount) AS DCount, SUM(R.HourCount) AS HCount", ", 0 AS DCount, 0 AS HCount") & vbCrLf & vbTab & _
+		' document's rows and offset against them below. Days and hours of pay accounts marked
+		' NotSaveWorkTime are not offset.
+		strSQL = "SELECT R.IDWRPayAccount, R.IDWRPerson, R.IDWorker, R.IDBRAccount, R.IDWRIncome, R.IDWROECD, SUM(case when A.NotSaveWorkTime=0 then R.DayCount else 0 end) AS DCount, SUM(case when A.NotSaveWorkTime=0 then R.HourCount else 0 end) AS HCount" & vbCrLf & vbTab & _
 			", SUM(R.AmountBase) AS Amount, SUM(R.Quantity) AS Quantity" & vbCrLf & vbTab & _
 			", case when A.AccountRegisters=0 then NULL else R.IDGRArticle end AS IDGRArticle" & strKFields2 & vbCrLf & _
 			"FROM WDAccount D INNER JOIN WDocumentRow R ON D.ID=R.IDWDocument" & vbCrLf & vbTab & _

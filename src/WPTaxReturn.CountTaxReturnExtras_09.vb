@@ -29,8 +29,8 @@ dim SAFCallBack As ISAFCallback, WPTaxReturnL4R17Ref As ISAFObject, WPTaxReturn 
 dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date, RefreshAll As Boolean, WPTaxReturnExtras_09ID As Integer
         dim GetAmounts As Boolean, EDTaxCD As String, L6T6V9_1 As Decimal, VrRW33K As Decimal, VrRW33Ko As Decimal
 
- ' Any runtime error jumps to lError, which only releases the recordset and sends a progress
- ' notify. The caller gets no error back.
+ ' Any runtime error jumps to lError, which releases the recordset, sends a progress notify
+ ' and, when the row was not written, shows the error message.
  On Error GoTo lError
 	    	If pParams.Exists("CallBack") Then	'callback for progress bar
 				SAFCallBack = SAFServFunctions.ParamsValue(pParams, "CallBack")
@@ -120,6 +120,7 @@ dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date,
 				End If
 				
 				CDocDate = CurMonth
+				' The month's extras row is joined to a single row, so a month without one reads as zeros.
 ' form 2008
 				If Year(CDocDate) = 2008 Then
 					WPTaxReturnL4R17Ref = mSAFConnect.Parent.InitObject( _
@@ -127,8 +128,8 @@ dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date,
 	vbTab & ", W.L5R1" & RptCurFields & " AS L5R1, W.L5R3" & RptCurFields & " AS L5R3, W.L5R6" & RptCurFields & " AS L5R6, W.L5R13" & RptCurFields & " AS L5R13, W.L5R23" & RptCurFields & " AS L5R23" & vbCrLf & _
 	vbTab & ", W.L6R1_1" & RptCurFields & " AS L6R1_1, W.L6R1_2" & RptCurFields & " AS L6R1_2, W.L6R1_3" & RptCurFields & " AS L6R1_3, W.L6R1_6" & RptCurFields & " AS L6R1_6, W.L6R2_1" & RptCurFields & " AS L6R2_1, W.L6R2_2" & RptCurFields & " AS L6R2_2, W.L6R2_5" & RptCurFields & " AS L6R2_5, W.L6R3_1" & RptCurFields & " AS L6R3_1, W.L6R3_2" & RptCurFields & " AS L6R3_2, W.L6R3_5" & RptCurFields & " AS L6R3_5, W.L6R6" & RptCurFields & " AS L6R6, 0 AS L6R10, W.L6R11" & RptCurFields & " AS L6R11, W.L6R12" & RptCurFields & " AS L6R12, W.L6R14" & RptCurFields & " AS L6R14, W.L6R15" & RptCurFields & " AS L6R15, W.L6R16" & RptCurFields & " AS L6R16, W.L6R17" & RptCurFields & " AS L6R17, W.L6R18" & RptCurFields & " AS L6R18, W.L6R20" & RptCurFields & " AS L6R20, W.L6R21" & RptCurFields & " AS L6R21, W.L6R22" & RptCurFields & " AS L6R22, W.L6R23" & RptCurFields & " AS L6R23, W.L6R24" & RptCurFields & " AS L6R24, W.L6R25" & RptCurFields & " AS L6R25" & vbCrLf & _
 	vbTab & ", W.L7R1" & RptCurFields & " AS L7R1, W.L7R4" & RptCurFields & " AS L7R4, W.L7R7" & RptCurFields & " AS L7R7, W.L7R12" & RptCurFields & " AS L7R12, W.L7R13" & RptCurFields & " AS L7R13, 0 AS L7T5R1, 0 AS L7T5R2, 0 AS L7T5R3, 0 AS L7T5R4, 0 AS L7T5R5, 0 AS L7T5R6, 0 AS L7T5R7" & vbCrLf & _
-	"FROM WPTaxReturnExtras W" & vbCrLf & _
-	"WHERE YearNum=" & CStr(Year(CurMonth)) & " AND MonthNum=" & CStr(Month(CurMonth)) _
+	"FROM (SELECT 1 AS One) O LEFT JOIN WPTaxReturnExtras W" & vbCrLf & _
+	"ON YearNum=" & CStr(Year(CurMonth)) & " AND MonthNum=" & CStr(Month(CurMonth)) _
 					, "", "",	"", SAFRecordSetType.SAF_STATIC_RS)
 					
 ' form 2009
@@ -138,8 +139,8 @@ dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date,
 	vbTab & ", W.L5R1" & RptCurFields & " AS L5R1, W.L5R3" & RptCurFields & " AS L5R3, W.L5R6" & RptCurFields & " AS L5R6, W.L5R13" & RptCurFields & " AS L5R13, W.L5R23" & RptCurFields & " AS L5R23" & vbCrLf & _
 	vbTab & ", W.L6R1_1" & RptCurFields & " AS L6R1_1, W.L6R1_2" & RptCurFields & " AS L6R1_2, W.L6R1_3" & RptCurFields & " AS L6R1_3, W.L6R1_6" & RptCurFields & " AS L6R1_6, W.L6R2_1" & RptCurFields & " AS L6R2_1, W.L6R2_2" & RptCurFields & " AS L6R2_2, W.L6R2_5" & RptCurFields & " AS L6R2_5, W.L6R3_1" & RptCurFields & " AS L6R3_1, W.L6R3_2" & RptCurFields & " AS L6R3_2, W.L6R3_5" & RptCurFields & " AS L6R3_5, W.L6R6" & RptCurFields & " AS L6R6, W.L6R10" & RptCurFields & " AS L6R10, W.L6R11" & RptCurFields & " AS L6R11, W.L6R12" & RptCurFields & " AS L6R12, W.L6R14" & RptCurFields & " AS L6R14, W.L6R15" & RptCurFields & " AS L6R15, W.L6R16" & RptCurFields & " AS L6R16, W.L6R17" & RptCurFields & " AS L6R17, W.L6R18" & RptCurFields & " AS L6R18, W.L6R20" & RptCurFields & " AS L6R20, W.L6R21" & RptCurFields & " AS L6R21, W.L6R22" & RptCurFields & " AS L6R22, W.L6R23" & RptCurFields & " AS L6R23, W.L6R24" & RptCurFields & " AS L6R24, W.L6R25" & RptCurFields & " AS L6R25" & vbCrLf & _
 	vbTab & ", W.L7R1" & RptCurFields & " AS L7R1, W.L7R4" & RptCurFields & " AS L7R4, W.L7R7" & RptCurFields & " AS L7R7, W.L7R12" & RptCurFields & " AS L7R12, W.L7R13" & RptCurFields & " AS L7R13, W.L7T5R1" & RptCurFields & " AS L7T5R1, W.L7T5R2" & RptCurFields & " AS L7T5R2, W.L7T5R3" & RptCurFields & " AS L7T5R3, W.L7T5R4" & RptCurFields & " AS L7T5R4, W.L7T5R5" & RptCurFields & " AS L7T5R5, W.L7T5R6" & RptCurFields & " AS L7T5R6, W.L7T5R7" & RptCurFields & " AS L7T5R7" & vbCrLf & _
-	"FROM WPTaxRetExtras_09 W" & vbCrLf & _
-	"WHERE W.YearNum=" & CStr(Year(CurMonth)) & " AND W.MonthNum=" & CStr(Month(CurMonth)) _
+	"FROM (SELECT 1 AS One) O LEFT JOIN WPTaxRetExtras_09 W" & vbCrLf & _
+	"ON W.YearNum=" & CStr(Year(CurMonth)) & " AND W.MonthNum=" & CStr(Month(CurMonth)) _
 					, "", "",	"", SAFRecordSetType.SAF_STATIC_RS)
 				End If
 					
@@ -591,13 +592,15 @@ dim BeginOfYear As Date, Refresh As Boolean, CDocDate As Date, CurMonth As Date,
 		
 		RefreshAll = true
 ' This is reached after a successful insert as well as on error, and Resume Next keeps the cleanup
-' from raising. On success the progress callback is notified twice in a row.
+' from raising. On success the progress callback is notified twice in a row; the message is shown
+' only when RefreshAll was not set.
 lError:
 	On Error Resume Next
 	WPTaxReturn = nothing
 	
 	If Not(SAFCallBack  Is nothing) Then
 		SAFCallBack.Notify(1001,enuSAFNotifies.NTF_SHOWPROGRESS,"",Nothing)
+		If Not RefreshAll Then SAFCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFLanguageCurrent, SAFLanguageEnum.SAFLanguageDefault), SAFMsgBoxStyle.SAFMsgBoxOKOnly Or SAFMsgBoxStyle.SAFMsgBoxExclamation, "", "", 0)
 	End If		
 
 End Function  

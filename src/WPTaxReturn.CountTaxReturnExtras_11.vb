@@ -17,7 +17,7 @@ Partial Public Class WPTaxReturn
         Dim mChildObj As ISAFObject = Nothing
 
         ' Any runtime error jumps to ErrHand, which releases the recordset, notifies the
-        ' callback and ends the call without raising the error.
+        ' callback, shows the error message and ends the call without raising the error.
         On Error GoTo ErrHand
         Dim i1 As Decimal
         Dim i2 As Decimal
@@ -170,12 +170,13 @@ Partial Public Class WPTaxReturn
             If Not mChildObj Is Nothing Then mChildObj = Nothing
             iLastDay = iDate
 
+            ' The month's extras row is joined to a single row, so a month without one reads as zeros.
             mChildObj = mSAFConnect.Parent.InitObject("SELECT W.L4R6_1" + iSum2Base + " AS L4R6_1, W.L4R6_2" + iSum2Base + " AS L4R6_2, W.L4R7_1" + iSum2Base + " AS L4R7_1, W.L4R7_2" + iSum2Base + " AS L4R7_2, W.L4R8_1" + iSum2Base + " AS L4R8_1, W.L4R8_2" + iSum2Base + " AS L4R8_2, W.L4R1" + iSum2Base + " AS L4R1, W.L4R2" + iSum2Base + " AS L4R2, W.L4R3" + iSum2Base + " AS L4R3, W.L4R4" + iSum2Base + " AS L4R4, W.L4R5" + iSum2Base + " AS L4R5, W.L4R9" + iSum2Base + " AS L4R9, W.L4R10" + iSum2Base + " AS L4R10, W.L4R11" + iSum2Base + " AS L4R11, W.L4R12" + iSum2Base + " AS L4R12, W.L4R13" + iSum2Base + " AS L4R13, W.L4R14" + iSum2Base + " AS L4R14, W.L4R16" + iSum2Base + " AS L4R16, W.L4R17" + iSum2Base + " AS L4R17, W.L4R21" + iSum2Base + " AS L4R21, W.L4R22_1" + iSum2Base + " AS L4R22_1, W.L4R22_2" + iSum2Base + " AS L4R22_2" + vbCrLf + _
                                                                                 vbTab + ", W.L5R1" + iSum2Base + " AS L5R1, W.L5R3" + iSum2Base + " AS L5R3, W.L5R6" + iSum2Base + " AS L5R6, W.L5R13" + iSum2Base + " AS L5R13, W.L5R23" + iSum2Base + " AS L5R23" + vbCrLf + _
                                                                                 vbTab + ", W.L6R1" + iSum2Base + " AS L6R1, W.L6R6" + iSum2Base + " AS L6R6, W.L6R10" + iSum2Base + " AS L6R10, W.L6R11" + iSum2Base + " AS L6R11, W.L6R12" + iSum2Base + " AS L6R12, W.L6R13" + iSum2Base + " AS L6R13, W.L6R14" + iSum2Base + " AS L6R14, W.L6R15" + iSum2Base + " AS L6R15, W.L6R16" + iSum2Base + " AS L6R16, W.L6R17" + iSum2Base + " AS L6R17, W.L6R18" + iSum2Base + " AS L6R18, W.L6R20" + iSum2Base + " AS L6R20, W.L6R21" + iSum2Base + " AS L6R21, W.L6R22" + iSum2Base + " AS L6R22, W.L6R23" + iSum2Base + " AS L6R23, W.L6R24" + iSum2Base + " AS L6R24, W.L6R25" + iSum2Base + " AS L6R25" + vbCrLf + _
                                                                                 vbTab + ", W.L7R1" + iSum2Base + " AS L7R1, W.L7R4" + iSum2Base + " AS L7R4, W.L7R7" + iSum2Base + " AS L7R7, W.L7R13" + iSum2Base + " AS L7R13, W.L7T1R1" + iSum2Base + " AS L7T1R1, W.L7T1R2" + iSum2Base + " AS L7T1R2, W.L7T1R3" + iSum2Base + " AS L7T1R3, W.L7T1R4" + iSum2Base + " AS L7T1R4, W.L7T1R5" + iSum2Base + " AS L7T1R5, W.L7T1R6" + iSum2Base + " AS L7T1R6, W.L7T1R7" + iSum2Base + " AS L7T1R7" + vbCrLf + _
-                                                                                "FROM WPTaxRetExtras_09 W" + vbCrLf + _
-                                                                                "WHERE W.YearNum=" + CStr(Year(iDate)) + " AND W.MonthNum=" + CStr(Month(iDate)))
+                                                                                "FROM (SELECT 1 AS One) O LEFT JOIN WPTaxRetExtras_09 W" + vbCrLf + _
+                                                                                "ON W.YearNum=" + CStr(Year(iDate)) + " AND W.MonthNum=" + CStr(Month(iDate)))
             If mChildObj.EOF Then
                 i4 = 0 : i5 = 0 : i6 = 0 : i1 = 0 : i2 = 0 : i3 = 0
             End If
@@ -404,10 +405,12 @@ Partial Public Class WPTaxReturn
                                 vbTab + ", " + SQLDouble(i7VasMakse) + ", " + SQLDouble(i13VasMakse) + ", " + SQLDouble(i35) + ", " + SQLDouble(i34) + ", " + SQLDouble(i25) + ", " + SQLDouble(iInf11T2V3) + ")")
         If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.SAFActivate, "")
         iDone = True
-' This is reached on success and after an error alike.
+' This is reached on success and after an error alike; the message is shown only when iDone is
+' not set.
 ErrHand:
         On Error Resume Next
         rs = Nothing
         If Not mCallBack Is Nothing Then mCallBack.Notify(1001, enuSAFNotifies.SAFActivate, "")
+        If Not iDone AndAlso Not mCallBack Is Nothing Then mCallBack.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError", SAFLanguageEnum.SAFLanguageCurrent, SAFLanguageEnum.SAFLanguageDefault), SAFMsgBoxStyle.SAFMsgBoxOKOnly Or SAFMsgBoxStyle.SAFMsgBoxExclamation, "", "", 0)
     End Function
 End Class

@@ -330,7 +330,10 @@ Namespace Mellaria.SAF.Server
             If lField IsNot Nothing AndAlso CInt(lField.FType) = 0 Then lField = Nothing
             Dim lRow As Dictionary(Of String, Object) = CurrentRow()
             If lRow Is Nothing Then
-                If lField IsNot Nothing OrElse mColumns.Exists(Function(c) c.Equals(pName, StringComparison.OrdinalIgnoreCase)) Then Return If(lField Is Nothing, Nothing, EmptyValue(lField))
+                ' A business object's field reads empty with no current record; a recordset's
+                ' column has no value past its end, as a recordset's field at EOF has none.
+                If lField IsNot Nothing Then Return EmptyValue(lField)
+                If mColumns.Exists(Function(c) c.Equals(pName, StringComparison.OrdinalIgnoreCase)) Then Err.Raise(-2147220889, "SAFServer", "No current record")
                 Err.Raise(-2147220891, "SAFServer", "Field " & pName & " not found")
             End If
             Dim lValue As Object = Nothing
