@@ -291,8 +291,8 @@ Public Class WPTSDL1B_15
                 .FType = SAFDataType.sdInteger
                 .Attributes(ISAFFieldAttributeEnum.sdIsDisabled) = True
                 .Attributes(ISAFFieldAttributeEnum.sdIsInvisible) = True
-                ' This unique index on IDWPTSD_15 allows only one row per parent return ID.
-                .IndexType = IndexTypeEnum.sdUniqueIndex
+                ' A secondary index on IDWPTSD_15: a return holds many annex lines.
+                .IndexType = IndexTypeEnum.sdSecondaryIndex
             End With
             vFields.Add(vField)
 

@@ -48,7 +48,7 @@ Public Class WPTSDL6_140_15
             .FType = SAFTypeLibNET.SAFDataType.SAFLong
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFVirtual) = True
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFSystem) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.IdxDupl
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.IdxClust
         End With
         fields.Add(field)
 
@@ -91,7 +91,7 @@ Public Class WPTSDL6_140_15
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFSystem) = True
             ' Null is allowed, so a row may exist with no parent record.
             .Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SAFAllowNull) = True
-            .IndexType = SAFTypeLibNET.IndexTypeEnum.IdxClust
+            .IndexType = SAFTypeLibNET.IndexTypeEnum.IdxDupl
         End With
         fields.Add(field)
 

@@ -331,7 +331,7 @@ Public Class WPTSM
                                       "SELECT R.IDWRPerson, R.IDWROECD" & vbCrLf &
                                       vbTab & ", SUM(case when PH.Type=N'O' then R." & sAmountField & " else 0 end), SUM(case when PH.Type=N'O' then R.Account" & sAmountField & " else 0 end)" & vbCrLf &
                                       vbTab & ", MAX(round(TMX.AccountAmount," & sPrecision & ")), MAX(round(TMX.Amount," & sPrecision & ")), TMX.TaxPercent" & vbCrLf &
-                                      vbTab & ", SUM(case when PH.Type=N'I' then R.AmountBase else 0 end), SUM(case when PH.Type=N'I' then R.AccountAmountBase else 0 end)" & vbCrLf &
+                                      vbTab & ", SUM(case when PH.Type=N'I' then R." & sAmountField & " else 0 end), SUM(case when PH.Type=N'I' then R.Account" & sAmountField & " else 0 end)" & vbCrLf &
                                       "FROM WDocumentRow R INNER JOIN WDPayout D ON D.ID=R.IDWDocument" & vbCrLf &
                                       vbTab & "INNER JOIN " & sTmpWPTSM & " T ON R.IDWRPerson=T.IDWRPerson" & vbCrLf &
                                       vbTab & "INNER JOIN WRPayHoldback PH ON R.IDWRPayHoldback=PH.ID" & vbCrLf &

@@ -43,8 +43,8 @@ Public Class WRPersonTimeSheet
         Dim pHoliday As ISAFParams = Nothing
 
         ' Any error, such as a NULL T or H column reaching CInt, jumps straight to Exception. The
-        ' totals gathered so far are still written to Days and Hours, and no error is reported to
-        ' the caller.
+        ' totals gathered so far are still written to Days and Hours, and the error is then raised
+        ' to the caller.
         On Error GoTo Exception
 
 
@@ -186,13 +186,14 @@ ORDER BY YearNum, MonthNum"
 
         vRS.Attributes(&HFFFFFFA3) = True
         vRS = Nothing
-        WRHoliday.Attributes(&HFFFFFFA3) = True
+        If Not WRHoliday Is Nothing Then WRHoliday.Attributes(&HFFFFFFA3) = True
         WRHoliday = Nothing
         pHoliday = Nothing
 
 Exception:
         ParamsValue(pParams, "Days") = vField
         ParamsValue(pParams, "Hours") = vRes
+        If Err.Number <> 0 Then Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Function
 

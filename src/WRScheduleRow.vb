@@ -119,7 +119,7 @@ Public Class WRScheduleRow
         .FType = SAFDataType.typeInteger
         .Attributes(ISAFFieldAttributeEnum.fldaAutoGenerate) = True
         .Attributes(ISAFFieldAttributeEnum.fldaForcePrompt) = True
-        .IndexType = IndexTypeEnum.idxPrimary
+        .IndexType = IndexTypeEnum.idxSecondary
       End With
       .Add(f)
 
