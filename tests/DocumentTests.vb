@@ -34,6 +34,18 @@ Public Class WDAccountJobTests
     End Sub
 
     <Fact>
+    Public Sub CalendarDayAccountTakesNoHoursFromTheAccountBefore()
+        Dim lServer As New TestServer
+        Dim lPerson As Integer = lServer.Employee("P1", 2100)
+        lServer.Add("WRHoliday", "Code", "H1", "Name", "Short day", "BeginDate", #5/9/2024#, "HourCount", 3)
+        Dim lAccount As Integer = lServer.Add("WRPayAccount", "Code", "STANDBY", "Name", "Standby", "Type", "A")
+        lServer.Add("WRPersonAccount", "IDWRPerson", lPerson, "IDWRPayAccount", lAccount, "BeginDate", #1/1/2024#, "Amount", 10, "TariffType", "T")
+        Dim lDoc As Integer = lServer.Add("WDAccount", "DocDate", #5/31/2024#, "BeginDate", #5/1/2024#, "EndDate", #5/31/2024#, "PayoutDate", #6/5/2024#)
+        lServer.Run("WDAccount", "CreateWDAccount", lDoc)
+        Assert.Equal(248D, CDec(lServer.Scalar("SELECT HourCount FROM WDocumentRow WHERE IDWRPayAccount=" & lAccount)))
+    End Sub
+
+    <Fact>
     Public Sub CreateWDAccountAllPaysOnlyWhatOtherDocumentsDidNot()
         Dim lServer As New TestServer
         lServer.Employee("P1", 2100)

@@ -78,6 +78,9 @@ Public Class RegisterTests
         Dim lMarked As ISAFParams = lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #5/7/2024#, "EndDate", #5/31/2024#, "IDWRPerson", lPerson, "Symbol", "A")
         Assert.Equal(1, CInt(ParamsValue(lMarked, "Days")))
         Assert.Equal(6D, CDec(ParamsValue(lMarked, "Hours")))
+        ' A marked cell whose hours are no number is an error for the caller, not a short total.
+        lServer.Add("WRPersonTimeSheet", "IDWRPerson", lPerson, "YearNum", 2024, "MonthNum", 6, "D3", "-A")
+        Assert.ThrowsAny(Of Exception)(Sub() lServer.Run("WRPersonTimeSheet", "TimeSheetCount", 0, "BeginDate", #6/1/2024#, "EndDate", #6/30/2024#, "IDWRPerson", lPerson, "Symbol", "A"))
     End Sub
 
     <Fact>

@@ -17,6 +17,7 @@ Public Class WPTSDJobTests
     Public Sub MakeReportFillsTheAnnexesFromPayoutsAndRegisters()
         Dim lServer As New TestServer
         Payout(lServer)
+        lServer.Add("WRTSD_15", "YearNum", 2024, "MonthNum", 4, "c7331_MvMmDivKasutamata", 50)
         lServer.Add("WRTSD_15", "YearNum", 2024, "MonthNum", 5, "c3900_Kasum", 1000)
         Dim lTSD As Integer = lServer.Add("WPTSD_15", "DocDate", #5/31/2024#)
         lServer.Run("WPTSD_15", "MakeReport", lTSD)
@@ -24,6 +25,8 @@ Public Class WPTSDJobTests
         Assert.Equal(New Decimal() {1000, 330, 16, 200}, New Decimal() {CDec(lRow.Field("c1030_Summa")), CDec(lRow.Field("c1100_Sm")), CDec(lRow.Field("c1130_Tk")), CDec(lRow.Field("c1170_Tm"))})
         Assert.Equal(140D, CDec(lServer.Scalar("SELECT c3350_Tm FROM WPTSDL3_15 WHERE IDWPTSD_15=" & lTSD)))
         Assert.Equal(200D, CDec(lServer.Scalar("SELECT c110_Tm FROM WPTSD_15 WHERE ID=" & lTSD)))
+        ' April's unused dividend carry is both the start and, with nothing used, the year-end figure.
+        Assert.Equal(50D, CDec(lServer.Scalar("SELECT c7302_MvMmDivYa FROM WPTSDL7_15 WHERE IDWPTSD_15=" & lTSD)))
     End Sub
 
     <Fact>
@@ -35,6 +38,18 @@ Public Class WPTSDJobTests
         Dim lRow As ISAFObject = lServer.Server.InitObject("SELECT SUM(L1V6) AS Tax, SUM(L1V7) AS Income FROM WPTaxReturnRow WHERE IDWPTSM=" & lTSM)
         Assert.Equal(200D, CDec(lRow.Field("Tax")))
         Assert.Equal(1000D, CDec(lRow.Field("Income")))
+        ' A non-resident's other holdbacks come in the reference currency like the rest of the row.
+        Dim lPerson As Integer = lServer.Add("WRPerson", "Code", "P2", "Name", "Berg", "IDEREmployee", lServer.Add("EREmployee", "SurName", "Berg"), "IsResident", False, "WorkBeginDate", #1/1/2020#)
+        Dim lPayout As Integer = lServer.Add("WDPayout", "DocDate", #5/20/2024#)
+        Dim lOECD As Integer = lServer.Add("WROECD", "Code", "FI", "Name", "FI")
+        For Each lHoldback As Object() In New Object()() {New Object() {"T2", "T", 100}, New Object() {"I2", "I", 16}}
+            Dim lID As Integer = lServer.Add("WRPayHoldback", "Code", lHoldback(0), "Name", lHoldback(0), "Type", lHoldback(1), "TaxPercent", 10)
+            lServer.Add("WDocumentRow", "IDWDocument", lPayout, "IDWRPerson", lPerson, "IDWROECD", lOECD, "IDWRPayHoldback", lID, "Amount", lHoldback(2), "AccountAmount", 1000)
+        Next
+        lServer.Server.SAFConnect.ExecuteSQL("UPDATE WDocumentRow SET AmountRef=AmountBase/4, AccountAmountRef=AccountAmountBase/4")
+        lServer.Run("WPTSM", "MakeReport", lTSM, "RptCurMode", "REF")
+        lRow = lServer.Server.InitObject("SELECT L2V13, L2V14 FROM WPTaxReturnRow WHERE IDWPTSM=" & lTSM & " AND IDWRPerson=" & lPerson)
+        Assert.Equal(New Decimal() {4, 250}, New Decimal() {CDec(lRow.Field("L2V13")), CDec(lRow.Field("L2V14"))})
     End Sub
 
     <Fact>

@@ -32,10 +32,16 @@ Public Class WPTaxReturnJobTests
         Dim lServer As New TestServer
         Dim lReturn As Integer = TaxReturn(lServer, New Date(pYear, 5, 31))
         lServer.Server.SAFConnect.ExecuteSQL("DELETE FROM " & pTable)
+        ' The dividend tax ratio 250 / (1200 - 200) is written as 0.25 under a comma-decimal locale.
+        lServer.Add("WPTaxReturnL7T1", "IncomeTax", 250, "NetProfit", 1200, "FundEmission", 200, "YearNum", pYear)
+        Dim lCulture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("et-EE")
         lServer.Run("WPTaxReturn", pCommand, lReturn)
-        Dim lExtras As ISAFObject = lServer.Server.InitObject("SELECT XVKMAKS, XVTMAKS FROM " & pTable & " WHERE IDWPTaxReturn=" & lReturn)
+        Globalization.CultureInfo.CurrentCulture = lCulture
+        Dim lExtras As ISAFObject = lServer.Server.InitObject("SELECT XVKMAKS, XVTMAKS, L7K FROM " & pTable & " WHERE IDWPTaxReturn=" & lReturn)
         Assert.Equal(20D, CDec(lExtras.Field("XVKMAKS")))
         Assert.Equal(200D, CDec(lExtras.Field("XVTMAKS")))
+        Assert.Equal(0.25D, CDec(lExtras.Field("L7K")))
     End Sub
 
     <Fact>
