@@ -330,8 +330,8 @@ Namespace Mellaria.SAF.Server
             If lField IsNot Nothing AndAlso CInt(lField.FType) = 0 Then lField = Nothing
             Dim lRow As Dictionary(Of String, Object) = CurrentRow()
             If lRow Is Nothing Then
-                ' A business object's field reads empty with no current record; a recordset's
-                ' column has no value past its end, as a recordset's field at EOF has none.
+                ' With no current record a business object's field reads empty, but a SELECT
+                ' recordset's column is an error: the module checks EOF before reading one.
                 If lField IsNot Nothing Then Return EmptyValue(lField)
                 If mColumns.Exists(Function(c) c.Equals(pName, StringComparison.OrdinalIgnoreCase)) Then Err.Raise(-2147220889, "SAFServer", "No current record")
                 Err.Raise(-2147220891, "SAFServer", "Field " & pName & " not found")
